@@ -1,0 +1,2 @@
+Imports TorbeRix.NET.Structures
+Imports Microsoft.VisualBasic

@@ -19,21 +19,8 @@ Imports Infragistics.Windows.DataPresenter.Events
 Imports System.Windows.Forms
 Imports CGData
 
-Partial Public Class DChart
+Partial Public Class ChartWindow
     Inherits System.Windows.Controls.UserControl
-
-    Friend WithEvents Chart As DChart
-    Friend WithEvents toggle_autoscale As ToggleButton
-    Friend WithEvents toggle_gridX As ToggleButton
-    Friend WithEvents toggle_gridY As ToggleButton
-
-    Public lastRecalculatedCandle As Double
-    Dim _comboInstrument As clsInstr
-    Dim _menuItemsState As ChartMenuItemsStateClass
-    Dim _isHistoryResultChart As Boolean
-    Dim _showToDateMode As Boolean
-    Dim _showToDate As Date
-    Dim _speedBarCompactView As Boolean
 
     ''' <summary>
     ''' Writes the current chart settings to a per-instrument file, e.g. instrument 42 goes to
@@ -84,7 +71,6 @@ Partial Public Class DChart
         End Get
     End Property
 
-    Public Shared ReadOnly InstrumentProperty As DependencyProperty
     Public Property Instrument() As clsInstr
         Get
             Return GetValue(InstrumentProperty)
@@ -110,7 +96,6 @@ Partial Public Class DChart
         End Set
     End Property
 
-    Public Shared ReadOnly IsTickChartProperty As DependencyProperty
     Public Property IsTickChart() As Boolean
         Get
             Return GetValue(IsTickChartProperty)
@@ -120,7 +105,6 @@ Partial Public Class DChart
         End Set
     End Property
 
-    Public Shared ReadOnly DontSaveLoadSettingsProperty As System.Windows.DependencyProperty
     Public Property DontSaveLoadSettings() As Boolean
         Get
             Return GetValue(DontSaveLoadSettingsProperty)
@@ -130,7 +114,6 @@ Partial Public Class DChart
         End Set
     End Property
 
-    Private _dipslayCode As String
     Public Property DisplayCode() As String
         Get
             Return _dipslayCode
@@ -141,7 +124,6 @@ Partial Public Class DChart
         End Set
     End Property
 
-    Public Shared ReadOnly HeaderProperty As DependencyProperty
     Public Property Header() As String
         Get
             Return GetValue(HeaderProperty)
@@ -152,7 +134,6 @@ Partial Public Class DChart
         End Set
     End Property
 
-    Public Shared ReadOnly IntervalProperty As System.Windows.DependencyProperty
     Public Property Interval() As ChartIntervals
         Get
             Return GetValue(IntervalProperty)
@@ -163,7 +144,6 @@ Partial Public Class DChart
         End Set
     End Property
 
-    Private _isChartLoadingData As Boolean
     Public Property IsChartLoadingData() As Boolean
         Get
             Return _isChartLoadingData
@@ -224,7 +204,6 @@ Partial Public Class DChart
         End Set
     End Property
 
-    Private positionIsClosed
     ''' <summary>
     ''' Only Ask and Bid changes redraw the chart. All other property changes of the instrument are
     ''' ignored.
@@ -287,12 +266,12 @@ Partial Public Class DChart
         newCandleChecker.Interval = 500
         ' Shares have no 1-minute request here; they are always switched to min5 before anything
         ' else is decided.
-        If Instrument.Kind = InstrumentKind.Shares And interval_ = ChartIntervals.min1 Then interval_ = ChartIntervals.min5
+        If Instrument.Kind = TorbeRix.NET.InstrumentKind.Shares And interval_ = ChartIntervals.min1 Then interval_ = ChartIntervals.min5
         If Instrument IsNot Nothing Then
 
             ' Ask-only data is requested when the chart is in Middle mode and the instrument is an
             ' index, share or future, or the client spread is 1.
-            If (Instrument.Kind = InstrumentKind.Indices Or Instrument.Kind = InstrumentKind.Shares Or Instrument.Kind = InstrumentKind.Futures Or Globals.oClnPrms.dblClnSpread = 1) AndAlso MenuItemsState.BidAskMiddle = ValraNor.Finance.DataProvider.BidAskState.Middle Then
+            If (Instrument.Kind = TorbeRix.NET.InstrumentKind.Indices Or Instrument.Kind = TorbeRix.NET.InstrumentKind.Shares Or Instrument.Kind = TorbeRix.NET.InstrumentKind.Futures Or Globals.oClnPrms.dblClnSpread = 1) AndAlso MenuItemsState.BidAskMiddle = ValraNor.Finance.DataProvider.BidAskState.Middle Then
                 BAdat = "&BAdat=Ask"
             End If
             If interval_ = ChartIntervals.Tick Then
@@ -471,16 +450,6 @@ Partial Public Class DChart
         RefreshPosHistoryChart()
         odf.TopLevel = False
     End Sub
-
-    Private instrumentID As String
-    Private spread As String
-    Private curInstrument As clsInstr
-    Private newCandleChecker As System.Windows.Forms.Timer
-    Private curPosition As clsPosition
-    Public odf As ValraNorObject.ObjectDesignerForm
-    Private freezed As Boolean
-
-    Private lastLoadedInstrumentID As Int64
 
     ''' <summary>
     ''' Turns this control into the account P/L history chart: a day1 interval, a single area and

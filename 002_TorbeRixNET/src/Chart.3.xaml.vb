@@ -7,48 +7,8 @@ Imports Infragistics
 Imports Infragistics.Windows.DockManager
 Imports TorbeRix.NET.Objects.WebSocketMessages
 
-Partial Public Class DChart
+Partial Public Class ChartWindow
     Inherits Global.System.Windows.Controls.UserControl
-
-    Friend WithEvents MainBorder As Global.System.Windows.Controls.Border
-    Friend WithEvents mainGrid As Global.System.Windows.Controls.Grid
-    Friend WithEvents WrapPanel_toolBar As Global.System.Windows.Controls.WrapPanel
-    Friend WithEvents WindowsFormsHost1 As Global.System.Windows.Forms.Integration.WindowsFormsHost
-    Friend WithEvents chartTradingWindow As Global.TorbeRix.NET.Controls.WindowsFormsHostOverlay
-    Friend WithEvents watchQuote As Global.TorbeRix.NET.WatchQuotes
-    Friend WithEvents FreezeChartRectangle As Global.System.Windows.Shapes.Rectangle
-    Friend WithEvents FreezeChartImage As Global.System.Windows.Controls.Image
-    Friend WithEvents StackPanel_SpeedBar As Global.System.Windows.Controls.StackPanel
-    Friend WithEvents toggle_instrumentsPanel As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_objectTree As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_propertyGrid As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_zoomControl As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_infoPanel As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_cursorMode As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_showLimitStopPosition As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents btn_deleteObject As Global.System.Windows.Controls.Button
-    Friend WithEvents btn_setColours As Global.System.Windows.Controls.Button
-    Friend WithEvents toggle_lastValuesOfIndicators As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_lastScaleOnly As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents btn_overlayIndicators As Global.System.Windows.Controls.Button
-    Friend WithEvents btn_formulaEditor As Global.System.Windows.Controls.Button
-    Friend WithEvents toggle_scaleYLeft As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents btn_saveScreenshot As Global.System.Windows.Controls.Button
-    Friend WithEvents toggle_showToDate As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_PriceLineBid As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_PriceLineAsk As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents toggle_TradingMode As Global.System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents calendar_ShowToDate As Global.System.Windows.Controls.Calendar
-    Friend WithEvents resetShowToDateButton As Global.System.Windows.Controls.Button
-    Friend WithEvents txtShowToDate As Global.System.Windows.Controls.TextBlock
-    Friend WithEvents ChartMenu As Global.System.Windows.Controls.Menu
-    Friend WithEvents menuItem_File As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents menuItem_OpenDrawing As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents menuItem_SaveDrawing As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents menuItem_SaveScreenshot As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents menuItem_ExportGraphic As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents menuItem_OpenSkin As Global.System.Windows.Controls.MenuItem
-    Friend WithEvents menuItem_SaveSkin As Global.System.Windows.Controls.MenuItem
 
 #Region "Methods"
 
@@ -255,7 +215,7 @@ Partial Public Class DChart
     ''' type matches, so subclasses do not count, and Nothing if there is none.
     ''' </summary>
     Private Function GetParent(item, Optional parentType = Nothing)
-        Dim parentItem = Windows.LogicalTreeHelper.GetParent(item)
+        Dim parentItem = System.Windows.LogicalTreeHelper.GetParent(item)
         If parentItem Is Nothing Then
             If parentType Is Nothing Then
                 Return item

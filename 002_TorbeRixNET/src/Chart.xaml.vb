@@ -16,41 +16,9 @@ Imports TorbeRix.NET.ChartConverters
 
 #End Region
 
-Partial Public Class Chart
+Partial Public Class ChartWindow
     Inherits UserControl
     Implements IDisposable, System.ComponentModel.INotifyPropertyChanged
-
-#Region " Declarations "
-
-    Private RedrawChart As EventsClass.EmptyEventArgsEventHandler
-    Private instrumentKind As String
-    Private instrumentID As String
-    Private title As String
-    Private spread As String
-    Private curInstrument As clsInstr
-
-    Public Event InstrumentChanged As EventHandler
-
-    Private worker As System.ComponentModel.BackgroundWorker
-
-    Private newCandleChecker As Forms.Timer
-    Private curPosition As clsPosition
-
-    Public odf As ValraNorObject.ObjectDesignerForm
-    Private freezed As Boolean
-    Private timeForNewCandle As Boolean
-    Private retryCount As Integer
-
-    Private isChartLoadingLatestChartData As Boolean
-    Private positionIsClosed
-
-    Public Shared ReadOnly HeaderProperty As DependencyProperty
-
-    Friend WithEvents Chart As Chart
-    Friend WithEvents WindowsFormsHost1 As System.Windows.Forms.Integration.WindowsFormsHost
-    Friend WithEvents FreezeChartImage As System.Windows.Controls.Image
-
-#End Region
 
     Private Sub UnFreezeChart()
         Me.WindowsFormsHost1.Visibility = Windows.Visibility.Visible
@@ -513,9 +481,9 @@ Partial Public Class Chart
             ' This runs on the worker thread. On any failure the error is logged and e.Result
             ' stays Nothing, so the completed handler skips the data but still clears the loading
             ' flags.
-            Dim request As Net.HttpWebRequest = Net.WebRequest.Create(TryCast(e.Argument, String))
+            Dim request As System.Net.HttpWebRequest = System.Net.WebRequest.Create(TryCast(e.Argument, String))
             request.CookieContainer = Globals.CookieContainer
-            Dim response As Net.HttpWebResponse = request.GetResponse()
+            Dim response As System.Net.HttpWebResponse = request.GetResponse()
             Dim rstream As IO.StreamReader = New IO.StreamReader(response.GetResponseStream)
             Dim sql As String = rstream.ReadToEnd
             response.Close()
@@ -773,8 +741,8 @@ Partial Public Class Chart
     ''' This shared property callback forwards the change to the instance's InstrumentChanged event.
     ''' </summary>
     Private Shared Sub DependencyInstrumentChangedEventHandler(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-        If TypeOf d Is Chart Then
-            Dim chartControl = DirectCast(d, Chart)
+        If TypeOf d Is ChartWindow Then
+            Dim chartControl = DirectCast(d, ChartWindow)
             chartControl.RaiseInstrumentChangedEvent()
         End If
     End Sub

@@ -12,10 +12,8 @@ Imports ValraNor.Finance
 Imports ValraNor.Finance.Win
 Imports ValraNor.Finance.Objects
 
-Partial Public Class Chart
+Partial Public Class ChartWindow
     Inherits System.Windows.Controls.UserControl
-
-    Friend WithEvents WrapPanel_toolBar As System.Windows.Controls.WrapPanel
 
 #Region "Rules"
 
@@ -23,8 +21,6 @@ Partial Public Class Chart
 #End Region
 
 #Region "Main"
-
-    Private arrowToggleButton As Primitives.ToggleButton
 
     ''' <summary>
     ''' Builds the drawing toolbar: one arrow button, then one toggle button per ObjectInit entry,
@@ -337,9 +333,9 @@ Partial Public Class Chart
                     ' Instruments other than indices, shares and futures use
                     ' setBidChart/setAskChart when dblClnSpread is not 1; all others reload from
                     ' cache and request fresh data from the server.
-                    If Instrument.Kind <> InstrumentKind.Indices _
-                        And Instrument.Kind <> InstrumentKind.Shares _
-                        And Instrument.Kind <> InstrumentKind.Futures _
+                    If Instrument.Kind <> TorbeRix.NET.InstrumentKind.Indices _
+                        And Instrument.Kind <> TorbeRix.NET.InstrumentKind.Shares _
+                        And Instrument.Kind <> TorbeRix.NET.InstrumentKind.Futures _
                         And Globals.oClnPrms.dblClnSpread <> 1 Then
 
                         If MenuItemsState.BidAskMiddle = DataProvider.BidAskState.Ask Then

@@ -117,7 +117,7 @@ Partial Public Class ChartWindow
             SetChartBindings()
             SetMenuItemsIntervalBinding(menuItem_Interval)
 
-            AddHandler newCandleChecker.Tick, AddressOf newCandleChecker_Tick
+            AddHandler newCandleChecker.Tick, AddressOf newCandleChecker_eventHandler
 
             instrumentLCV = New ListCollectionView(Globals.oInstData.Collection)
             ' The view sorts the shared instrument collection for the combo box only, without
@@ -132,7 +132,7 @@ Partial Public Class ChartWindow
                 End If
             End If
 
-            AddHandler Globals.DeltaEvents.TutorialStateChanged, AddressOf aXMLData_TutorialStateChanged
+            AddHandler Globals.DeltaEvents.TutorialStateChanged, AddressOf OnTutorialStateChanged
 
 
             chartTradingWindow.Width = 250

@@ -12,54 +12,11 @@ Imports System.IO
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Windows.Media.Animation
 
-Partial Public Class r
+Partial Public Class ChartWindow
     Inherits System.Windows.Controls.UserControl
     Implements IDisposable, INotifyPropertyChanged
 
-    Dim curInstrument As clsInstr
-    Dim clickedToggleButton As ToggleButton
-    Dim arrowToggleButton As ToggleButton
-    Private newCandleChecker As System.Windows.Forms.Timer
-    Private curPosition As clsPosition
-    Public odf As ValraNorObject.ObjectDesignerForm
     Private _positionsCollection As ObservableCollectionEx(Of clsPosHistParam)
-    Private positionIsClosed As Object
-
-    Friend WithEvents toggle_lastValuesOfIndicators As System.Windows.Controls.Primitives.ToggleButton
-    Friend WithEvents txtShowToDate As TextBlock
-
-    ' menu item
-    Friend WithEvents menuItem_5min As MenuItem
-    Friend WithEvents menuItem_30min As MenuItem
-
-    Friend WithEvents menuItem_4hour As MenuItem
-
-    Friend WithEvents menuItem_2min As MenuItem
-    Friend WithEvents menuItem_3min As MenuItem
-    Friend WithEvents menuItem_4min As MenuItem
-    Friend WithEvents menuItem_10min As MenuItem
-    Friend WithEvents menuItem_15min As MenuItem
-    Friend WithEvents menuItem_20min As MenuItem
-
-    Friend WithEvents menuItem_2hour As MenuItem
-    Friend WithEvents menuItem_3hour As MenuItem
-    Friend WithEvents menuItem_8hour As MenuItem
-    Friend WithEvents menuItem_12hour As MenuItem
-    Friend WithEvents menuItem_16hour As MenuItem
-
-    Friend WithEvents menuItem_2days As MenuItem
-    Friend WithEvents menuItem_3days As MenuItem
-    Friend WithEvents menuItem_4days As MenuItem
-
-    Friend WithEvents menuItem_1Areas As MenuItem
-    Friend WithEvents menuItem_2Areas As MenuItem
-    Friend WithEvents menuItem_3Areas As MenuItem
-    Friend WithEvents menuItem_4Areas As MenuItem
-    Friend WithEvents menuItem_5Areas As MenuItem
-    Friend WithEvents menuItem_6Areas As MenuItem
-    Friend WithEvents menuItem_7Areas As MenuItem
-    Friend WithEvents menuItem_8Areas As MenuItem
-    Friend WithEvents menuItem_9Areas As MenuItem
 
     Public Sub SetChartSkin(ByVal skin As FormulaSkin)
         Try
@@ -272,7 +229,6 @@ Partial Public Class r
         End If
     End Sub
 
-    Private disposedValue As Boolean        ' To detect redundant calls
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
@@ -514,7 +470,6 @@ Partial Public Class r
         End Set
     End Property
 
-    Private _isPositionHistoryChart As Boolean
 
     ''' <summary>
     ''' Set the current chart to be a position history chart

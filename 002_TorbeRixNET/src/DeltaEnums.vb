@@ -67,6 +67,7 @@ Public Enum DTError
     NoInstrumentsReturned = -49
     ViewAccountPermissions = -50 'A user can't perform a new deposit/withdrawal/internal transfer
     MA_LessThanTotalUnitsQty = -51 'Margin amount < Total units quantity
+    ServerCommandSyntaxError = -52
 End Enum
 
 ''' <summary>
@@ -80,6 +81,14 @@ Public Enum InstrumentKind
     Crosses = 4
     Metals = 5
     Futures = 6
+    CFD = 7
+    LineCFD = 8
+    FX = 9
+    FX_MB = 10
+    SPB = 11
+    LineSPB = 12
+    Oils = 13
+    Indeces = Indices
 End Enum
 
 Public Enum L2Channels
@@ -157,21 +166,24 @@ Public Enum OrdStatus
     Cancelled = 4
     RequestForCancellation = 5
     RequestForExecution = 6
+    NoQuotes = 7
 End Enum
 
 
 ''' <summary>
-''' Starts at 1, so the default 0 of an OrdType variable matches no member. OrdValidity has the
-''' same gap.
+''' Starts at 1, so the default 0 of an OrdType variable matches no member. In OrdValidity 0 is
+''' eOdvUndef.
 ''' </summary>
 Public Enum OrdType
     Market = 1
     Limit = 2
     Stop_ = 3
     OCO = 4
+    eOrdRegularOrder = Market
 End Enum
 
 Public Enum OrdValidity
+    eOdvUndef = 0
     Day = 1
     GTC = 2
 
@@ -216,6 +228,9 @@ Public Enum LSP_REQ_STATUS
     CANCELLED = 3
     NOT_PROCESSED = 4
     LSP_ERROR = 5
+    LSP_EXECUTED_ON_SERVER = 6
+    CONF_SLIP = CONFIRMED
+    MISSED_MARKET = CANCELLED
 End Enum
 
 ''' <summary>

@@ -544,7 +544,7 @@ Public Class DeltaFormsManager
        ''' Reuses the single statistics window, and attaches the chart only after the window is
        ''' shown and activated.
        ''' </summary>
-       Public Shared Sub OpenInstrumentStatistic(ByVal c As Classes.Chart)
+       Public Shared Sub OpenInstrumentStatistic(ByVal c As ChartWindow)
            Dim InstrumentStatistic As InstrumentStatistic = DeltaFormsManager.GetOpenWindow(GetType(InstrumentStatistic))
            Try
                If (InstrumentStatistic Is Nothing) Then

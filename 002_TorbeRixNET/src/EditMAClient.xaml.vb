@@ -15,7 +15,7 @@ Partial Public Class EditMAClient
     Public Sub New(ByVal aScheme As clsMAScheme, ByVal aClient As clsMASchemeClient)
         InitializeComponent()
 
-        Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(Main))
+        Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
         ' Insert code required on object creation below this point.
         Globals.oMasterAccount.CheckForPendingOrders()
         ChangeClient(aScheme, aClient)

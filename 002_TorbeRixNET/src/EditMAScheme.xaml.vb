@@ -18,7 +18,7 @@ Partial Public Class EditMAScheme
     Public Sub New()
         InitializeComponent()
 
-        Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(Main))
+        Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
         AddHandler Globals.oMasterAccount.Loaded, AddressOf MasterAccount_Loaded
 
     End Sub

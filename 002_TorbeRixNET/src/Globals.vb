@@ -25,6 +25,14 @@ Module Globals
     
 
     Public UserSettings As clsUserSettings
+    ''' <summary>
+    ''' The user settings, for XAML that binds to them through x:Static.
+    ''' </summary>
+    Public ReadOnly Property Current As clsUserSettings
+        Get
+            Return UserSettings
+        End Get
+    End Property
     Public strURLServer$ = "", strURLServerQuotes$ = "", strURLServerDeveloper$ = ""
     Public ProgramVersion$ = ""
     Public FirstRun As Boolean
@@ -78,7 +86,7 @@ Module Globals
     Public collPendingResp As New Collection
     Public oNewOrdsData As clsNewOrdsData
     Public collNewL2Orders As New Collection
-    Public collCharts As New System.Collections.ObjectModel.ObservableCollection(Of Chart)
+    Public collCharts As New System.Collections.ObjectModel.ObservableCollection(Of ChartWindow)
 
     Public CookieContainer As CookieContainer
 

@@ -21,7 +21,7 @@ Public Class InstrumentStatistic
     Private _toDate As String
     Private _dispCode As String
 
-    Private chart As r
+    Private chart As ChartWindow
 #End Region
 
 #Region " ** CustomControl Constructor/Destructors"
@@ -44,7 +44,7 @@ Public Class InstrumentStatistic
     ''' Unhooks the previous chart first so that closing it no longer closes this window. Then it
     ''' recalculates at once.
     ''' </summary>
-    Public Sub AttachChart(ByVal c As r)
+    Public Sub AttachChart(ByVal c As ChartWindow)
         If Not chart Is Nothing Then
             RemoveHandler chart.ChartClosed, AddressOf ChartClosedEventHandler
         End If
@@ -59,7 +59,7 @@ Public Class InstrumentStatistic
     ''' The handler is removed from the chart that raised the event, not from the current field.
     ''' </summary>
     Private Sub ChartClosedEventHandler(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim c As r = sender
+        Dim c As ChartWindow = sender
 
         RemoveHandler c.ChartClosed, AddressOf ChartClosedEventHandler
 

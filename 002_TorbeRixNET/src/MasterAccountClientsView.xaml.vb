@@ -258,7 +258,7 @@ Partial Public Class MasterAccountClientsView
     ''' account's client list. With no match nothing happens.
     ''' </summary>
     Private Sub SchemeLogin()
-        Dim oLoginWindow = CType(DeltaFormsManager.GetOpenWindow(GetType(LoginWindow)), LoginWindow)
+        Dim oLoginWindow = CType(DeltaFormsManager.GetOpenWindow(GetType(frmLogin)), frmLogin)
         For Each item In Globals.oMasterAccount.Clients
             If item.ClnID = SelectedAccount.ClnID Then
                 oLoginWindow.MasterAccountLoginToSlave(item.UserName, item.Password)

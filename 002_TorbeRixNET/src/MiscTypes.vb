@@ -13,7 +13,11 @@ End Enum
 ''' or Enum.GetName on a value may return any name sharing it. Compare by value.
 ''' </summary>
 Public Enum Help
+    Topics = 6
+    ChartsAndGraphs = 6
     GetStarted = 10
+    Pages_Application = 10
+    Unnamed = 10
     LoginWindow = 40
     MainWindow = 136
     AccOperGrid = 100
@@ -29,6 +33,7 @@ Public Enum Help
     WatchQuotesWindow = 140
     Chat = 10
     Chart = 102
+    ChartDefault = 102
 
     ChangePasswordWindow = 136
     MyAccountWindow = 100
@@ -71,4 +76,5 @@ Public Enum MessageTypeEnum
     Question = 1
     Warning = 2
     WarningError = 3
+    [Error] = 4
 End Enum

@@ -161,9 +161,9 @@ Public Class ReadyTutorials
         ''' <summary>
         ''' Looked up on each use; Nothing while the main window is not open.
         ''' </summary>
-        Private ReadOnly Property Main() As k
+        Private ReadOnly Property Main() As MainWindow
             Get
-                Return DeltaFormsManager.GetOpenWindow(GetType(k))
+                Return DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
             End Get
         End Property
     End Class
@@ -175,9 +175,9 @@ Public Class ReadyTutorials
             MyBase.New(stepsCount)
         End Sub
 
-        Private ReadOnly Property Main() As k
+        Private ReadOnly Property Main() As MainWindow
             Get
-                Return DeltaFormsManager.GetOpenWindow(GetType(k))
+                Return DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
             End Get
         End Property
 
@@ -197,7 +197,7 @@ Public Class ReadyTutorials
             AddTutorialStep(tutorialControl, Main.ContentPane_QuoteGrid_0.Content, My.Resources.Tutorial_FirstOrder_Step1, VideoTutorial:=VideoTutorial.QuotesPanel)
             UserSettings.QuotesControlSettingsArray(0).IsInTileView = True
 
-            AddTutorialStep(tutorialControl, CType(Main.ContentPane_QuoteGrid_0.Content, ab).InstrumentsButton, My.Resources.Tutorial_FirstOrder_Step1_1, VideoTutorial:=VideoTutorial.Home)
+            AddTutorialStep(tutorialControl, CType(Main.ContentPane_QuoteGrid_0.Content, QuotesControl).InstrumentsButton, My.Resources.Tutorial_FirstOrder_Step1_1, VideoTutorial:=VideoTutorial.Home)
 
             Main.mainMenuTabControl.SelectedIndex = 0
             AddTutorialStep(Main, Main.btnNewOrder, My.Resources.Tutorial_FirstOrder_Step2,
@@ -299,11 +299,11 @@ Public Class ReadyTutorials
             Main.ContentPane_Positions.Visibility = Windows.Visibility.Visible
             Main.ContentPane_Positions.Activate()
             Main.ContentPane_Positions.Focus()
-            CType(Main.ContentPane_Positions.Content, aa).Blink()
+            CType(Main.ContentPane_Positions.Content, PositionsGrid).Blink()
             Dim tutorialControl As Object = Main
             If Main.ContentPane_Positions.PaneLocation = Infragistics.Windows.DockManager.PaneLocation.Floating Then tutorialControl = Main.ContentPane_Positions.Content
             AddTutorialStep(tutorialControl, Main.ContentPane_Positions.Content, My.Resources.Tutorial_FirstOrder_Step7, VideoTutorial:=VideoTutorial.Positions)
-            AddHandler AddTutorialStep(tutorialControl, CType(Main.ContentPane_Positions.Content, aa).BottomMenu, My.Resources.Tutorial_FirstOrder_Step8, VideoTutorial:=VideoTutorial.Positions).StepEnd, AddressOf BeforeAddChartStep
+            AddHandler AddTutorialStep(tutorialControl, CType(Main.ContentPane_Positions.Content, PositionsGrid).BottomMenu, My.Resources.Tutorial_FirstOrder_Step8, VideoTutorial:=VideoTutorial.Positions).StepEnd, AddressOf BeforeAddChartStep
 
             AddTutorialStep(Main, Main.btnChart, My.Resources.Tutorial_FirstOrder_Step9, Main.btnChart.GetType.GetEvent("Unchecked"), AddressOf btnChartUnchecked, Me, VideoTutorial:=VideoTutorial.Charts)
             CurrentTutorialStep.DontSkipOnParentClose = True
@@ -340,9 +340,9 @@ Public Class ReadyTutorials
             MyBase.New(totalStepsCount)
         End Sub
 
-        Private ReadOnly Property Main() As k
+        Private ReadOnly Property Main() As MainWindow
             Get
-                Return DeltaFormsManager.GetOpenWindow(GetType(k))
+                Return DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
             End Get
         End Property
 
@@ -403,14 +403,14 @@ Public Class ReadyTutorials
                 Or Main.ContentPane_QuoteGrid_0.PaneLocation = Infragistics.Windows.DockManager.PaneLocation.Document Then tutorialControl = Main.ContentPane_QuoteGrid_0.Content
 
             ' Without a tile to point at, the user is told and the tutorial stops here.
-            Dim toTile As Infragistics.Controls.Layouts.XamTile = CType(Main.ContentPane_QuoteGrid_0.Content, ab).GetTutorialTile
+            Dim toTile As Infragistics.Controls.Layouts.XamTile = CType(Main.ContentPane_QuoteGrid_0.Content, QuotesControl).GetTutorialTile
             If toTile Is Nothing Then
                 TorbeRix.NET.DeltaFormsManager.ShowDialogWindow(
                            My.Resources.Tutorial_FirstSteps_Step2)
                 StopTutorial()
             Else
                 AddHandler AddTutorialStep(tutorialControl, toTile, My.Resources.Tutorial_FirstSteps_Step3, VideoTutorial:=VideoTutorial.Home).StepEnd, AddressOf Step3_Finished
-                AddHandler CType(Main.ContentPane_QuoteGrid_0.Content, ab).NewOrderSent, AddressOf Step3_NewOrderSent
+                AddHandler CType(Main.ContentPane_QuoteGrid_0.Content, QuotesControl).NewOrderSent, AddressOf Step3_NewOrderSent
             End If
         End Sub
 
@@ -424,7 +424,7 @@ Public Class ReadyTutorials
         ''' exists.
         ''' </summary>
         Private Sub Step3_Finished(sender As TutorialStep, ByVal e As EventArgs)
-            RemoveHandler CType(Main.ContentPane_QuoteGrid_0.Content, ab).NewOrderSent, AddressOf Step3_NewOrderSent
+            RemoveHandler CType(Main.ContentPane_QuoteGrid_0.Content, QuotesControl).NewOrderSent, AddressOf Step3_NewOrderSent
             Add_Step4()
 
             If Not sender Is Nothing Then
@@ -441,8 +441,8 @@ Public Class ReadyTutorials
 
             ' The order-status step appears only when the quotes control has an executing order;
             ' otherwise the positions steps follow directly.
-            If CType(Main.ContentPane_QuoteGrid_0.Content, ab).LastExecutingOrder IsNot Nothing Then
-                AddHandler AddTutorialStep(tutorialControl, CType(Main.ContentPane_QuoteGrid_0.Content, ab).brd_OrderStatus,
+            If CType(Main.ContentPane_QuoteGrid_0.Content, QuotesControl).LastExecutingOrder IsNot Nothing Then
+                AddHandler AddTutorialStep(tutorialControl, CType(Main.ContentPane_QuoteGrid_0.Content, QuotesControl).brd_OrderStatus,
                     My.Resources.Tutorial_FirstSteps_Step4, VideoTutorial:=VideoTutorial.NewOrder).StepEnd, AddressOf Step4_End
             Else
                 AddStep5()
@@ -450,7 +450,7 @@ Public Class ReadyTutorials
         End Sub
 
         Private Sub Step4_End(sender As TutorialStep, ByVal e As EventArgs)
-            Dim lastOrder As clsNewOrd = CType(Main.ContentPane_QuoteGrid_0.Content, ab).LastExecutingOrder
+            Dim lastOrder As clsNewOrd = CType(Main.ContentPane_QuoteGrid_0.Content, QuotesControl).LastExecutingOrder
             ' While the last order is still Requested, ending the step is cancelled and the
             ' handler stays attached. Each attempt to move on repeats this check until the order
             ' leaves that state.
@@ -476,9 +476,9 @@ Public Class ReadyTutorials
             Main.ContentPane_Positions.Focus()
             AddTutorialStep(tutorialControl, Main.ContentPane_Positions.Content, My.Resources.Tutorial_FirstSteps_Step5_1, VideoTutorial:=VideoTutorial.Positions)
 
-            AddTutorialStep(tutorialControl, CType(Main.ContentPane_Positions.Content, aa).ProfitLossPanel, My.Resources.Tutorial_FirstSteps_Step6, VideoTutorial:=VideoTutorial.Positions)
+            AddTutorialStep(tutorialControl, CType(Main.ContentPane_Positions.Content, PositionsGrid).ProfitLossPanel, My.Resources.Tutorial_FirstSteps_Step6, VideoTutorial:=VideoTutorial.Positions)
 
-            AddTutorialStep(tutorialControl, CType(Main.ContentPane_Positions.Content, aa).AccEquityPanel, My.Resources.Tutorial_FirstSteps_Step7, VideoTutorial:=VideoTutorial.Positions)
+            AddTutorialStep(tutorialControl, CType(Main.ContentPane_Positions.Content, PositionsGrid).AccEquityPanel, My.Resources.Tutorial_FirstSteps_Step7, VideoTutorial:=VideoTutorial.Positions)
 
             ' The closing step is added only when the main window is expanded.
             If UserSettings.MainWindowSettings.Expanded Then
@@ -497,9 +497,9 @@ Public Class ReadyTutorials
             Me.ResetOnStop = True
         End Sub
 
-        Private ReadOnly Property Main() As k
+        Private ReadOnly Property Main() As MainWindow
             Get
-                Return DeltaFormsManager.GetOpenWindow(GetType(k))
+                Return DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
             End Get
         End Property
 
@@ -547,9 +547,9 @@ Public Class ReadyTutorials
             StartTutorial()
         End Sub
 
-        Private ReadOnly Property Main() As k
+        Private ReadOnly Property Main() As MainWindow
             Get
-                Return DeltaFormsManager.GetOpenWindow(GetType(k))
+                Return DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
             End Get
         End Property
     End Class

@@ -45,7 +45,7 @@ Public Class SkinManager
                 ' chart library. A missing key or a wrong type leaves the previous default colour
                 ' in place.
                 Dim colorWindows As Windows.Media.Color = skin.Item("DChartObjectsDefaultColor")
-                Dim defaultColor As Drawing.Color = Drawing.Color.FromArgb(colorWindows.A, colorWindows.R, colorWindows.G, colorWindows.B)
+                Dim defaultColor As System.Drawing.Color = System.Drawing.Color.FromArgb(colorWindows.A, colorWindows.R, colorWindows.G, colorWindows.B)
                 ValraNor.Finance.FormulaSkin.DefaultDrawingObjectsColor = defaultColor
             Catch ex As Exception
 

@@ -19,4 +19,18 @@ Public Enum DeltaDialogTypeEnum
     YesNoDontShowAgain = 2
     OrderConfirmationWindow = 3
     MessageDontShowAgainWindow = 4
+    OK = MessageWindow
+    OkOnly = MessageWindow
+    OK_only = MessageWindow
+    DialogOK = MessageWindow
+    Message = MessageWindow
+    Message_Ok = MessageWindow
+    Message_Error = MessageWindow
+    SimpleMessage = MessageWindow
+    Info = MessageWindow
+    Information = MessageWindow
+    View = MessageWindow
+    None = MessageWindow
+    YesNo = YesNoWindow
+    OrderConfirmation = OrderConfirmationWindow
 End Enum

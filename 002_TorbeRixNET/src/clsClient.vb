@@ -104,11 +104,11 @@ Public Class clsClient
     Public strOrdTS As String
     Public strFirstOrdTS As String
     Public strGATOrdTS As String
-    Public Property accType As TorbeRixFinObjects.NET.AccountType
+    Public Property accType As AccountType
         Get
             Return _accType
         End Get
-        Set(ByVal value As TorbeRixFinObjects.NET.AccountType)
+        Set(ByVal value As AccountType)
             _accType = value
         End Set
     End Property

@@ -844,8 +844,8 @@ ParseError:
 
     Private Sub workerCondOrdrs_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         Dim strResponse As String = ""
-        Dim httpRequest As Net.HttpWebRequest
-        Dim httpResponse As Net.HttpWebResponse
+        Dim httpRequest As System.Net.HttpWebRequest
+        Dim httpResponse As System.Net.HttpWebResponse
         Dim stReader As IO.StreamReader
         Dim intActionType As Integer
 
@@ -858,10 +858,10 @@ ParseError:
             End If
 
             ' Create the request/response objects
-            httpRequest = CType(Net.HttpWebRequest.Create(_strURL), Net.HttpWebRequest)
+            httpRequest = CType(System.Net.HttpWebRequest.Create(_strURL), System.Net.HttpWebRequest)
             httpRequest.CookieContainer = Globals.CookieContainer
 
-            httpResponse = CType(httpRequest.GetResponse(), Net.HttpWebResponse)
+            httpResponse = CType(httpRequest.GetResponse(), System.Net.HttpWebResponse)
             stReader = New IO.StreamReader(httpResponse.GetResponseStream())
             strResponse = stReader.ReadToEnd
             If strResponse IsNot Nothing Then

@@ -290,7 +290,7 @@ Public Class clsInstrData
             If (oInstrCash.Open <> 0) And (oInstrCash.Close <> 0) Then
 
                 Dim diff As Double = 0
-                If oInstrCash.Kind = Classes.InstrumentKind.Crosses Or oInstrCash.Kind = Classes.InstrumentKind.Majors Or oInstrCash.Kind = Classes.InstrumentKind.Metals Then
+                If oInstrCash.Kind = InstrumentKind.Crosses Or oInstrCash.Kind = InstrumentKind.Majors Or oInstrCash.Kind = InstrumentKind.Metals Then
                     diff = ((oInstrCash.Bid + oInstrCash.Ask) / 2) - oInstrCash.Open
                     oInstrCash.Change = (diff / oInstrCash.Open) * 100
                 Else
@@ -300,7 +300,7 @@ Public Class clsInstrData
                 End If
 
                 'ChangePips is based on Change
-                If oInstrCash.Kind = Classes.InstrumentKind.Majors Or oInstrCash.Kind = Classes.InstrumentKind.Crosses Then
+                If oInstrCash.Kind = InstrumentKind.Majors Or oInstrCash.Kind = InstrumentKind.Crosses Then
                     oInstrCash.ChangePips = Math.Round(diff * Math.Pow(10, oInstrCash.PropertyRoundPips), 1)
                 Else
                     oInstrCash.ChangePips = diff
@@ -923,7 +923,7 @@ Public Class clsInstrData
                             oInstr.Ask = oInstr.oMrkt.dblAsk
                             If (oInstr.Open <> 0) And (oInstr.Close <> 0) Then
                                 Dim diff As Double = 0
-                                If oInstr.Kind = Classes.InstrumentKind.Crosses Or oInstr.Kind = Classes.InstrumentKind.Majors Or oInstr.Kind = Classes.InstrumentKind.Metals Then
+                                If oInstr.Kind = InstrumentKind.Crosses Or oInstr.Kind = InstrumentKind.Majors Or oInstr.Kind = InstrumentKind.Metals Then
                                     diff = ((oInstr.Bid + oInstr.Ask) / 2) - oInstr.Open
                                     oInstr.Change = (diff / oInstr.Open) * 100
                                 Else
@@ -933,7 +933,7 @@ Public Class clsInstrData
                                 End If
 
                                 'ChangePips is based on Change
-                                If oInstr.Kind = Classes.InstrumentKind.Majors Or oInstr.Kind = Classes.InstrumentKind.Crosses Then
+                                If oInstr.Kind = InstrumentKind.Majors Or oInstr.Kind = InstrumentKind.Crosses Then
                                     oInstr.ChangePips = Math.Round(diff * Math.Pow(10, oInstr.PropertyRoundPips), 1)
                                 Else
                                     oInstr.ChangePips = diff

@@ -104,7 +104,7 @@ Partial Public Class frmLSPos
 
 #Region "Status of request LSP"
 
-    Dim lspStatus_Delegate As LSPStatusChanged
+    Dim lspStatus_Delegate As clsPosition.LSPStatusChanged
 
 #End Region
 

@@ -82,25 +82,25 @@ Public Class frmLayoutEditor
             ' L2Orders has no case here, so for that type the result stays an empty string.
             Select Case type
                 Case GridTypes.Quotes0
-                    res = DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_0.Content, Controls.UC_QuoteList).XamDataGrid1, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
+                    res = DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_0.Content, QuotesControl).XamDataGrid1, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
                     If setToSelectedLayout Then SelectedLayout.QuotesGridLayout(0) = res
                 Case GridTypes.Quotes1
-                    res = DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_1.Content, Controls.UC_QuoteList).XamDataGrid1, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
+                    res = DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_1.Content, QuotesControl).XamDataGrid1, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
                     If setToSelectedLayout Then SelectedLayout.QuotesGridLayout(1) = res
                 Case GridTypes.Quotes2
-                    res = DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_2.Content, Controls.UC_QuoteList).XamDataGrid1, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
+                    res = DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_2.Content, QuotesControl).XamDataGrid1, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
                     If setToSelectedLayout Then SelectedLayout.QuotesGridLayout(2) = res
                 Case GridTypes.Quotes3
-                    res = DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_3.Content, Controls.UC_QuoteList).XamDataGrid1, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
+                    res = DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_3.Content, QuotesControl).XamDataGrid1, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
                     If setToSelectedLayout Then SelectedLayout.QuotesGridLayout(3) = res
                 Case GridTypes.Positions
-                    res = DirectCast(DirectCast(mainWin.ContentPane_Positions.Content, Controls.UC_PositionList).XamDataGrid_Positions, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
+                    res = DirectCast(DirectCast(mainWin.ContentPane_Positions.Content, PositionsGrid).XamDataGrid_Positions, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
                     If setToSelectedLayout Then SelectedLayout.PositionsGridLayout = res
                 Case GridTypes.Orders
-                    res = DirectCast(DirectCast(mainWin.ContentPane_Orders.Content, Controls.UC_OrderList).XamDataGrid_Orders, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
+                    res = DirectCast(DirectCast(mainWin.ContentPane_Orders.Content, AttachToOrdersGrid).XamDataGrid_Orders, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
                     If setToSelectedLayout Then SelectedLayout.OrdersGridLayout = res
                 Case GridTypes.GATOrders
-                    res = DirectCast(DirectCast(mainWin.ContentPane_TimeOrders.Content, Controls.UC_AdvancedTimeOrderList).XamDataGrid_GATOrders, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
+                    res = DirectCast(DirectCast(mainWin.ContentPane_TimeOrders.Content, OrdersGatsbyControl).XamDataGrid_GATOrders, Infragistics.Windows.DataPresenter.DataPresenterBase).SaveCustomizations
                     If setToSelectedLayout Then SelectedLayout.GATOrdersGridLayout = res
             End Select
         Catch ex As Exception
@@ -120,19 +120,19 @@ Public Class frmLayoutEditor
                 Case GridTypes.Quotes0
                     ' Only Nothing falls back to the stored layout; an empty string from the
                     ' editor is passed to the grid as it is.
-                    DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_0.Content, Controls.UC_QuoteList).XamDataGrid1, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.QuotesGridLayout(0), layoutText))
+                    DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_0.Content, QuotesControl).XamDataGrid1, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.QuotesGridLayout(0), layoutText))
                 Case GridTypes.Quotes1
-                    DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_1.Content, Controls.UC_QuoteList).XamDataGrid1, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.QuotesGridLayout(1), layoutText))
+                    DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_1.Content, QuotesControl).XamDataGrid1, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.QuotesGridLayout(1), layoutText))
                 Case GridTypes.Quotes2
-                    DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_2.Content, Controls.UC_QuoteList).XamDataGrid1, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.QuotesGridLayout(2), layoutText))
+                    DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_2.Content, QuotesControl).XamDataGrid1, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.QuotesGridLayout(2), layoutText))
                 Case GridTypes.Quotes3
-                    DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_3.Content, Controls.UC_QuoteList).XamDataGrid1, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.QuotesGridLayout(3), layoutText))
+                    DirectCast(DirectCast(mainWin.ContentPane_QuoteGrid_3.Content, QuotesControl).XamDataGrid1, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.QuotesGridLayout(3), layoutText))
                 Case GridTypes.Positions
-                    DirectCast(DirectCast(mainWin.ContentPane_Positions.Content, Controls.UC_PositionList).XamDataGrid_Positions, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.PositionsGridLayout, layoutText))
+                    DirectCast(DirectCast(mainWin.ContentPane_Positions.Content, PositionsGrid).XamDataGrid_Positions, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.PositionsGridLayout, layoutText))
                 Case GridTypes.Orders
-                    DirectCast(DirectCast(mainWin.ContentPane_Orders.Content, Controls.UC_OrderList).XamDataGrid_Orders, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.OrdersGridLayout, layoutText))
+                    DirectCast(DirectCast(mainWin.ContentPane_Orders.Content, AttachToOrdersGrid).XamDataGrid_Orders, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.OrdersGridLayout, layoutText))
                 Case GridTypes.GATOrders
-                    DirectCast(DirectCast(mainWin.ContentPane_TimeOrders.Content, Controls.UC_AdvancedTimeOrderList).XamDataGrid_GATOrders, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.GATOrdersGridLayout, layoutText))
+                    DirectCast(DirectCast(mainWin.ContentPane_TimeOrders.Content, OrdersGatsbyControl).XamDataGrid_GATOrders, DataPresenterBase).LoadCustomizations(If(layoutText Is Nothing, SelectedLayout.GATOrdersGridLayout, layoutText))
             End Select
         Catch ex As Exception
             MessageBox.Show(ex.Message)

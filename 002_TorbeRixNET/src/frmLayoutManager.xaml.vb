@@ -169,10 +169,10 @@ Public Class frmLayoutManager
         Try
             Dim mainWin = CType(DeltaFormsManager.GetOpenWindow(GetType(MainWindow)), MainWindow)
             If mainWin IsNot Nothing Then
-                Dim contPanes1 As IEnumerable(Of ContentPane) = mainWin.XamDockManager1.GetPanes(PaneNavigationOrder.VisibleOrder).Where(Function(p) (TypeOf CType(p, ContentPane).Content Is ChartPanelClass))
+                Dim contPanes1 As IEnumerable(Of ContentPane) = mainWin.XamDockManager1.GetPanes(PaneNavigationOrder.VisibleOrder).Where(Function(p) (TypeOf CType(p, ContentPane).Content Is ChartWindow))
                 Dim contPanes = New ObservableCollection(Of ContentPane)(contPanes1)
                 For i As Integer = 0 To contPanes.Count - 1
-                    Dim chartPan = TryCast(contPanes(i).Content, ChartPanelClass)
+                    Dim chartPan = TryCast(contPanes(i).Content, ChartWindow)
                     If chartPan IsNot Nothing Then
                         If chartPan.Instrument IsNot Nothing Then
                             chartPan.RestoreMainInterval()      'Restore interval back to initial setting before saving layout
@@ -191,10 +191,10 @@ Public Class frmLayoutManager
                         Select Case pane.Content.GetType()
                             Case GetType(QuotesControl)
                                 platformLayout.QuotesGridLayout(CType(pane.Content, QuotesControl).QuotesTabNumber) = CType(pane.Content, QuotesControl).CurrentGridLayout
-                            Case GetType(OpenPositionsControl)
-                                platformLayout.PositionsGridLayout = CType(pane.Content, OpenPositionsControl).CurrentGridLayout
-                            Case GetType(OrdersControl)
-                                platformLayout.OrdersGridLayout = CType(pane.Content, OrdersControl).CurrentGridLayout
+                            Case GetType(PositionsGrid)
+                                platformLayout.PositionsGridLayout = CType(pane.Content, PositionsGrid).CurrentGridLayout
+                            Case GetType(AttachToOrdersGrid)
+                                platformLayout.OrdersGridLayout = CType(pane.Content, AttachToOrdersGrid).CurrentGridLayout
                             Case GetType(OrdersLevel2Control)
                                 platformLayout.L2OrdersGridLayout = CType(pane.Content, OrdersLevel2Control).CurrentGridLayout
                             Case GetType(OrdersGatsbyControl)
@@ -250,10 +250,10 @@ Public Class frmLayoutManager
                                 Case GetType(QuotesControl)
                                     If platformLayout.QuotesGridLayout Is Nothing Then Exit Sub
                                     CType(p.Content, QuotesControl).SetGridLayout(platformLayout.QuotesGridLayout(CType(p.Content, QuotesControl).QuotesTabNumber))
-                                Case GetType(OpenPositionsControl)
-                                    CType(p.Content, OpenPositionsControl).SetGridLayout(platformLayout.PositionsGridLayout)
-                                Case GetType(OrdersControl)
-                                    CType(p.Content, OrdersControl).SetGridLayout(platformLayout.OrdersGridLayout)
+                                Case GetType(PositionsGrid)
+                                    CType(p.Content, PositionsGrid).SetGridLayout(platformLayout.PositionsGridLayout)
+                                Case GetType(AttachToOrdersGrid)
+                                    CType(p.Content, AttachToOrdersGrid).SetGridLayout(platformLayout.OrdersGridLayout)
                                 Case GetType(OrdersLevel2Control)
                                     CType(p.Content, OrdersLevel2Control).SetGridLayout(platformLayout.L2OrdersGridLayout)
                                     If Globals.Company IsNot Nothing AndAlso Globals.Company.HideLevel2 Then p.Visibility = Windows.Visibility.Collapsed

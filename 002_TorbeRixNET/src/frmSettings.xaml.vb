@@ -154,7 +154,7 @@ Partial Public Class frmSettings : Inherits TorbeRix.NET.Controls.MyWindowClass
 
     Private Sub btnDeleteCache_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         ' Modal dialog owned by this window, so it stays above the settings form until closed.
-        Dim frmOnExit As New DeleteCache
+        Dim frmOnExit As New frmDeleteCache
         frmOnExit.Owner = Me
         frmOnExit.ShowDialog()
     End Sub

@@ -67,7 +67,7 @@ Public Class frmSkinManager
         AddHandler Globals.DeltaEvents.SaveGridCustomization, AddressOf SaveCustomizations
         AddHandler Closing, AddressOf SaveCustomizations
 
-        Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(frmMain))
+        Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
 
         If Not String.IsNullOrEmpty(Globals.UserSettings.SkinName) Then
             For Each sk As DeltaSkin In Me.combo_ChangeSkin.ItemsProvider.Items
@@ -257,10 +257,10 @@ Public Class frmSkinManager
     End Sub
 
     Private Sub Button_Click_2(sender As Object, e As RoutedEventArgs)
-        If TryCast(DeltaFormsManager.GetOpenWindow(GetType(frmMain)), frmMain).PART_Background.Visibility = Windows.Visibility.Visible Then
-            TryCast(DeltaFormsManager.GetOpenWindow(GetType(frmMain)), frmMain).PART_Background.Visibility = Windows.Visibility.Collapsed
+        If TryCast(DeltaFormsManager.GetOpenWindow(GetType(MainWindow)), MainWindow).PART_Background.Visibility = Windows.Visibility.Visible Then
+            TryCast(DeltaFormsManager.GetOpenWindow(GetType(MainWindow)), MainWindow).PART_Background.Visibility = Windows.Visibility.Collapsed
         Else
-            TryCast(DeltaFormsManager.GetOpenWindow(GetType(frmMain)), frmMain).PART_Background.Visibility = Windows.Visibility.Visible
+            TryCast(DeltaFormsManager.GetOpenWindow(GetType(MainWindow)), MainWindow).PART_Background.Visibility = Windows.Visibility.Visible
         End If
     End Sub
 

@@ -32,7 +32,7 @@ Partial Public Class frmTutorials
         AddHandler Globals.DeltaEvents.TutorialStateChanged, AddressOf TutorialStateChanged
         ' WindowStartupLocation is CenterOwner in the XAML, so this centers the window on the main
         ' window.
-        Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(frmMain))
+        Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
     End Sub
 
     Private Sub Next_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)

@@ -12,12 +12,10 @@ Imports System.Windows.Forms.Integration
 Imports System.Windows.Media.Effects
 #End Region
 
-Partial Public Class r
+Partial Public Class ChartWindow
     Inherits System.Windows.Controls.UserControl
 
 #Region "Events"
-
-    Public Event ChartClosed As System.EventHandler
 
     Public Delegate Sub PositionChangedEventHandler(position As System.Windows.Point)
 

@@ -12,7 +12,7 @@ Namespace PositionsGridConverters
             Dim [IsNot] As Boolean = parameter IsNot Nothing AndAlso parameter = "Not"
 
             If TypeOf (value) Is OrdStatus Then
-                Select Case DirectCast(value, TorbeRix.Library.Business.Enums.OrdStatus)
+                Select Case DirectCast(value, OrdStatus)
                     ' Requested and RequestForCancellation collapse by default and show with
                     ' "Not". Every other status does the opposite.
                     Case OrdStatus.Requested, OrdStatus.RequestForCancellation

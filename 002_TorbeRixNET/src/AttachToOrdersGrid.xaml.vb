@@ -133,7 +133,7 @@ Partial Public Class AttachToOrdersGrid
     End Sub
 
     Private Sub RefreshOrdersGrid()
-
+        oOrdrData.UpdateOrders()
     End Sub
 
     Public Sub SetGridLayout(ByVal layout As String)

@@ -433,7 +433,7 @@ Partial Public Class ChartWindow
     ''' Interval second. An untagged item with children is checked when any child is checked.
     ''' </summary>
     Private Sub SetMenuItemsIntervalBinding(ByVal menu_Item As MenuItem)
-        For Each menu_Item1 As MenuItem In menu_Item.Items
+        For Each menu_Item1 As MenuItem In menu_Item.Items.OfType(Of MenuItem)()
 
             If Not menu_Item1.Items Is Nothing AndAlso menu_Item1.Items.Count > 0 Then
                 SetMenuItemsIntervalBinding(menu_Item1)
@@ -462,7 +462,7 @@ Partial Public Class ChartWindow
                 Dim isCheckedBindings As New MultiBinding()
                 isCheckedBindings.Converter = New Converters.OrBooleanConverter()
 
-                For Each item As Object In menu_Item1.Items
+                For Each item As Object In menu_Item1.Items.OfType(Of MenuItem)()
                     Dim binding As New Binding()
                     binding.Source = item
                     binding.Path = New PropertyPath("IsChecked")

@@ -10,7 +10,7 @@ Imports ValraNor.Finance.Win
 Partial Public Class ChartWindow
     Inherits System.Windows.Controls.UserControl
     Implements IDisposable, INotifyPropertyChanged
-    Private RedrawChart As EventsClass.EmptyEventArgsEventHandler = AddressOf RedrawChart_Handler
+    Private RedrawChart As EventsClass.EmptyEventArgsEventHandler = AddressOf OnChartLoaded
 
     Private instrumentKind As String, instrumentID As String  ' holds current instrument id 
     Private strIntervalTime As String
@@ -151,6 +151,17 @@ Partial Public Class ChartWindow
             ' failure.
             Util1.WriteToErrorLog("Error in chart constructor: " & ex.Message)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Moving the chart to another pane or tab unloads it too, so it is closed for good only when,
+    ''' once the move is done, it is not loaded again and no open window holds it any more.
+    ''' </summary>
+    Private Sub mainGrid_Unloaded(sender As Object, e As RoutedEventArgs)
+        Dispatcher.BeginInvoke(New Action(Sub()
+                                              Dim host As Window = Window.GetWindow(Me)
+                                              If Not IsLoaded AndAlso (host Is Nothing OrElse Not host.IsLoaded) Then Dispose()
+                                          End Sub), Threading.DispatcherPriority.Background)
     End Sub
 
 #Region "Freeze chart"

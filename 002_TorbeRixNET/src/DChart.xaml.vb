@@ -329,11 +329,11 @@ Partial Public Class ChartWindow
 
     Private Sub Chart_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         If odf IsNot Nothing AndAlso odf.Designer IsNot Nothing AndAlso odf.Designer.StatisticControl IsNot Nothing Then
-            AddHandler odf.Designer.StatisticControl.OnClose, AddressOf StatisticControl_OnClose
+            AddHandler odf.Designer.StatisticControl.OnClose, Sub() OnInfoPanelStateChanged(False)
             If Tutorial.SomeActiveTutorial Then
                 FreezeChart()
             End If
-            AddHandler odf.FormClosed, AddressOf odf_FormClosed
+            AddHandler odf.FormClosed, AddressOf OnChartWindowClosed
         End If
         If MenuItemsState IsNot Nothing Then
             ' Assigning the property to itself runs its setter again with the current value.

@@ -50,10 +50,12 @@ Public Class EventsClass
 
     ''' <summary>
     ''' The name is one of the chart skins (BlueRed, DarkBlue, ...); the handlers get the skin
-    ''' itself, chosen the way SkinManager chooses the default one.
+    ''' itself, chosen the way SkinManager chooses the default one. The colours saved from the skin
+    ''' used before (allChartsSkin.chs) are dropped, so they do not cover the chosen skin.
     ''' </summary>
     Public Sub RaiseSetChartSkin(ByVal skinName As String)
         Globals.UserSettings.ChartSkinName = skinName
+        If IO.File.Exists(Globals.UserSettingsPath & "\allChartsSkin.chs") Then IO.File.Delete(Globals.UserSettingsPath & "\allChartsSkin.chs")
         SkinManager.LoadDefaultChartsSkin()
         RaiseEvent SetChartSkin(Globals.UserSettings.ChartSkin)
     End Sub

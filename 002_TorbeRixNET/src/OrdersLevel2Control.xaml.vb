@@ -1,12 +1,15 @@
 ''' <summary>
-''' The level-2 orders of the client, oLevel2OrdersData.
+''' The level-2 orders of the client, oLevel2OrdersData; a row's buttons change or cancel it.
 ''' </summary>
 Public Class OrdersLevel2Control
     Inherits UserControl
 
     Public Sub New()
         InitializeComponent()
-        ' SKELETON: issue 5
+        If System.ComponentModel.DesignerProperties.GetIsInDesignMode(Me) OrElse Globals.oLevel2OrdersData Is Nothing Then Return
+
+        XamDataGrid_L2Orders.DataSource = Globals.oLevel2OrdersData.Collection
+        Globals.oLevel2OrdersData.UpdateOrders()
     End Sub
 
     Public ReadOnly Property CurrentGridLayout As String
@@ -21,5 +24,15 @@ Public Class OrdersLevel2Control
         Catch ex As Exception
             WriteToErrorLog("OrdersLevel2Control.SetGridLayout: " & ex.Message)
         End Try
+    End Sub
+
+    Private Sub ButtonCancel_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        Dim order As clsLevel2Order = TryCast(DirectCast(sender, FrameworkElement).Tag, clsLevel2Order)
+        If order IsNot Nothing Then DeltaFormsManager.OpenCancelL2Order(order, Window.GetWindow(Me))
+    End Sub
+
+    Private Sub ButtonChange_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        Dim order As clsLevel2Order = TryCast(DirectCast(sender, FrameworkElement).Tag, clsLevel2Order)
+        If order IsNot Nothing Then DeltaFormsManager.OpenChangeL2Order(order, Globals.oLevel2OrdersData.GetProviderItem(order.STP), Window.GetWindow(Me))
     End Sub
 End Class

@@ -1102,6 +1102,24 @@ Partial Public Class PositionsGrid
     End Sub
 
     ''' <summary>
+    ''' Opens the field chooser at the mouse, kept on screen like the other grids' choosers.
+    ''' </summary>
+    Private Sub XamDataGrid_Positions_FieldChooserOpening(ByVal sender As Object, ByVal e As FieldChooserOpeningEventArgs)
+        Try
+            Dim p As Point = DirectCast(e.Source, XamDataGrid).PointToScreen(Mouse.GetPosition(Me))
+            e.ToolWindow.Top = p.Y
+            e.ToolWindow.Left = p.X
+            If e.ToolWindow.Top + e.ToolWindow.Height > Screen.Height Then
+                e.ToolWindow.Top = Screen.Height - e.ToolWindow.Height - 50
+            End If
+            If e.ToolWindow.Left + e.ToolWindow.Width > Screen.Width Then
+                e.ToolWindow.Left = Screen.Width - e.ToolWindow.Width - 30
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Returns False for the MergeThisPos and HiddenField columns and True for all others.
     ''' </summary>
     Private Shared Function CheckFieldVisibility(ByVal f As Field) As Boolean

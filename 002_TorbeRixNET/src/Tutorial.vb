@@ -112,8 +112,8 @@ Public Class Tutorial
                                     Optional ByVal customSubHandler As eventHandlerDelegate = Nothing, _
                                     Optional ByVal customSubHandlerTarget As Object = Nothing, _
                                     Optional ByVal hideNextStepButton As Boolean = False, _
-                                    Optional ByVal displayType As TutorialStep.DisplayTypeEnum = TutorialStep.DisplayTypeEnum.HighlightAndCover, _
-                                    Optional ByVal timeOut As Integer = 0, Optional ByVal timeOutBehaviour As TutorialStep.TimeOutBehaviourEnum = TutorialStep.TimeOutBehaviourEnum.StopTutorial, Optional ByVal headerMessage As String = "", Optional ByVal videoID As VideoTutorial = VideoTutorial.Home) As TutorialStep
+                                    Optional ByVal stepType As TutorialStep.DisplayTypeEnum = TutorialStep.DisplayTypeEnum.HighlightAndCover, _
+                                    Optional ByVal timeOut As Integer = 0, Optional ByVal timeOutBehaviour As TutorialStep.TimeOutBehaviourEnum = TutorialStep.TimeOutBehaviourEnum.StopTutorial, Optional ByVal headerMessage As String = "", Optional ByVal VideoTutorial As VideoTutorial = Global.TorbeRix.NET.VideoTutorial.Home) As TutorialStep
 
         ' The view is looked up in the control template first, then in the control's name scope.
         ' Without a view the step is not added and no trigger is attached.
@@ -144,11 +144,11 @@ Public Class Tutorial
                 .HideNextStepButton = hideNextStepButton,
                 .HighlightControl = highlightElement,
                 .ParentControl = parentControl,
-                .DisplayType = displayType,
+                .DisplayType = stepType,
                 .View = view,
                 .TimeOutBehaviour = timeOutBehaviour,
                 .HeaderMessage = headerMessage,
-                .VideoID = videoID}
+                .VideoID = VideoTutorial}
 
         steps.Add(step1)
 

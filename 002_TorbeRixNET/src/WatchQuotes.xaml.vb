@@ -280,6 +280,11 @@ Partial Public Class WatchQuotes
 #Region "Buy - Sell"
 
     ''' <summary>
+    ''' Raised with the market order a price button has sent (the quotes list shows its status).
+    ''' </summary>
+    Public Event NewOrderSent(ByVal order As clsNewOrd)
+
+    ''' <summary>
     ''' Handles the Buy/Sell Click Events
     ''' </summary>
     ''' <param name="sender"></param>
@@ -335,6 +340,7 @@ Partial Public Class WatchQuotes
                     ' When no order comes back, the control's enabled state is left as it was.
                     If (order IsNot Nothing) Then
                         SetVisualStatesBinding(order)
+                        RaiseEvent NewOrderSent(order)
                     End If
                 End If
             End If

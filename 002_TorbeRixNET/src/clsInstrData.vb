@@ -1039,6 +1039,7 @@ Public Class clsInstrData
                                 If Not Globals.oPosData Is Nothing Then Globals.oPosData.UpdatePositions(False)
                                 'update Orders
                                 If Not Globals.oOrdrData Is Nothing Then Globals.oOrdrData.UpdateOrders("")
+                                If Not Globals.oGATOrdersData Is Nothing Then Globals.oGATOrdersData.UpdateOrders()
                                 'update accounts
                                 If Not Globals.oAccData Is Nothing Then Globals.oAccData.UpdateAccounts()
                             ElseIf strFromServer = "d" Then
@@ -1216,7 +1217,7 @@ Public Class clsInstrData
     ''' </summary>
     Public Function GetInstrWithChangedTabIndx() As String
         Dim sVal As String = ""
-        For Each instr In instrCollection
+        For Each instr As clsInstr In instrCollection
             If instr.CwTabIndxs <> instr.intOldCwTabIndxs Then
                 If sVal.Length > 0 Then sVal &= "!"
                 sVal &= instr.lngInstrID & "-" & instr.CwTabIndxs
@@ -1369,7 +1370,7 @@ Public Class clsInstrData
 
         Do
             'mark items for remove to be removed if the new is not loaded
-            For Each instr In Me.Collection
+            For Each instr As clsInstr In Me.Collection
                 instr.removeThisItem = True
             Next
 

@@ -145,7 +145,7 @@ Public Class Layout 'It is saved in UserLayouts.
     Implements INotifyPropertyChanged
 
     Public Property Name As String
-    Public Property Layout As String
+    Public Property PlatformLayout As String
 
     Public Property TabIsInTileView As Boolean() = {False, False, False, False}
 
@@ -199,8 +199,24 @@ Public Class Layout 'It is saved in UserLayouts.
         End Try
     End Sub
 
-    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler _
+    ''' <summary>
+    ''' The handlers (bindings of the layout windows) are not saved with the layout.
+    ''' </summary>
+    <NonSerialized()>
+    Private propertyChangedHandlers As PropertyChangedEventHandler
+
+    Public Custom Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler _
                      Implements INotifyPropertyChanged.PropertyChanged
+        AddHandler(value As PropertyChangedEventHandler)
+            propertyChangedHandlers = DirectCast([Delegate].Combine(propertyChangedHandlers, value), PropertyChangedEventHandler)
+        End AddHandler
+        RemoveHandler(value As PropertyChangedEventHandler)
+            propertyChangedHandlers = DirectCast([Delegate].Remove(propertyChangedHandlers, value), PropertyChangedEventHandler)
+        End RemoveHandler
+        RaiseEvent(sender As Object, e As PropertyChangedEventArgs)
+            If propertyChangedHandlers IsNot Nothing Then propertyChangedHandlers(sender, e)
+        End RaiseEvent
+    End Event
 End Class
 
 <System.Serializable()>

@@ -462,7 +462,7 @@ L0:
         Return 0
     End Function
 
-    Public Sub CalcUnitsByDefault(ByVal objScheme As clsMAScheme)
+    Public Function CalcUnitsByDefault(ByVal objScheme As clsMAScheme) As Boolean
         Dim Units As Double = 0.0
 
         If Not objScheme Is Nothing Then
@@ -475,7 +475,7 @@ L0:
             Dim colClnSchm As List(Of clsMASchemeClient) = objScheme.ClientAccounts.ToList
 
 
-            If Units = 0 Then Exit Sub
+            If Units = 0 Then Return False
             colClnSchm.ForEach(Sub(c)
                                    Try
                                        ' Every member, active or not, gets its balance divided
@@ -488,12 +488,13 @@ L0:
                                    End Try
                                End Sub)
 
-            ' Sent only if the worker is idle, and the result is not checked.
-            EditClients(objScheme.SchemeID, colClnSchm)
+            ' Sent only if the worker is idle; False when it was busy.
+            Return EditClients(objScheme.SchemeID, colClnSchm)
 
 
         End If
-    End Sub
+        Return False
+    End Function
 
 
     Public Function GetMA_Client(ByVal SlaveClnID As Long) As clsMAClient

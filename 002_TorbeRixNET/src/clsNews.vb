@@ -26,6 +26,17 @@ Public Class clsNews
         End Set
     End Property
 
+    Private _Title As String = String.Empty
+    Public Property Title As String
+        Get
+            Return _Title
+        End Get
+        Set(ByVal value As String)
+            _Title = value
+            OnPropertyChanged("Title")
+        End Set
+    End Property
+
     Private _NewsContent As String = String.Empty
     Public Property NewsContent As String
         Get

@@ -604,9 +604,9 @@ ErrHandler:   'Error handler has been brought down here for better visibility
         End Set
     End Property
 
-    Public Function GetOrdItem(ByVal ordID As Long) As clsPosHistory
+    Public Function GetOrdItem(ByVal ordID As Long) As clsPosHistParam
         Dim posList = From itm As clsPosHistParam In PosHistoryCollection Where itm.lngOrdID = ordID
-        Dim ordItems As New ObservableCollection(Of clsPosHistory)(posList)
+        Dim ordItems As New ObservableCollection(Of clsPosHistParam)(posList)
         If ordItems.Count = 0 Then
             Return Nothing
         End If

@@ -190,7 +190,7 @@ Public Class clsPosStat
             Gain_ClientCurr = calc.CurrConvert(Me.InstrCurrID, Me.Gain, Globals.oClnPrms.strClnCurrency, "BS", Err)
             ' Gain is converted from the instrument currency. CurrentPosGain and Fee are added as
             ' client-currency amounts. For example, 90 + 15.456 - 5 rounds to 100.46.
-            Return Round(Gain_ClientCurr + Me.CurrentPosGain - Me.Fee, 2)
+            Return Math.Round(Gain_ClientCurr + Me.CurrentPosGain - Me.Fee, 2)
         End Get
     End Property
     Public ReadOnly Property GainViewInstrCurr() As Double
@@ -200,7 +200,7 @@ Public Class clsPosStat
             ' This is the reverse direction. CurrentPosGain is converted into the instrument
             ' currency, and Fee is not subtracted in this view.
             CurrentPosGain_InstrCurr = calc.CurrConvert(Globals.oClnPrms.strClnCurrency, Me.CurrentPosGain, Me.InstrCurrID, "BS", Err)
-            Return Round(Me.Gain + CurrentPosGain_InstrCurr, 2)
+            Return Math.Round(Me.Gain + CurrentPosGain_InstrCurr, 2)
         End Get
     End Property
     Public Property OthersGainPercent() As Double

@@ -863,14 +863,14 @@ Public Class clsPosStatData
         instrKindOrdersStats.OrdersCount = instrKindOrdersStats.OrdersCount
       Next
 
-      For Each instrKindProfitStats As clsInstrKindStat In InstrKindProfitStats
+      For Each instrKindProfitStats As clsInstrKindStat In Me.InstrKindProfitStats
         ' Seeded just above zero like the order counts, so a kind with no profit or loss never
         ' holds exactly 0.
         instrKindProfitStats.Gain = 0.000000001
         instrKindProfitStats.GainPercent = 0
       Next
 
-      For Each instrKindLossStats As clsInstrKindStat In InstrKindLossStats
+      For Each instrKindLossStats As clsInstrKindStat In Me.InstrKindLossStats
         instrKindLossStats.Gain = 0.000000001
         instrKindLossStats.GainPercent = 0
       Next
@@ -880,12 +880,12 @@ Public Class clsPosStatData
       For Each NewPosStat As clsPosStat In PositionsStats
         ' The side is decided by the instrument-currency gain, but the amount added is GainView.
         If NewPosStat.GainViewInstrCurr >= 0 Then
-          Dim instrKindProfitStats As clsInstrKindStat = InstrKindProfitStats(kindToIndex(NewPosStat.InstrKind))
+          Dim instrKindProfitStats As clsInstrKindStat = Me.InstrKindProfitStats(kindToIndex(NewPosStat.InstrKind))
           instrKindProfitStats.Gain += NewPosStat.GainView
 
           ProfitTotal += NewPosStat.GainView
         Else
-          Dim instrKindLossStats As clsInstrKindStat = InstrKindLossStats(kindToIndex(NewPosStat.InstrKind))
+          Dim instrKindLossStats As clsInstrKindStat = Me.InstrKindLossStats(kindToIndex(NewPosStat.InstrKind))
           instrKindLossStats.Gain += Math.Abs(NewPosStat.GainView)
 
           LossTotal += Math.Abs(NewPosStat.GainView)
@@ -893,13 +893,13 @@ Public Class clsPosStatData
       Next
 
       If ProfitTotal <> 0 Then
-        For Each instrKindProfitStats As clsInstrKindStat In InstrKindProfitStats
+        For Each instrKindProfitStats As clsInstrKindStat In Me.InstrKindProfitStats
           instrKindProfitStats.GainPercent = instrKindProfitStats.Gain / ProfitTotal * 100
         Next
       End If
 
       If LossTotal <> 0 Then
-        For Each instrKindLossStats As clsInstrKindStat In InstrKindLossStats
+        For Each instrKindLossStats As clsInstrKindStat In Me.InstrKindLossStats
           ' Loss shares are made negative. For example, Shares loss 30 out of a total loss of 120
           ' gives -25.
           instrKindLossStats.GainPercent = instrKindLossStats.Gain / LossTotal * 100 * -1

@@ -18,7 +18,11 @@ Public Class clsTurboChecker
     Public Property TurboCheckerDelayStart As Integer = 500
 
     Private ReadOnly parser As Func(Of String, Integer)
-    Private WithEvents worker As New BackgroundWorker With {.WorkerSupportsCancellation = True}
+    Private WithEvents worker As New BackgroundWorker
+    ''' <summary>
+    ''' Read by the polling loop, so a StartWork right after a StopWork keeps it polling.
+    ''' </summary>
+    Private stopRequested As Boolean
 
     Public Sub New(ByVal parser As Func(Of String, Integer))
         Me.parser = parser
@@ -31,17 +35,18 @@ Public Class clsTurboChecker
     End Property
 
     Public Sub StartWork()
+        stopRequested = False
         If Not worker.IsBusy Then worker.RunWorkerAsync()
     End Sub
 
     Public Sub StopWork()
-        If worker.IsBusy Then worker.CancelAsync()
+        stopRequested = True
     End Sub
 
     Private Sub worker_DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs) Handles worker.DoWork
         Dim started As Date = Now
         Thread.Sleep(TurboCheckerDelayStart)
-        Do Until worker.CancellationPending
+        Do Until stopRequested
             If (Now - started).TotalMilliseconds > TurboCheckerTimeOut Then
                 e.Result = True
                 Exit Do
@@ -60,7 +65,7 @@ Public Class clsTurboChecker
     End Sub
 
     Private Sub worker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs) Handles worker.RunWorkerCompleted
-        If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso e.Result IsNot Nothing Then
+        If e.Error Is Nothing AndAlso e.Result IsNot Nothing Then
             RaiseEvent TurboCheckingTimeOut(Me, EventArgs.Empty)
         End If
     End Sub

@@ -406,6 +406,21 @@ Partial Public Class frmConditionalOrders
         ViewMode = ConditionalOrdersFormViewMode.OrdersTree
     End Sub
 
+    ''' <summary>
+    ''' Shows the new order panel (made on first use) for the instrument, or for the one it already
+    ''' has when instrument is Nothing. Its sent order becomes the base of the tree once confirmed
+    ''' (newOrder_LastNewOrderChanged).
+    ''' </summary>
+    Private Sub ShowNewOrder(ByVal instrument As clsInstr)
+        If newOrderPanel Is Nothing Then
+            newOrderPanel = New NewOrder
+            AddHandler newOrderPanel.LastNewOrderChanged, AddressOf newOrder_LastNewOrderChanged
+            newOrderContainer.Children.Add(newOrderPanel)
+        End If
+        If instrument IsNot Nothing Then newOrderPanel.SelectedInstrument = instrument
+        ViewMode = ConditionalOrdersFormViewMode.NewOrder
+    End Sub
+
     Private Sub ShowAttachToOrder(ByVal pendingOrders As Boolean)
         ConditionalOrdersModel.LoadAttachToOrders(pendingOrders)
         If pendingOrders Then ViewMode = ConditionalOrdersFormViewMode.PendingOrders Else ViewMode = ConditionalOrdersFormViewMode.BaseOrders

@@ -157,9 +157,9 @@ Public Class frmDeleteCache
         ' On error the window stays open so the user can try again. It closes only after full
         ' success.
         If errorsOccured Then
-            ShowDialogWindow(My.Resources.UnexpectedError, "Error", , , , MessageTypeEnum.Info)
+            DeltaFormsManager.ShowDialogWindow(My.Resources.UnexpectedError, "Error", , , , MessageTypeEnum.Info)
         Else
-            ShowDialogWindow(My.Resources.CacheDeletedSuccessfully, "", DeltaDialogTypeEnum.MessageWindow, , , MessageTypeEnum.Info)
+            DeltaFormsManager.ShowDialogWindow(My.Resources.CacheDeletedSuccessfully, "", DeltaDialogTypeEnum.MessageWindow, , , MessageTypeEnum.Info)
             Close()
         End If
     End Sub

@@ -719,7 +719,7 @@ Partial Public Class frmLSPos
             If Not CurInstrument.Kind = InstrumentKind.Majors And Not CurInstrument.Kind = InstrumentKind.Crosses Then
                 trailingStop_val = trailingStop_val * (10 ^ CurInstrument.intRound_Pips)
             End If
-            res = Globals.oPosData.SendLSP(CurPosition.lngClnPosID, Me.LimitPrice, Me.StopPrice, Me.intWP, trailingStop_val, CurPosition.IsLogicalPos, 0, 1)
+            res = Globals.oPosData.SendLSP(CurPosition.lngClnPosID, Me.LimitPrice, Me.StopPrice, Me.intWP, trailingStop_val, CurPosition.IsLogicalPos, 0, 1, False)
             ' Busy worker: leave silently, with statuses unchanged and the dialog still open.
             If res = DTError.BackgroundWorkerBusy Then
                 Exit Sub

@@ -19,7 +19,69 @@ Partial Public Class frmLevel2
     Private offersGridDefaultCustomization As String
     Private counter As Integer = 0
 
+    ''' <summary>
+    ''' Set once the grids' row double-clicks are passed on as DeltaEvents.DataRecordPresenterDoubleClick.
+    ''' </summary>
+    Private Shared recordDoubleClickRegistered As Boolean
+
 #End Region
+
+    ''' <summary>
+    ''' The market-depth window of the model's instrument: the level-2 instruments to switch to, the
+    ''' model's providers and its buy and sell offers, filtered to the provider of the order tab.
+    ''' </summary>
+    Public Sub New(ByVal l2Model As clsLevel2ViewModel)
+        L2ViewModel = l2Model
+        InitializeComponent()
+
+        lcv = New System.Windows.Data.ListCollectionView(oInstData.Collection)
+        lcv.Filter = Function(item) CType(item, clsInstr).Kind = InstrumentKind.Majors OrElse CType(item, clsInstr).Kind = InstrumentKind.Crosses OrElse CType(item, clsInstr).Kind = InstrumentKind.Metals
+        XamCombo_L2Instruments.DisplayMemberPath = "DispCode"
+        XamCombo_L2Instruments.ItemsSource = lcv
+        XamCombo_CTPY.DisplayMemberPath = "ShortName"
+        XamCombo_CTPY.ItemsSource = l2Model.LiquidityProviders
+
+        lcvBuyOffers = New System.Windows.Data.ListCollectionView(l2Model.BuyOffers) With {.Filter = AddressOf IsOfferShown}
+        lcvSellOffers = New System.Windows.Data.ListCollectionView(l2Model.SellOffers) With {.Filter = AddressOf IsOfferShown}
+        l2Model.lcvBuy = lcvBuyOffers
+        l2Model.lcvSell = lcvSellOffers
+        xamDG_BuyOffers.DataSource = lcvBuyOffers
+        xamDG_SellOffers.DataSource = lcvSellOffers
+
+        offersGridDefaultCustomization = xamDG_BuyOffers.SaveCustomizations()
+        Dim path As String = UserSettingsPath & "\L2OffersGrid.xml"
+        Try
+            If IO.File.Exists(path) Then xamDG_BuyOffers.LoadCustomizations(clsLayoutsHolder.SetGridLayoutVersionFormat(IO.File.ReadAllText(path)))
+        Catch ex As Exception
+            Util1.WriteToErrorLog("Error while loading L2OffersGrid: " & ex.Message)
+        End Try
+
+        If Not recordDoubleClickRegistered Then
+            EventManager.RegisterClassHandler(GetType(DataRecordPresenter), Control.MouseDoubleClickEvent,
+                                              New MouseButtonEventHandler(Sub(s, e) Globals.DeltaEvents.RaiseDataRecordPresenterDoubleClick(s, e)))
+            recordDoubleClickRegistered = True
+        End If
+        ' Each of these is removed again in Level2_Closing.
+        AddHandler oPosData.Collection.CollectionChanged, AddressOf positionsCollectionChanged
+        AddHandler l2Model.Loaded, AddressOf ViewModel_Loaded
+        AddHandler l2Model.PropertyChanged, AddressOf L2ViewModel_PropertyChanged
+        AddHandler Globals.DeltaEvents.SaveGridCustomization, AddressOf DeltaEvents_SaveGridCustomization
+        AddHandler Globals.DeltaEvents.DataRecordPresenterDoubleClick, AddressOf xamDG_MouseDoubleClick
+
+        Quantity = 1
+    End Sub
+
+    ''' <summary>
+    ''' An offer is listed unless it is past the visible rows, and only for the provider of the
+    ''' order tab (the smart provider on the Limit tab), unless that is provider 1 (all) or all
+    ''' offers are shown.
+    ''' </summary>
+    Private Function IsOfferShown(ByVal item As Object) As Boolean
+        Dim offer As clsLevel2Offer = TryCast(item, clsLevel2Offer)
+        If offer Is Nothing OrElse offer.HideOffer Then Return False
+        Dim provider As clsLevel2Provider = If(XamTabControl_OrderType.SelectedIndex = 1, L2ViewModel.SmartProvider, L2ViewModel.CurrentProvider)
+        Return provider Is Nothing OrElse provider.ID = 1 OrElse L2ViewModel.ShowAllOffers OrElse offer.StpID = provider.ID
+    End Function
 
 #Region "Controls_Events"
 

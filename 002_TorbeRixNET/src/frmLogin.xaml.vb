@@ -805,6 +805,33 @@ Partial Public Class frmLogin
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Logs the master account's user in to one of its client accounts, of the master's account
+    ''' type: the main window is closed (its log out stops the data classes) and this window logs in
+    ''' as with a user and password given on the command line.
+    ''' </summary>
+    Public Sub MasterAccountLoginToSlave(ByVal slaveUserName As String, ByVal slavePassword As String)
+        Try
+            Dim slaveAccType As AccountType = oClnPrms.accType
+            Me.Show()
+            Dim frmMain = CType(DeltaFormsManager.GetOpenWindow(GetType(MainWindow)), MainWindow)
+            If frmMain IsNot Nothing Then frmMain.ForceClose()
+
+            Me.AccType = slaveAccType
+            txtPassword.Password = "00000000"
+            Me.RememberMe = False
+            locLoginType = LoginTypesEnum.DT
+            Me.UserName = slaveUserName
+            Me.ClientPassword = slavePassword
+            If oInstData IsNot Nothing Then
+                oInstData.flgFirstCall = 0 'load in login, 0 - first call, 1 - refreshing
+            End If
+            Me.Login()
+        Catch ex As Exception
+            Util1.WriteToErrorLog("frmLogin.MasterAccountLoginToSlave error: " & ex.Message)
+        End Try
+    End Sub
+
     Private Sub SocialLogin_Click(sender As Object, e As RoutedEventArgs)
         Try
             Dim SocialLoginWindow = DirectCast(DeltaFormsManager.GetOpenWindow(GetType(frmFBAuthentication)), frmFBAuthentication)

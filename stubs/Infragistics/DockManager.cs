@@ -47,6 +47,52 @@ namespace Infragistics.Windows.DockManager
             new XElement("xamDockManager", GetPanes(PaneNavigationOrder.VisibleOrder).Select(pane => new XElement("contentPane",
                 new XAttribute("name", pane.Name), new XAttribute("location", pane.PaneLocation)))).ToString();
 
+        // Raised by LoadLayout for a pane of the layout that the dock manager doesn't hold: the
+        // handler gives the new pane its content (and may place it); a pane left empty is dropped.
+        public event EventHandler<InitializePaneContentEventArgs> InitializePaneContent;
+
+        // Puts the content panes where a SaveLayout text has them: floating, or back in the tab group
+        // a LoadLayout floated them from.
+        public void LoadLayout(string layout)
+        {
+            var panes = GetPanes(PaneNavigationOrder.VisibleOrder).ToList();
+            foreach (XElement element in XElement.Parse(layout).Elements("contentPane"))
+            {
+                string name = (string)element.Attribute("name");
+                Enum.TryParse((string)element.Attribute("location"), out PaneLocation location);
+                ContentPane pane = panes.FirstOrDefault(p => p.Name == name);
+                if (pane == null)
+                {
+                    pane = new ContentPane { Name = name };
+                    InitializePaneContent?.Invoke(this, new InitializePaneContentEventArgs(pane));
+                    if (pane.Content == null) continue;
+                }
+                if (location == PaneLocation.Floating && pane.PaneLocation != PaneLocation.Floating)
+                {
+                    var home = LogicalTreeHelper.GetParent(pane) as ItemsControl;
+                    if (home != null)
+                    {
+                        home.Items.Remove(pane);
+                        homes[pane] = home;
+                    }
+                    var split = new SplitPane();
+                    SetInitialLocation(split, InitialPaneLocation.DockableFloating);
+                    Panes.Add(split);
+                    split.Panes.Add(pane);
+                }
+                else if (location == PaneLocation.Document && pane.PaneLocation == PaneLocation.Floating && homes.TryGetValue(pane, out ItemsControl home))
+                {
+                    var split = (ItemsControl)LogicalTreeHelper.GetParent(pane);
+                    split.Items.Remove(pane);
+                    if (split.Items.Count == 0) (LogicalTreeHelper.GetParent(split) as PaneToolWindow)?.Close();
+                    home.Items.Add(pane);
+                    homes.Remove(pane);
+                }
+            }
+        }
+
+        private readonly Dictionary<ContentPane, ItemsControl> homes = new Dictionary<ContentPane, ItemsControl>();
+
         // Every content pane in the document area and in the split panes, in tree order.
         public IEnumerable<ContentPane> GetPanes(PaneNavigationOrder order) =>
             new object[] { Content }.Concat(Panes).OfType<DependencyObject>().SelectMany(Descendants).OfType<ContentPane>();
@@ -73,6 +119,12 @@ namespace Infragistics.Windows.DockManager
                 window.Show();
             }
         }
+    }
+
+    public class InitializePaneContentEventArgs : EventArgs
+    {
+        public InitializePaneContentEventArgs(ContentPane newPane) { NewPane = newPane; }
+        public ContentPane NewPane { get; }
     }
 
     public class ContentPane : HeaderedContentControl

@@ -8,7 +8,8 @@
 // Login request/reply: /work/brief/login-protocol.md (no shipped client code defines it).
 // Formats the client's code does not define, so this stand-in answers the plainest form:
 //   - Signals.asp (clsSignalsData missing): ?flg=A&sID=..&T&C&M&V&IC&N&S adds (sID=0) or edits, ?flg=R&sID= removes,
-//     no flg lists; every reply is "*SIGNL(end)*" + "id#feed#T#price#C#M#note#S!"... + "*endp*".
+//     no flg lists; every reply is "*SIGNL(end)*" + "id#dispCode#T#price#C#M#note#S!"... + "*endp*" (the client looks the
+//     instrument up by display code first).
 //   - News.asp (clsNewsData missing): no params lists "*NEWS_(end)*id#date#title!..."; ?ID=<id> gives "*NEWSC(end)*id#date#title#text".
 //   - GATOrders.asp (clsTimeOrdersData missing): "*ORDRS(end)*" + the 31-field order records of timed orders (&TS= cursor).
 //   - clnOrd.asp?OI=<id>[*id] (order-status check of the missing clsNewOrdsData): "*CHECK(end)*" + the same 31-field records.
@@ -559,7 +560,7 @@ static class Program
         }
         else
         {
-            if (Q(q, "II") != "") list = list.Where(o => o.I.Id == Lng(Q(q, "II")));
+            if (Lng(Q(q, "II")) > 0) list = list.Where(o => o.I.Id == Lng(Q(q, "II")));  // II=-1: all instruments
             if (Q(q, "ST") != "") list = list.Where(o => o.Status == Lng(Q(q, "ST")));
             list = list.Where(o => string.CompareOrdinal(o.TS, Q(q, "TS")) > 0);
         }
@@ -758,7 +759,7 @@ static class Program
             g.Cond = (int)Lng(Q(q, "T")); g.Repeat = (int)Lng(Q(q, "C")); g.Gap = (int)Lng(Q(q, "M")); g.Price = Dbl(Q(q, "V"));
             g.Feed = Q(q, "IC"); g.Note = Q(q, "N").Replace("#", "").Replace("!", ""); g.Mail = (int)Lng(Q(q, "S"));
         }
-        return string.Concat(u.Signals.Select(g => string.Join("#", g.Id, g.Feed, g.Cond, N(g.Price), g.Repeat, g.Gap, g.Note, g.Mail) + "!"));
+        return string.Concat(u.Signals.Select(g => string.Join("#", g.Id, Instrs.FirstOrDefault(i => i.Feed == g.Feed)?.Disp ?? g.Feed, g.Cond, N(g.Price), g.Repeat, g.Gap, g.Note, g.Mail) + "!"));
     }
 
     // ---------------------------------------------------------------- withdrawals

@@ -19,7 +19,23 @@ Namespace Controls
             End Set
         End Property
 
-        ' SKELETON: issue 8
+        ''' <summary>
+        ''' Takes its look from the theme (Themes/Generic.xaml).
+        ''' </summary>
+        Shared Sub New()
+            DefaultStyleKeyProperty.OverrideMetadata(GetType(CloseButton), New FrameworkPropertyMetadata(GetType(CloseButton)))
+        End Sub
+
+        ''' <summary>
+        ''' A position is closed through the close-position window; with no position nothing happens.
+        ''' </summary>
+        Protected Overrides Sub OnClick()
+            MyBase.OnClick()
+            Dim position = TryCast(Parameter, clsPosition)
+            If position IsNot Nothing Then
+                DeltaFormsManager.OpenClosePosition(position)
+            End If
+        End Sub
     End Class
 
 End Namespace

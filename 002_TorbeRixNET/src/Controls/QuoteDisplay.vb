@@ -7,6 +7,9 @@ Imports ValraNor.Finance
 Imports TorbeRix.NET.Globals
 Imports TorbeRix.NET.DeltaUserSettings
 
+' QuoteDisplay's default style (its template parts) is in Themes/Generic.xaml.
+<Assembly: ThemeInfo(ResourceDictionaryLocation.None, ResourceDictionaryLocation.SourceAssembly)>
+
 Namespace Controls
 
     <TemplatePart(Name:="PART_Block3", Type:=GetType(TextBlock))>

@@ -274,7 +274,7 @@ Namespace DeltaUserSettings
             End Set
         End Property
 
-        Private _IsResultInAccCurr As Boolean
+        Private _IsResultInAccCurr As Boolean = True
         Public Property IsResultInAccCurr As Boolean
             Get
                 Return _IsResultInAccCurr
@@ -340,7 +340,8 @@ Namespace DeltaUserSettings
             End Set
         End Property
         ''' <summary>
-        ''' The chart skin chosen by ChartSkinName (SkinManager.LoadDefaultChartsSkin); not saved.
+        ''' The chart skin chosen by ChartSkinName (SkinManager.LoadDefaultChartsSkin); saved apart,
+        ''' as allChartsSkin.chs.
         ''' </summary>
         <XmlIgnore()>
         Public Property ChartSkin As ValraNor.Finance.FormulaSkin
@@ -380,16 +381,62 @@ Namespace DeltaUserSettings
             End Set
         End Property
 
+        Private Const FILE_NAME As String = "userSettings.xml"
+
         ''' <summary>
-        ''' The saved settings of the user (UserSettingsPath\userSettings.xml), or new ones.
+        ''' The skins start as the company's defaults; saved settings replace them.
+        ''' </summary>
+        Public Sub New()
+            If Globals.Company IsNot Nothing Then
+                _SkinName = Globals.Company.DefaultSkin
+                _ChartSkinName = Globals.Company.DefaultChartSkin
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' The saved settings of the user (UserSettingsPath\userSettings.xml), or new ones when none
+        ''' are saved or the file can't be read. They become Globals.UserSettings at once, and their
+        ''' skin and chart skin are applied (on the UI thread, where the login creates its holders).
         ''' </summary>
         Public Shared Function LoadUserSettings() As clsUserSettings
-            ' SKELETON: issue 6
-            Return New clsUserSettings
+            Dim settings As clsUserSettings = Nothing
+            Dim filePath As String = IO.Path.Combine(Globals.UserSettingsPath, FILE_NAME)
+            Try
+                If IO.File.Exists(filePath) Then
+                    Using stream As New IO.FileStream(filePath, IO.FileMode.Open, IO.FileAccess.Read)
+                        settings = DirectCast(New XmlSerializer(GetType(clsUserSettings)).Deserialize(stream), clsUserSettings)
+                    End Using
+                End If
+            Catch ex As Exception
+                WriteToErrorLog("LoadUserSettings: " & ex.Message)
+            End Try
+            If settings Is Nothing Then settings = New clsUserSettings
+
+            Globals.UserSettings = settings
+            Try
+                If Not String.IsNullOrEmpty(settings.SkinName) Then SkinManager.ApplySkin(settings.SkinName, False)
+                SkinManager.LoadDefaultChartsSkin()
+            Catch ex As Exception
+                WriteToErrorLog("LoadUserSettings, skins: " & ex.Message)
+            End Try
+            Return settings
         End Function
 
+        ''' <summary>
+        ''' Writes the settings to UserSettingsPath\userSettings.xml and the chart skin to
+        ''' allChartsSkin.chs beside it.
+        ''' </summary>
         Public Sub SaveUserSettings()
-            ' SKELETON: issue 6
+            Try
+                IO.Directory.CreateDirectory(Globals.UserSettingsPath)
+                Using stream As New IO.FileStream(IO.Path.Combine(Globals.UserSettingsPath, FILE_NAME), IO.FileMode.Create, IO.FileAccess.Write)
+                    Dim serializer As New XmlSerializer(GetType(clsUserSettings))
+                    serializer.Serialize(stream, Me)
+                End Using
+                SkinManager.SaveDefaultChartsSkin()
+            Catch ex As Exception
+                WriteToErrorLog("SaveUserSettings: " & ex.Message)
+            End Try
         End Sub
     End Class
 

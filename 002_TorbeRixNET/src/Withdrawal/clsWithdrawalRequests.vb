@@ -48,7 +48,17 @@ Namespace Withdrawal
             Set(ByVal value As Integer)
                 _intStatus = value
                 OnPropertyChanged("intStatus")
+                OnPropertyChanged("Status")
             End Set
+        End Property
+
+        ''' <summary>
+        ''' intStatus as the WithdrawalStatus that the requests grid's status converters take.
+        ''' </summary>
+        Public ReadOnly Property Status As WithdrawalStatus
+            Get
+                Return CType(_intStatus, WithdrawalStatus)
+            End Get
         End Property
 
         Private _AppAccID As Integer

@@ -56,7 +56,13 @@ Public Class MainWindow
     Private Sub MainWindow_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
         If Not Globals.UserSettings.MainWindowSettings.Expanded Then Collapse()
         Globals.DeltaEvents.RaiseCloseLoadingForm()
-        If Globals.FirstRun Then Dispatcher.BeginInvoke(New Action(Sub() ReadyTutorials.FirstSteps()), System.Windows.Threading.DispatcherPriority.ApplicationIdle)
+        If Globals.FirstRun Then
+            Dispatcher.BeginInvoke(New Action(Sub() ReadyTutorials.FirstSteps()), System.Windows.Threading.DispatcherPriority.ApplicationIdle)
+        ElseIf Globals.UserSettings.NewFeaturesVersion < ReadyTutorials.NewFeaturesVersion Then
+            Dispatcher.BeginInvoke(New Action(Sub() ReadyTutorials.NewFeatures()), System.Windows.Threading.DispatcherPriority.ApplicationIdle)
+        End If
+        ' The new features are shown once a version, and not to a new user.
+        Globals.UserSettings.NewFeaturesVersion = ReadyTutorials.NewFeaturesVersion
     End Sub
 
     ''' <summary>
@@ -173,6 +179,8 @@ Public Class MainWindow
         End If
         chartPane.Content = chart
         chartPane.SetBinding(ContentPane.HeaderProperty, New Binding("Header") With {.Source = chart})
+        ' Closing the pane takes it out, which closes the chart (ChartWindow mainGrid_Unloaded).
+        chartPane.CloseAction = PaneCloseAction.RemovePane
         AddHandler chart.ChartClosed, AddressOf ChartClosed
         Globals.collCharts.Add(chart)
     End Sub

@@ -254,11 +254,12 @@ Partial Public Class MasterAccountClientsView
     End Sub
 
     ''' <summary>
-    ''' An open LoginWindow is required. Credentials are found by matching ClnID in the master
+    ''' The open LoginWindow, else a new one, logs in. Credentials are found by matching ClnID in the master
     ''' account's client list. With no match nothing happens.
     ''' </summary>
     Private Sub SchemeLogin()
         Dim oLoginWindow = CType(DeltaFormsManager.GetOpenWindow(GetType(frmLogin)), frmLogin)
+        If oLoginWindow Is Nothing Then oLoginWindow = New frmLogin
         For Each item In Globals.oMasterAccount.Clients
             If item.ClnID = SelectedAccount.ClnID Then
                 oLoginWindow.MasterAccountLoginToSlave(item.UserName, item.Password)

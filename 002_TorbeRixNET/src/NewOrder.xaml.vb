@@ -19,6 +19,7 @@ Public Class NewOrder
         InitializeComponent()
         If DesignerProperties.GetIsInDesignMode(Me) Then Return
         LoadInstruments()
+        If Not Globals.oClnPrms.isMasterAccount Then btnMADistrib.Visibility = Visibility.Collapsed
     End Sub
 
 #Region "Properties"
@@ -141,6 +142,15 @@ Public Class NewOrder
         Dim price As Double = TimedPrice
         If TimedType = OrdType.Market Then price = If(side = BuySell.Buy, SelectedInstrument.Ask, SelectedInstrument.Bid)
         Send(side, TimedType, price, 0, OrdValidity.GTC, True)
+    End Sub
+
+    ''' <summary>
+    ''' A master account's preview of how the quantity shown is split among its active scheme's clients.
+    ''' </summary>
+    Private Sub btnMADistrib_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        If Not CanSend() Then Exit Sub
+        Dim distribWindow As New frmMA_DistribOrder(Quantity, SelectedInstrument)
+        distribWindow.Show()
     End Sub
 
     Private Function CanSend() As Boolean

@@ -259,5 +259,10 @@ Public Class clsLoginData
         Globals.oNewsData = New clsNewsData
         Globals.oSignalsData = New Signals.clsSignalsData
         Globals.oWithdrawalData = New Withdrawal.clsWithdrawalData
+        ' A master account's orders are checked against its active scheme (clsNewOrd.NewOrder).
+        If Globals.oClnPrms.isMasterAccount Then
+            Globals.oMasterAccount = New clsMasterAccountData
+            Globals.oMasterAccount.Load("WTD=0")
+        End If
     End Sub
 End Class

@@ -88,6 +88,9 @@ Public Class frmWatchQuotesWindow
                                                           End Sub
 
         AddHandler Globals.DeltaEvents.WatchWinBindedStateChanged, AddressOf WatchWinBindedStateChanged
+        ' The tile closes when its instrument leaves every quotes tab and has no position.
+        AddHandler Instrument.PropertyChanged, AddressOf InstrumentPropertyChanged_EventHandler
+        AddHandler Me.Closed, Sub() RemoveHandler Instrument.PropertyChanged, AddressOf InstrumentPropertyChanged_EventHandler
 
         ' Bound tiles take their size from the shared settings. Unbound tiles opened with default
         ' size use the saved width and derive the height from the ratio.

@@ -1,7 +1,7 @@
 // Stand-in for the Infragistics WPF dock manager, which no registry serves: only the members the
 // client calls. Panes are kept in plain WPF containers (a split pane lists its panes, a tab group
-// is a tab control) and a split pane added as floating opens in a window of its own; docked split
-// panes are held but not laid out.
+// is a tab control whose tabs have close buttons) and a split pane added as floating opens in a
+// window of its own; docked split panes are held but not laid out.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -11,6 +11,7 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
+using System.Windows.Data;
 using System.Xml.Linq;
 
 namespace Infragistics.Windows.DockManager
@@ -21,6 +22,10 @@ namespace Infragistics.Windows.DockManager
     public enum PaneNavigationOrder { VisibleOrder }
 
     public enum InitialPaneLocation { DockableFloating }
+
+    // What a pane's close button does: hide the pane (the client shows it again by making it
+    // visible) or take it out of its container.
+    public enum PaneCloseAction { HidePane, RemovePane }
 
     public class XamDockManager : ContentControl
     {
@@ -129,6 +134,14 @@ namespace Infragistics.Windows.DockManager
 
     public class ContentPane : HeaderedContentControl
     {
+        // The header goes to the tab of its tab group (TabGroupPane), not above the content.
+        static ContentPane()
+        {
+            DefaultStyleKeyProperty.OverrideMetadata(typeof(ContentPane), new FrameworkPropertyMetadata(typeof(ContentControl)));
+        }
+
+        public PaneCloseAction CloseAction { get; set; }
+
         public PaneLocation PaneLocation
         {
             get
@@ -150,6 +163,17 @@ namespace Infragistics.Windows.DockManager
             Window.GetWindow(this)?.Activate();
             Focus();
         }
+
+        // The close button: hides or removes the pane as CloseAction says; a tab group then shows
+        // another visible pane.
+        internal void Close()
+        {
+            var container = LogicalTreeHelper.GetParent(this) as ItemsControl;
+            if (CloseAction == PaneCloseAction.RemovePane) container?.Items.Remove(this);
+            else Visibility = Visibility.Collapsed;
+            if (container is Selector tabs && (tabs.SelectedItem == null || tabs.SelectedItem == this))
+                tabs.SelectedItem = tabs.Items.OfType<ContentPane>().FirstOrDefault(p => p.Visibility == Visibility.Visible);
+        }
     }
 
     public class SplitPane : ItemsControl
@@ -157,8 +181,20 @@ namespace Infragistics.Windows.DockManager
         public ItemCollection Panes => Items;
     }
 
+    // Each pane's tab shows its header and a close button; the tab is hidden with its pane.
     public class TabGroupPane : TabControl
     {
+        protected override void PrepareContainerForItemOverride(DependencyObject element, object item)
+        {
+            base.PrepareContainerForItemOverride(element, item);
+            if (!(element is TabItem tab) || !(item is ContentPane pane)) return;
+            var header = new TextBlock { VerticalAlignment = VerticalAlignment.Center };
+            header.SetBinding(TextBlock.TextProperty, new Binding("Header") { Source = pane });
+            var close = new Button { Content = "\u00d7", Padding = new Thickness(3, 0, 3, 0), Margin = new Thickness(4, 0, 0, 0) };
+            close.Click += (s, e) => pane.Close();
+            tab.Header = new StackPanel { Orientation = Orientation.Horizontal, Children = { header, close } };
+            tab.SetBinding(VisibilityProperty, new Binding("Visibility") { Source = pane });
+        }
     }
 
     public class UnpinnedTabArea : ItemsControl

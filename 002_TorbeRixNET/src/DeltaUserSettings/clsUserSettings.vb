@@ -339,6 +339,20 @@ Namespace DeltaUserSettings
                 OnPropertyChanged("TileWidth")
             End Set
         End Property
+
+        ''' <summary>
+        ''' The ReadyTutorials.NewFeaturesVersion whose new features the user was shown (MainWindow).
+        ''' </summary>
+        Private _NewFeaturesVersion As Integer
+        Public Property NewFeaturesVersion As Integer
+            Get
+                Return _NewFeaturesVersion
+            End Get
+            Set(ByVal value As Integer)
+                _NewFeaturesVersion = value
+                OnPropertyChanged("NewFeaturesVersion")
+            End Set
+        End Property
         ''' <summary>
         ''' The chart skin chosen by ChartSkinName (SkinManager.LoadDefaultChartsSkin); saved apart,
         ''' as allChartsSkin.chs.

@@ -70,7 +70,11 @@ Namespace Signals
         Private Sub worker_AsyncCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
             Dim strResponse As String = CType(e.Result, String)
             ' The list is bound by frmSignals, so it is changed on the UI thread.
-            Application.Current.Dispatcher.BeginInvoke(Sub() RaiseEvent SignalsLoaded(ParsSignals(strResponse)))
+            ' Parsed before the event is raised: RaiseEvent evaluates no argument when nothing listens.
+            Application.Current.Dispatcher.BeginInvoke(Sub()
+                                                           Dim message As String = ParsSignals(strResponse)
+                                                           RaiseEvent SignalsLoaded(message)
+                                                       End Sub)
             SyncLock commands
                 commands.Dequeue()
                 If commands.Count > 0 Then worker.RunWorkerAsync()

@@ -1,0 +1,112 @@
+Imports TorbeRix.NET
+Imports Xunit
+
+''' <summary>The rules, branches and error paths that the client's jobs rest on.</summary>
+Public Class RuleTests
+    Inherits ClientTest
+
+    <Fact> Public Sub ServerNumbersAndDatesReadTheSameInAnyCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            For Each name In {"de-DE", "en-US"}
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(name)
+                Assert.Equal(1234.56, calc.Srv2LocDbl("1 234.56"))
+                Assert.True(Double.IsNaN(calc.Srv2LocDbl("")))
+                Assert.Equal(New DateTime(2024, 6, 3, 10, 5, 7), calc.Srv2LocDT("03.06.2024 10:05:07"))
+                Assert.Equal("0.5", calc.Loc2SrvDbl(0.5))
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact> Public Sub InstrumentRepliesWithErrorsLoadNothing()
+        Dim data As New clsInstrData
+        For Each reply In {("*ERR:L*", DTError.SessionInterrupted), ("*ERROR*down", DTError.SystemError), ("", DTError.NoInstrumentsReturned)}
+            Srv.Replies("GInstr") = "*INSTR(end)*" & reply.Item1 & "*endp*"
+            Assert.Equal(reply.Item2, data.LoadInstruments())
+        Next
+        Assert.Empty(data.Collection)
+    End Sub
+
+    <Fact> Public Sub InstrumentCurrenciesMustConvertToTheClientCurrency()
+        Dim n225 = Instr("N225", 7, "N225", "JPY", 3), usdjpy = Instr("USDJPY", 8, "USD/JPY", "JPY", 2)
+        Dim loaded = Globals.oInstData
+        Try
+            Globals.oInstData = New clsInstrData
+            Srv.Replies("GInstr") = "*INSTR(end)*" & n225 & "!*endp*"
+            Assert.Equal(DTError.NoCrossFormula, Globals.oInstData.LoadInstruments())
+            Srv.Replies("GInstr") = "*INSTR(end)*" & n225 & "!" & usdjpy & "!*endp*"
+            Assert.Equal(DTError.NoError, Globals.oInstData.LoadInstruments())
+            Globals.oClnPrms.strClnCurrency = "EUR"
+            Globals.oInstData = New clsInstrData
+            Assert.Equal(DTError.NoCrossFormula, Globals.oInstData.LoadInstruments())
+            Srv.Replies("GInstr") = "*INSTR(end)*" & n225 & "!" & usdjpy & "!" & Instr("EURUSD", 1, "EUR/USD", "USD", 2) & "!*endp*"
+            Assert.Equal(DTError.NoError, Globals.oInstData.LoadInstruments())
+        Finally
+            Globals.oInstData = loaded
+        End Try
+    End Sub
+
+    <Fact> Public Sub MarketHoursOrTheMinuteTableDecideWhetherTheMarketIsOpen()
+        Srv.Replies("GInstr") = "*INSTR(end)*" & Instr("EURUSD", 1, "EUR/USD", "USD", 2, "08:00:00", "16:30:00") & "!" & Instr("GER30", 9, "GER30", "USD", 3, ocmsID:=5, ocms:="#1440#04#") & "!*endp*"
+        Dim data As New clsInstrData
+        data.LoadInstruments()
+        Dim openAt = Function(id As Integer, t As DateTime)
+                         Globals.oClnPrms.BaseServerDateTime = t
+                         Return data.getInstrByInstrID(id).IsMrktOpen()
+                     End Function
+        Assert.True(openAt(1, #6/4/2024 10:00#))
+        Assert.False(openAt(1, #6/4/2024 16:31#))
+        Assert.False(openAt(1, #6/4/2024 7:59#))
+        Assert.False(openAt(1, #6/8/2024 10:01#))
+        Assert.True(openAt(9, #6/3/2024 10:02#))
+        Assert.False(openAt(9, #6/4/2024 10:03#))
+    End Sub
+
+    <Fact> Public Sub LostSessionLogsInAgain()
+        Srv.Replies("QCurr") = "*QUOTE(end)**ERR:L**endp*"
+        Dim logins = Srv.Asked.Where(Function(q) q.StartsWith("clnLogin")).Count()
+        Globals.oInstData = New clsInstrData
+        Globals.oInstData.LoadInstruments()
+        Assert.True(Until(Function() Srv.Asked.Where(Function(q) q.StartsWith("clnLogin")).Count() > logins))
+        Srv.Replies("QCurr") = "*QUOTE(end)*0*EURUSD*b1.1*a1.1002[*endp*"
+        Assert.True(Until(Function() Globals.oClnPrms.IsUserConnectionAlive AndAlso Not Globals.oLoginData.TryingToLogin))
+    End Sub
+
+    <Fact> Public Sub AccountsTakeOnlyRecordsNewerThanTheirTimeStamp()
+        Dim data = Globals.oAccData
+        data.StopWork()
+        Globals.oClnPrms.strAccTS = ""
+        data.UpdateAccounts()
+        Assert.True(Until(Function() data.Collection.Count = 1))
+        Srv.Replies("clnAcc") = "*ACC__(end)*USD#1#Main#1#1#0001#0#0!EUR#300#Bonus#2#1#0002#0#0*endp*"
+        data.UpdateAccounts()
+        Assert.True(Until(Function() data.Collection.Count = 2))
+        Assert.Equal(10000, data.Collection.First(Function(a) a.strCurrID = "USD").dblTotal)
+        Assert.Contains("clnAcc.asp?TS=0001", Srv.Asked)
+        Srv.Replies("clnAcc") = "*ACC__(end)*EUR#0#Bonus#2#1#0003#0#0*endp*"
+        data.UpdateAccounts()
+        Assert.True(Until(Function() data.Collection.Count = 1))
+    End Sub
+
+    <Fact> Public Sub OrdersDeletedByTheServerLeaveTheList()
+        Srv.Replies("clnOrd") = "*ORDRS(end)*" & Order55 & "*endp*"
+        Globals.oOrdrData.UpdateOrders()
+        Assert.True(Until(Function() Globals.oOrdrData.GetOrdItem(55) IsNot Nothing))
+        Srv.Replies("clnOrd") = "*ORDRS(end)*" & Order55.Replace("#2#0#N#", "#2#3#N#").Replace("#0200#", "#0201#") & "*endp*"
+        Globals.oOrdrData.UpdateOrders()
+        Assert.True(Until(Function() Globals.oOrdrData.GetOrdItem(55) Is Nothing))
+    End Sub
+
+    <Fact> Public Sub SignalRepliesWithErrorsReachTheUser()
+        Dim message As String = Nothing
+        AddHandler Globals.oSignalsData.SignalsLoaded, Sub(m) message = m
+        Srv.Replies("Signals") = "*SIGNL(end)**ERRORVA**endp*"
+        Globals.oSignalsData.UpdateSignals("", False)
+        Assert.True(Until(Function() message = Globals.GetErrorDescr(-50)))
+        Srv.Replies("Signals") = "*SIGNL(end)**ERROR*x*endp*"
+        Globals.oSignalsData.UpdateSignals("", False)
+        Assert.True(Until(Function() message = Globals.GetErrorDescr(-27)))
+    End Sub
+End Class

@@ -76,10 +76,6 @@ Public Class EventsClass
         RaiseEvent RefreshPositionsGrid(Me, EventArgs.Empty)
     End Sub
 
-    Public Sub RaiseUpdatePositionsCollection(ByVal refreshGrid As Boolean)
-        RaiseEvent UpdatePositionsCollection(refreshGrid)
-    End Sub
-
     Public Sub RaiseInstrumentRemoved(ByVal instr As clsInstr)
         RaiseEvent InstrumentRemoved(instr)
     End Sub

@@ -11,6 +11,8 @@ Public Class LastOrdersControl
     Public Sub New()
         InitializeComponent()
         XamDataGrid_LastOrders.DataSource = Globals.oLastOrdersData.LastOrdersCollection
+        ' "All instruments" until one is chosen: the callers compare its display code.
+        SelectedInstrument = Instruments.FirstOrDefault()
     End Sub
 
     ''' <summary>

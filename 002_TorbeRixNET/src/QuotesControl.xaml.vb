@@ -23,8 +23,6 @@ Public Class QuotesControl
         InitializeComponent()
         If DesignerProperties.GetIsInDesignMode(Me) OrElse Globals.oInstData Is Nothing Then Return
 
-        ' Instruments are loaded on worker threads; the view takes their changes on the UI thread.
-        BindingOperations.EnableCollectionSynchronization(Globals.oInstData.Collection, Globals.oInstData.Collection)
         instrumentsView = New ListCollectionView(Globals.oInstData.Collection)
         instrumentsView.Filter = Function(item) (CType(item, clsInstr).CwTabIndxs And (1 << QuotesTabNumber)) <> 0
         instrumentsView.CustomSort = Comparer(Of Object).Create(Function(x, y) CType(x, clsInstr).PositionInTab(QuotesTabNumber).CompareTo(CType(y, clsInstr).PositionInTab(QuotesTabNumber)))

@@ -103,12 +103,15 @@ Public Class Window1
 
     'Occurs when the user click update menu
     Private Sub menuItem_Update_Click(sender As Object, e As RoutedEventArgs)
+        Dim Window As Window2
         Dim Offer As clsLevel2Offer
 
         ' The menu item's Tag must hold a clsLevel2Offer, or CType throws.
         Offer = CType(CType(sender, MenuItem).Tag, clsLevel2Offer)
 
-        DeltaFormsManager.OpenChangeL2Order(Offer, ViewModel.CurrentInstrument.DispCode, ViewModel.CurrentInstrument.intRound, ViewModel.SmartProvider, Me)
+        Window = New Window2(Offer)
+
+        Window.Show()
 
     End Sub
 

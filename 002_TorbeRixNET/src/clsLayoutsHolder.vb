@@ -203,20 +203,8 @@ Public Class Layout 'It is saved in UserLayouts.
     ''' The handlers (bindings of the layout windows) are not saved with the layout.
     ''' </summary>
     <NonSerialized()>
-    Private propertyChangedHandlers As PropertyChangedEventHandler
-
-    Public Custom Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler _
+    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler _
                      Implements INotifyPropertyChanged.PropertyChanged
-        AddHandler(value As PropertyChangedEventHandler)
-            propertyChangedHandlers = DirectCast([Delegate].Combine(propertyChangedHandlers, value), PropertyChangedEventHandler)
-        End AddHandler
-        RemoveHandler(value As PropertyChangedEventHandler)
-            propertyChangedHandlers = DirectCast([Delegate].Remove(propertyChangedHandlers, value), PropertyChangedEventHandler)
-        End RemoveHandler
-        RaiseEvent(sender As Object, e As PropertyChangedEventArgs)
-            If propertyChangedHandlers IsNot Nothing Then propertyChangedHandlers(sender, e)
-        End RaiseEvent
-    End Event
 End Class
 
 <System.Serializable()>

@@ -10,13 +10,12 @@ Public Class clsTimeOrdersData
     Public ReadOnly Property Collection As New ObservableCollectionEx(Of clsTimeOrders)
     Public Event OrdersLoaded()
 
-    Private strTS As String = ""
     Private WithEvents worker As New BackgroundWorker
 
     Public Sub New()
         AddHandler Globals.DeltaEvents.LogOutEvent, Sub()
                                                        Collection.Clear()
-                                                       strTS = ""
+                                                       Globals.oClnPrms.strGATOrdTS = ""
                                                    End Sub
     End Sub
 
@@ -31,7 +30,7 @@ Public Class clsTimeOrdersData
     ''' Calls made while a load is running are dropped.
     ''' </summary>
     Public Sub UpdateOrders()
-        If Not worker.IsBusy Then worker.RunWorkerAsync(Globals.strURLServer & Globals.URL_GATOrders & "?TS=" & strTS)
+        If Not worker.IsBusy Then worker.RunWorkerAsync(Globals.strURLServer & Globals.URL_GATOrders & "?TS=" & Globals.oClnPrms.strGATOrdTS)
     End Sub
 
     Private Sub worker_DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs) Handles worker.DoWork
@@ -93,7 +92,7 @@ Public Class clsTimeOrdersData
                 ord.strOrdTS = arr(clsOrdersData.ORD_TS)
                 ord.InstSBSize = CInt(arr(clsOrdersData.ORD_SBSIZE))
                 ' Time stamps compare as strings; the greatest one is the next cursor.
-                If strTS < ord.strOrdTS Then strTS = ord.strOrdTS
+                If Globals.oClnPrms.strGATOrdTS < ord.strOrdTS Then Globals.oClnPrms.strGATOrdTS = ord.strOrdTS
             Next
         Catch ex As Exception
             WriteToErrorLog("*** clsTimeOrdersData.ParseOrders: " & ex.Message)

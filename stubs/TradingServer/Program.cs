@@ -4,16 +4,15 @@
 // "." decimals, dd.MM.yyyy HH:mm:ss dates), computed from the requests and from in-memory state
 // seeded by data.txt (users, instruments, liquidity providers, calendar, news).
 // Start: dotnet run --project stubs/TradingServer -- <port>   (binds http://127.0.0.1:<port>/)
-// Any path prefix before the page name is accepted; page names: /work/brief/pages.md.
-// Login request/reply: /work/brief/login-protocol.md (no shipped client code defines it).
-// Formats the client's code does not define, so this stand-in answers the plainest form:
-//   - Signals.asp (clsSignalsData missing): ?flg=A&sID=..&T&C&M&V&IC&N&S adds (sID=0) or edits, ?flg=R&sID= removes,
+// Any path prefix before the page name is accepted; page names are the client's app.config URL_* values
+// (the key without "URL_", plus ".asp"). Login request/reply: as the top of the client's clsLoginData.vb says.
+// Formats that no first-commit client code defines, answered in the plainest form the client's new classes read:
+//   - Signals.asp (clsSignalsData): ?flg=A&sID=..&T&C&M&V&IC&N&S adds (sID=0) or edits, ?flg=R&sID= removes,
 //     no flg lists; every reply is "*SIGNL(end)*" + "id#dispCode#T#price#C#M#note#S!"... + "*endp*" (the client looks the
 //     instrument up by display code first).
-//   - News.asp (clsNewsData missing): no params lists "*NEWS_(end)*id#date#title!..."; ?ID=<id> gives "*NEWSC(end)*id#date#title#text".
-//   - GATOrders.asp (clsTimeOrdersData missing): "*ORDRS(end)*" + the 31-field order records of timed orders (&TS= cursor).
-//   - clnOrd.asp?OI=<id>[*id] (order-status check of the missing clsNewOrdsData): "*CHECK(end)*" + the same 31-field records.
-//   - Withdrawal.asp commands other than W=1/W=9 (their UI is missing): W=2 new bank account (N,C,BC,BN,S) -> *WNACC* new id,
+//   - News.asp (clsNewsData): no params lists "*NEWS_(end)*id#date#title!..."; ?ID=<id> gives "*NEWSC(end)*id#date#title#text".
+//   - GATOrders.asp (clsTimeOrdersData): "*ORDRS(end)*" + the 31-field order records of timed orders (&TS= cursor).
+//   - Withdrawal.asp commands other than W=1/W=9 (frmWithdrawal): W=2 new bank account (N,C,BC,BN,S) -> *WNACC* new id,
 //     W=3 edit (ID,N,C,BC,BN,S) -> *WUACC* id, W=4 delete (ID) -> *WDACC* 0, W=5 request (A=amount,AID=account) -> *WSREQ* OK,
 //     W=7 cancel request (RID) -> *WCANC* OK.
 //   - Change password: oP/nP arrive scrambled by the client (Util1.myCript); they are opaque tokens here: nP is stored as
@@ -23,7 +22,7 @@
 // Not served: the old Level 2 pages (L2ARInst, L2GetOrd, L2NewOrd, L2ExecOrd, L2InstSpred, L2UpdateOrd; reachable only
 // from frmTest, which nothing opens), ForgotPsw (the client posts to a fixed outside host) and the browser-only pages
 // MA_SlaveClnPos.asp / MA_SlaveClnAccounts.asp. Chart pages answer in the chart-designer stand-in's format
-// (/work/brief/chart-protocol.md), with an empty body when the session is missing.
+// (the top of stubs/ValraNorObject/ChartData.cs), with an empty body when the session is missing.
 using System.Globalization;
 using System.Net;
 using System.Text;
@@ -193,7 +192,7 @@ static class Program
         "GetRegSec.asp" => "*TREE_(end)*", "ARInstr.asp" => "*ARIW_(end)*", "clnAcc.asp" => "*ACC__(end)*",
         "ClnAccOper.asp" => "*ACCOP(end)*", "clnPos.asp" => "*POS__(end)*", "ClnHpos.asp" => "*HPOS_(end)*",
         "ReqLSP.asp" => "*LSP__(end)*", "MergeHPos.asp" => "*MHPOS(end)*",
-        "clnOrd.asp" => q.ContainsKey("OI") ? "*CHECK(end)*" : "*ORDRS(end)*", "GATOrders.asp" => "*ORDRS(end)*",
+        "clnOrd.asp" => "*ORDRS(end)*", "GATOrders.asp" => "*ORDRS(end)*",
         "NewOrder.asp" => "*NEWOR(end)*", "GATNewOrder.asp" => "*NEWGATOrd_*", "CancelOrder.asp" => "*CNSLO(end)*",
         "CancelGATOrder.asp" => "*CNSTO(end)*", "NewOrderRequote.asp" => "*NEWRE(end)*",
         "CondOrdrs.asp" => Q(q, "A") == "A" ? "*ACOND(end)*" : Q(q, "A") == "R" ? "*RCOND(end)*" : "*LCOND(end)*",
@@ -249,7 +248,7 @@ static class Program
         });
     }
 
-    // ---------------------------------------------------------------- chart data (/work/brief/chart-protocol.md)
+    // ---------------------------------------------------------------- chart data (stubs/ValraNorObject/ChartData.cs)
     // Candles before the server's start are a seeded random walk ending at the data file's price (the same candles on
     // every request); from the start on they are built from the one-minute bars of the moving quotes.
     static int Mins(int it) => it switch { 4 => 240, 24 => 1440, 7 => 10080, 33 => 43200, _ => it };
@@ -300,7 +299,7 @@ static class Program
         return string.Join("\r\n", lines);
     }
 
-    // ---------------------------------------------------------------- login (login-protocol.md)
+    // ---------------------------------------------------------------- login (clsLoginData.vb)
     static string Login(HttpListenerContext ctx, Dictionary<string, string> q)
     {
         const string H = "*LOGIN(end)*";
@@ -552,8 +551,7 @@ static class Program
     static string OrdersList(User u, Dictionary<string, string> q)
     {
         var list = u.Orders.Where(o => !o.Gat);
-        if (q.ContainsKey("OI")) { var ids = Q(q, "OI").Split('*').Select(Lng).ToList(); list = list.Where(o => ids.Contains(o.Id)); }
-        else if (q.ContainsKey("GLO"))
+        if (q.ContainsKey("GLO"))
         {
             list = list.Where(o => Q(q, "IID") == "" || o.I.Id == Lng(Q(q, "IID")));
             list = Q(q, "GLO") == "1" ? list.Where(o => o.Status is 1 or 2) : list.Where(o => o.Status == 3 && u.Logs.Any(l => l.OpenOrd == o.Id && l.Cnt != 0));

@@ -1,9 +1,8 @@
 Namespace Controls
 
     ''' <summary>
-    ''' The order panel over a chart: buy/sell, amount and the limit/stop bar of the instrument's
-    ''' position. minWidth is a property of its own, apart from FrameworkElement.MinWidth, as the
-    ''' chart's style sets both names.
+    ''' The order panel over a chart, with the settings the chart's style gives it. minWidth is a
+    ''' property of its own, apart from FrameworkElement.MinWidth, as the chart's style sets both names.
     ''' </summary>
     Public Class TradingPanel
         Inherits Control
@@ -210,39 +209,6 @@ Namespace Controls
                 SetValue(minWidthProperty, value)
             End Set
         End Property
-
-        Private sellButton As Primitives.ButtonBase
-        Private buyButton As Primitives.ButtonBase
-
-        ''' <summary>
-        ''' Takes its look from the theme (Themes/Generic.xaml), whose template holds the buttons
-        ''' PART_SellButton and PART_BuyButton.
-        ''' </summary>
-        Shared Sub New()
-            DefaultStyleKeyProperty.OverrideMetadata(GetType(TradingPanel), New FrameworkPropertyMetadata(GetType(TradingPanel)))
-        End Sub
-
-        Public Overrides Sub OnApplyTemplate()
-            MyBase.OnApplyTemplate()
-            If sellButton IsNot Nothing Then RemoveHandler sellButton.Click, AddressOf SellButton_Click
-            If buyButton IsNot Nothing Then RemoveHandler buyButton.Click, AddressOf BuyButton_Click
-            sellButton = TryCast(GetTemplateChild("PART_SellButton"), Primitives.ButtonBase)
-            buyButton = TryCast(GetTemplateChild("PART_BuyButton"), Primitives.ButtonBase)
-            If sellButton IsNot Nothing Then AddHandler sellButton.Click, AddressOf SellButton_Click
-            If buyButton IsNot Nothing Then AddHandler buyButton.Click, AddressOf BuyButton_Click
-        End Sub
-
-        ''' <summary>
-        ''' Sell and buy open the new-order window for a market order of the instrument, as the
-        ''' chart's own market events do.
-        ''' </summary>
-        Private Sub SellButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
-            If Instrument IsNot Nothing Then DeltaFormsManager.OpenNewOrder(Instrument, 0, 0, OrdType.Market, BuySell.Sell)
-        End Sub
-
-        Private Sub BuyButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
-            If Instrument IsNot Nothing Then DeltaFormsManager.OpenNewOrder(Instrument, 0, 0, OrdType.Market, BuySell.Buy)
-        End Sub
     End Class
 
 End Namespace

@@ -409,8 +409,7 @@ Namespace DeltaUserSettings
 
         ''' <summary>
         ''' The saved settings of the user (UserSettingsPath\userSettings.xml), or new ones when none
-        ''' are saved or the file can't be read. They become Globals.UserSettings at once, and their
-        ''' skin and chart skin are applied (on the UI thread, where the login creates its holders).
+        ''' are saved or the file can't be read. The main window applies their skins.
         ''' </summary>
         Public Shared Function LoadUserSettings() As clsUserSettings
             Dim settings As clsUserSettings = Nothing
@@ -425,14 +424,6 @@ Namespace DeltaUserSettings
                 WriteToErrorLog("LoadUserSettings: " & ex.Message)
             End Try
             If settings Is Nothing Then settings = New clsUserSettings
-
-            Globals.UserSettings = settings
-            Try
-                If Not String.IsNullOrEmpty(settings.SkinName) Then SkinManager.ApplySkin(settings.SkinName, False)
-                SkinManager.LoadDefaultChartsSkin()
-            Catch ex As Exception
-                WriteToErrorLog("LoadUserSettings, skins: " & ex.Message)
-            End Try
             Return settings
         End Function
 

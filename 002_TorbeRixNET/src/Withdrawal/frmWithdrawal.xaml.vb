@@ -11,9 +11,6 @@ Namespace Withdrawal
         Inherits Controls.MyWindowClass
 
         Public Sub New()
-            ' The data class fills its lists on its worker thread.
-            BindingOperations.EnableCollectionSynchronization(Data.CollectionA, Data.CollectionA)
-            BindingOperations.EnableCollectionSynchronization(Data.CollectionR, Data.CollectionR)
             InitializeComponent()
             AddHandler Data.WLoaded, AddressOf WLoaded
             AddHandler Closed, Sub() RemoveHandler Data.WLoaded, AddressOf WLoaded

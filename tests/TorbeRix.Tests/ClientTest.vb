@@ -49,6 +49,7 @@ Public MustInherit Class ClientTest
 
     Private Shared Sub Defaults()
         Srv.Replies.Clear()
+        Srv.Delays.Clear()
         Srv.Replies("clnLogin") = LoginReply
         Srv.Replies("GInstr") = "*INSTR(end)*" & Instr("EURUSD", 1, "EUR/USD", "USD", 2) & "!*endp*"
         Srv.Replies("QCurr") = "*QUOTE(end)*0*EURUSD*b1.1*a1.1002[*endp*"
@@ -72,6 +73,26 @@ Public MustInherit Class ClientTest
     ''' <summary>One GInstr row: 28 "*"-fields, open on weekdays unless hours are given.</summary>
     Protected Shared Function Instr(feed$, id%, disp$, cur$, kind%, Optional open$ = "00:00:00", Optional close$ = "23:59:59", Optional ocmsID% = 0, Optional ocms$ = "0") As String
         Return String.Join("*", {feed, id, disp, "5", cur, kind, "0", feed, "", "1", "N", "0", "0", "1", open, close, "00:00:00", ocmsID, ocms, "N", "1", "0", "0", "1", "0", "0", "", "01.01.2030 00:00:00"})
+    End Function
+
+    ''' <summary>
+    ''' A window of the client as its XAML builds it: its named elements first (the WPF and
+    ''' Infragistics stand-ins, which do nothing; the client's own controls stay Nothing), then its
+    ''' constructor.
+    ''' </summary>
+    Protected Shared Function Open(Of T)(ParamArray args() As Object) As T
+        Dim window = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(T))
+        For Each f In GetType(T).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+                Where(Function(x) x.IsDefined(GetType(Runtime.CompilerServices.AccessedThroughPropertyAttribute), False) AndAlso Not x.FieldType.Assembly.GlobalAssemblyCache AndAlso x.FieldType.Assembly IsNot GetType(Globals).Assembly)
+            f.SetValue(window, Activator.CreateInstance(f.FieldType))
+        Next
+        GetType(T).GetConstructor(args.Select(Function(a) a.GetType()).ToArray()).Invoke(window, args)
+        Return window
+    End Function
+
+    ''' <summary>Runs a private method of a window, as a click on its control or its start would.</summary>
+    Protected Shared Function Run(window As Object, method$, ParamArray args() As Object) As Object
+        Return window.GetType().GetMethod(method, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(window, args)
     End Function
 
     ''' <summary>Waits up to 20 s for what a worker or timer does, pumping this thread's timers.</summary>

@@ -1,7 +1,10 @@
 Imports TorbeRix.NET
 Imports Xunit
 
-''' <summary>One test a job of the client, through its data classes against the test server.</summary>
+''' <summary>
+''' One test a job of the client, through its data classes or its window's code-behind, against the
+''' test server.
+''' </summary>
 Public Class JobTests
     Inherits ClientTest
     Private Const Pos31 = "*POS__(end)*1#EURUSD#2000#1.09#20#0#USD#0#0#0#31#0#0300#0#0#0*endp*"
@@ -191,5 +194,93 @@ Public Class JobTests
         Assert.True(Until(Function() loaded))
         Assert.Equal("Main", data.Schemes.Single().Name)
         Assert.True(data.hasPendingOrders)
+    End Sub
+
+    <Fact> Public Sub Level2BookLoadsAndItsOrderIsExecuted()
+        Srv.Replies("Level2LP") = "*L2SUB(end)*1#All#ALL#1#1#100!2#Bank#BNK#1#1#50*x#5#6#0.0002*03.06.2024 10:00:00{3{I1#BB#C2#P1.0998#O10#MA#L2|I1#BS#C1#P1.1004#O11#MA#L2*endp*"
+        Srv.Replies("Level2NewOrder") = "*L2NOR(end)*500!{ReqID}*endp*"
+        Srv.Replies("Level2Orders") = "*L2CHK(end)*500*3*1.0998*1.0998*0700*endp*"
+        ' As from a distant server: a reply that came before the book's constructor had added its
+        ' dealer offers would race it (clsLevel2ViewModel.New).
+        Srv.Delays("Level2LP") = 500
+        Dim eurusd = Quoted()
+        ' From a UI thread, as the program does: the book's load then completes after Subscribe.
+        Dim context = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext)
+        Globals.oLevel2Data.Subscribe(eurusd)
+        Threading.SynchronizationContext.SetSynchronizationContext(context)
+        Assert.True(Until(Function() Globals.oLevel2Data.GetLevel2ViewModel(1) IsNot Nothing))
+        Dim book = Globals.oLevel2Data.GetLevel2ViewModel(1)
+        Assert.Equal({1.1, 1.0998}, book.BuyOffers.Select(Function(o) o.Price))
+        Assert.Equal("BNK", book.SellOffers.Single(Function(o) o.ID = 11).StpName)
+        Dim order = Globals.oLevel2Data.CreateNewOrder(eurusd, OrdType.Limit, BuySell.Buy, 1, 1.0998, 0)
+        Assert.True(Until(Function() order.Status = OrdStatus.Executed))
+        Assert.Contains(Srv.Asked, Function(q) q.StartsWith("Level2NewOrder.asp?P=1.0998&C=1&I=1&T=2&BS=1&"))
+    End Sub
+
+    <Fact> Public Sub InstrumentIsAddedAndRemoved()
+        Srv.Replies("GetRegSec") = "*TREE_(end)*3*Indices*endp*"
+        Srv.Replies("GetRegSec.asp?A=0") = "*TREE_(end)*9*GER30*3*Germany 30*IDX*IDX*IDX*0005*GER30*1*dax*endp*"
+        Dim window = Open(Of frmAddInstruments)(0)
+        Assert.True(Until(Function() window.getInstrByID("9") IsNot Nothing))
+        Dim ger30 = window.getInstrByID("9")
+        Srv.Replies("ARInstr") = "*ARIW_(end)*GER30#1*endp*"
+        Srv.Replies("GInstr") = "*INSTR(end)*" & Instr("GER30", 9, "GER30", "USD", 3) & "!*endp*"
+        Run(window, "AddRemoveSingleInstrument", ger30) ' the row's +/- button
+        Assert.True(Until(Function() ger30.IsChecked AndAlso Globals.oInstData.GetInstrByFCode("GER30") IsNot Nothing))
+        Srv.Replies("ARInstr") = "*ARIW_(end)*9#-1*endp*"
+        Run(window, "AddRemoveSingleInstrument", ger30)
+        Assert.True(Until(Function() Globals.oInstData.GetInstrByFCode("GER30") Is Nothing))
+        Assert.False(ger30.IsChecked)
+        Assert.Contains("ARInstr.asp?flg=A&iCode=1!9&IndxT=", Srv.Asked)
+    End Sub
+
+    <Fact> Public Sub PasswordIsChanged()
+        Srv.Replies("ChangePsw") = "*CHPSW(end)**NOERROR**endp*"
+        Dim window As New frmChangePassword With {.oldPassword = "pw", .newPassword = "new", .newPassword1 = "new"}
+        Run(window, "btnChangePsw_Click", Nothing, Nothing)
+        Assert.Equal(ChangePasswordDialogResult.Changed, window.ShowDialog_Extended())
+        window.oldPassword = "new"
+        Assert.True(window.isOldPassValid)
+        Assert.Contains(Srv.Asked, Function(q) q.StartsWith("ChangePsw.asp?oP="))
+    End Sub
+
+    <Fact> Public Sub AutoFuturesRolloverIsSwitchedOn()
+        Srv.Replies("AFR") = "*AFR__(end)*{ONF}*endp*"
+        Dim window As New frmAutoFuturesRollover
+        Run(window, "btnActivate_Click", Nothing, Nothing)
+        Assert.True(Until(Function() window.isAutoFuturesRollover))
+        Assert.True(Globals.oClnPrms.clnAutoFuturesRollover)
+    End Sub
+
+    <Fact> Public Sub ResultChartLoadsItsCandles()
+        Srv.Replies("DChartHR") = "03.06.2024 00:00:00,1,2,0.5,1.5,0" & vbCrLf & "04.06.2024 00:00:00,1.5,2,1,1.8,0"
+        SkinManager.LoadDefaultChartsSkin() ' as the login does; the WPF skin before it fails here
+        Dim chart = Open(Of ChartWindow)()
+        chart.SetHistoryResultChart()
+        Assert.True(Until(Function() chart.odf.ddm.GetCDP().Count = 2))
+        Assert.Equal(1.5, chart.odf.ddm.GetCDP().GetDataPackage(0).Close)
+        Assert.Contains("DChartHR.asp?CA=70&TC=2", Srv.Asked)
+    End Sub
+
+    <Fact> Public Sub CancelledMarketOrderIsRequoted()
+        Srv.Replies("NewOrder") = "*NEWOR(end)*4711!0500!{ReqID}*endp*"
+        Srv.Replies("NewOrderRequote") = "*NEWRE(end)*4711!0501*endp*"
+        Dim order = Globals.oNewOrdsData.CreateNewOrder(1, "EUR/USD", BuySell.Buy, 2, 1.1002, 0, OrdType.Market, OrdValidity.Day, True, 0, 0, False, Now, False, 0, False, False)
+        Assert.True(Until(Function() Globals.oNewOrdsData.CollNewOrders.Contains(order)))
+        Globals.oNewOrdsData.UpdateOrderStatus(4711, OrdStatus.Cancelled, 1.1005)
+        Assert.Equal(1.1005, order.RequestedPrice)
+        order.ReOrder() ' the re-quote window's Execute button
+        Assert.True(Until(Function() order.OrderStatus = OrdStatus.Requested AndAlso Globals.oNewOrdsData.CollNewOrders.Contains(order)))
+        Assert.Contains("NewOrderRequote.asp?OI=4711", Srv.Asked)
+    End Sub
+
+    <Fact> Public Sub StartupPageGatesTheStart()
+        Globals.Company.StartupPage = Srv.Url & "Startup.asp?"
+        Dim window = Open(Of StartupForm)()
+        For Each reply In {("1**", True), ("0**", False)}
+            Srv.Replies("Startup") = reply.Item1
+            Assert.Equal(reply.Item2, Run(window, "KeepWalking"))
+        Next
     End Sub
 End Class

@@ -9,9 +9,10 @@ Imports System.Reflection.PortableExecutable
 ''' Test helper, not part of the client. Mono has no WPF, and its WindowsBase lacks members the client
 ''' calls. Before the client loads, this writes stand-in WPF assemblies into the test folder (where
 ''' Mono looks first), holding the types, methods and fields that the folder's assemblies reference
-''' in them, read off their metadata. A member does nothing and returns the default value, or a new
-''' object where it returns a class of these assemblies; a delegate without parameters that it is
-''' handed runs at once, as Dispatcher.Invoke would run it.
+''' in them, read off their metadata. A member does nothing and returns the default value, a new
+''' object where it returns a class of these assemblies, or an empty enumerator (no windows are
+''' open); a delegate without parameters that it is handed runs at once, as Dispatcher.Invoke would
+''' run it.
 ''' </summary>
 Public Module WpfShim
     Private ReadOnly Names As String() = {"PresentationFramework", "PresentationCore", "WindowsBase", "WindowsFormsIntegration"}
@@ -144,6 +145,8 @@ Public Module WpfShim
             If Classes.Contains(s.ReturnType) AndAlso Not s.ReturnType.IsGenericTypeDefinition Then
                 il.Emit(OpCodes.Ldtoken, s.ReturnType) : il.Emit(OpCodes.Call, GetType(Type).GetMethod("GetTypeFromHandle"))
                 il.Emit(OpCodes.Call, GetType(Activator).GetMethod("CreateInstance", {GetType(Type)})) : il.Emit(OpCodes.Castclass, s.ReturnType)
+            ElseIf s.ReturnType Is GetType(IEnumerator) Then ' an empty collection: For Each over Application.Current.Windows
+                il.Emit(OpCodes.Ldc_I4_0) : il.Emit(OpCodes.Newarr, GetType(Object)) : il.Emit(OpCodes.Callvirt, GetType(IEnumerable).GetMethod("GetEnumerator"))
             ElseIf s.ReturnType IsNot GetType(Void) Then
                 il.DeclareLocal(s.ReturnType) : il.Emit(OpCodes.Ldloc_0)
             End If

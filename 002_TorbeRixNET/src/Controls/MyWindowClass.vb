@@ -176,59 +176,13 @@ Namespace Controls
         End Property
 
         ''' <summary>
-        ''' CaptionHeight, WidthC, HeightC, MinBottom and MinRight are set in the windows' XAML for
-        ''' the window templates of the skins; the code itself reads none of them.
+        ''' Set in the windows' XAML; the code and the skins' templates read none of them.
         ''' </summary>
-        Public Shared ReadOnly CaptionHeightProperty As DependencyProperty = _
-            DependencyProperty.Register("CaptionHeight", GetType(Double), GetType(MyWindowClass))
         Public Property CaptionHeight As Double
-            Get
-                Return Me.GetValue(CaptionHeightProperty)
-            End Get
-            Set(ByVal value As Double)
-                Me.SetValue(CaptionHeightProperty, value)
-            End Set
-        End Property
-        Public Shared ReadOnly WidthCProperty As DependencyProperty = _
-            DependencyProperty.Register("WidthC", GetType(Double), GetType(MyWindowClass))
         Public Property WidthC As Double
-            Get
-                Return Me.GetValue(WidthCProperty)
-            End Get
-            Set(ByVal value As Double)
-                Me.SetValue(WidthCProperty, value)
-            End Set
-        End Property
-        Public Shared ReadOnly HeightCProperty As DependencyProperty = _
-            DependencyProperty.Register("HeightC", GetType(Double), GetType(MyWindowClass))
         Public Property HeightC As Double
-            Get
-                Return Me.GetValue(HeightCProperty)
-            End Get
-            Set(ByVal value As Double)
-                Me.SetValue(HeightCProperty, value)
-            End Set
-        End Property
-        Public Shared ReadOnly MinBottomProperty As DependencyProperty = _
-            DependencyProperty.Register("MinBottom", GetType(Double), GetType(MyWindowClass))
         Public Property MinBottom As Double
-            Get
-                Return Me.GetValue(MinBottomProperty)
-            End Get
-            Set(ByVal value As Double)
-                Me.SetValue(MinBottomProperty, value)
-            End Set
-        End Property
-        Public Shared ReadOnly MinRightProperty As DependencyProperty = _
-            DependencyProperty.Register("MinRight", GetType(Double), GetType(MyWindowClass))
         Public Property MinRight As Double
-            Get
-                Return Me.GetValue(MinRightProperty)
-            End Get
-            Set(ByVal value As Double)
-                Me.SetValue(MinRightProperty, value)
-            End Set
-        End Property
 
         ''' <summary>
         ''' A null or empty string is ignored. MaxHeight is recomputed before the placement is

@@ -130,6 +130,8 @@ Public Class SkinManager
         Select Case Globals.UserSettings.ChartSkinName
             Case "Classic"
                 Globals.UserSettings.ChartSkin = ValraNor.Finance.FormulaSkin.Classic
+            Case "GreenWhite"
+                Globals.UserSettings.ChartSkin = ValraNor.Finance.FormulaSkin.GreenWhite
             Case "CyanGreen"
                 Globals.UserSettings.ChartSkin = ValraNor.Finance.FormulaSkin.CyanGreen
             Case "OceanBlue"

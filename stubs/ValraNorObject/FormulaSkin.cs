@@ -91,6 +91,11 @@ namespace ValraNor.Finance
             get { return Of(Color.White, Color.WhiteSmoke, Color.Gainsboro, Color.Black, Color.Gray); }
         }
 
+        public static FormulaSkin GreenWhite
+        {
+            get { return Of(Color.White, Color.Honeydew, Color.PaleGreen, Color.DarkGreen, Color.ForestGreen); }
+        }
+
         public static FormulaSkin CyanGreen
         {
             get { return Of(Color.Black, Color.DarkSlateGray, Color.Teal, Color.Cyan, Color.Green); }

@@ -205,6 +205,15 @@ Partial Public Class ChartWindow
     End Property
 
     ''' <summary>
+    ''' The position on the chart (curPosition), which the trading window's close button closes.
+    ''' </summary>
+    Public ReadOnly Property PositionOnChart() As clsPosition
+        Get
+            Return curPosition
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Only Ask and Bid changes redraw the chart. All other property changes of the instrument are
     ''' ignored.
     ''' </summary>

@@ -136,6 +136,7 @@ Partial Public Class ChartWindow
             ' fetches it again.
             If curPosition.dblPosCount = 0 Then
                 curPosition = Nothing
+                OnPropertyChanged("PositionOnChart")
             End If
         End If
         If curPosition Is Nothing Then InitializePositionLimitStop()
@@ -164,6 +165,7 @@ Partial Public Class ChartWindow
         ' and SetLSP is not called again.
         If curPosition Is Nothing Then
             curPosition = Globals.oPosData.GetPosItem(curInstrument.DispCode)
+            OnPropertyChanged("PositionOnChart")
             If curPosition IsNot Nothing Then
                 AddHandler curPosition.PropertyChanged, AddressOf UpdatePosLimitStop
                 AddHandler curPosition.LSPStatusChangedEvent, AddressOf LSPStatusChangedEventHandler
@@ -179,6 +181,7 @@ Partial Public Class ChartWindow
                 RemoveHandler curPosition.LSPStatusChangedEvent, AddressOf LSPStatusChangedEventHandler
 
                 curPosition = Globals.oPosData.GetPosItem(curInstrument.DispCode)
+                OnPropertyChanged("PositionOnChart")
                 If curPosition IsNot Nothing Then
                     AddHandler curPosition.PropertyChanged, AddressOf UpdatePosLimitStop
                     AddHandler curPosition.LSPStatusChangedEvent, AddressOf LSPStatusChangedEventHandler
@@ -425,6 +428,7 @@ Partial Public Class ChartWindow
                             RemoveHandler curPosition.PropertyChanged, AddressOf UpdatePosLimitStop
                             odf.SetLSP(0, 0, 0, False)
                             curPosition = Nothing
+                            OnPropertyChanged("PositionOnChart")
                             Exit For
                         End If
                     Next

@@ -186,14 +186,14 @@ Public Class MainWindow
     End Sub
 
     Private Sub ChartClosed(ByVal sender As Object, ByVal e As EventArgs)
-        CloseChart(DirectCast(sender, ChartWindow))
+        CloseChart(DirectCast(sender, ChartWindow), False)
     End Sub
 
     ''' <summary>
     ''' Takes the chart's pane out of the window (closing its floating window when it was the last
-    ''' pane there) and disposes of the chart.
+    ''' pane there) and disposes of the chart, unless the chart raised ChartClosed from its own Dispose.
     ''' </summary>
-    Private Sub CloseChart(ByVal chart As ChartWindow)
+    Private Sub CloseChart(ByVal chart As ChartWindow, Optional ByVal disposeChart As Boolean = True)
         RemoveHandler chart.ChartClosed, AddressOf ChartClosed
         Globals.collCharts.Remove(chart)
         Dim chartPane As ContentPane = TryCast(chart.Parent, ContentPane)
@@ -206,7 +206,7 @@ Public Class MainWindow
             End If
             chartPane.Content = Nothing
         End If
-        chart.Dispose()
+        If disposeChart Then chart.Dispose()
     End Sub
 
     ''' <summary>

@@ -42,7 +42,7 @@ namespace ValraNor.Finance.DataProvider
 
         public double[] this[string name]
         {
-            get { return this.columns.Where(c => c.Key.StartsWith(name, StringComparison.OrdinalIgnoreCase)).Select(c => c.Value).FirstOrDefault(); }
+            get { return this.columns.Where(c => name != "" && c.Key.StartsWith(name, StringComparison.OrdinalIgnoreCase)).Select(c => c.Value).FirstOrDefault(); }
         }
 
         public IDataProvider GetStock(string code)

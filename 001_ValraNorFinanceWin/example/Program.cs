@@ -5,7 +5,6 @@ namespace ValraNor.Finance.Example
     using System.Globalization;
     using System.IO;
     using System.Linq;
-    using System.Reflection;
     using System.Windows.Forms;
     using ValraNor.Finance.DataProvider;
     using ValraNor.Finance.Win;
@@ -20,8 +19,6 @@ namespace ValraNor.Finance.Example
         [STAThread]
         private static void Main(string[] args)
         {
-            // Formulas are found by name among the loaded assemblies.
-            Assembly.Load("FML.NATIVE");
             StockDataProvider[] stocks = args.Where(a => a.EndsWith(".csv")).Select(Load).ToArray();
             string[] formulas = args.Where(a => !a.EndsWith(".csv")).ToArray();
             foreach (StockDataProvider stock in stocks)

@@ -98,9 +98,11 @@ namespace ValraNor.Finance
             }
         }
 
-        // The public formula classes in the loaded assemblies that build on this library.
+        // The public formula classes in the loaded assemblies that build on this library, FML.NATIVE's
+        // (beside this library) among them.
         internal static IEnumerable<Type> FormulaTypes()
         {
+            Assembly.Load("FML.NATIVE");
             string library = typeof(FormulaBase).Assembly.GetName().Name;
             return from a in AppDomain.CurrentDomain.GetAssemblies()
                    where !a.IsDynamic && a.GetReferencedAssemblies().Any(r => r.Name == library)

@@ -11,11 +11,6 @@ public class FormulaManagerTests
 {
     private readonly FormulaManager manager = new FormulaManager();
 
-    static FormulaManagerTests()
-    {
-        System.Reflection.Assembly.Load("FML.NATIVE");
-    }
-
     private T Get<T>(string name) where T : Control
     {
         return (T) this.manager.Controls.Find(name, true)[0];

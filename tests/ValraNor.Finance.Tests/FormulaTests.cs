@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Reflection;
 using System.Windows.Forms;
 using ValraNor.Finance;
 using ValraNor.Finance.DataProvider;
@@ -11,11 +10,6 @@ using Xunit;
 
 public class FormulaTests
 {
-    static FormulaTests()
-    {
-        Assembly.Load("FML.NATIVE");
-    }
-
     // Bars of AAA on dates 1..4; BBB has no bar on date 3.
     internal static StockDataProvider Provider()
     {
@@ -153,5 +147,21 @@ public class FormulaTests
         select.ParamToTextBox(null, boxes, out name);
         Assert.Equal("", boxes[0].Text);
         Assert.False(boxes[0].Enabled);
+    }
+
+    [Fact]
+    public void RawData_WithAnEmptyName_GivesNaN()
+    {
+        Assert.Equal(new[] { double.NaN, double.NaN, double.NaN, double.NaN }, Values("RawData()"));
+    }
+
+    // In a new domain no formula is loaded until the engine loads it.
+    [Fact]
+    public void Formulas_AreFoundWithoutTheHostLoadingThem()
+    {
+        AppDomain domain = AppDomain.CreateDomain("formulas", null, AppDomain.CurrentDomain.SetupInformation);
+        domain.DoCallBack(() => AppDomain.CurrentDomain.SetData("MA", FormulaBase.GetFormulaByName("MA").FullName));
+        Assert.Equal("FML.NATIVE.MA", domain.GetData("MA"));
+        AppDomain.Unload(domain);
     }
 }

@@ -40,9 +40,9 @@ Public Class clsLoginData
     Public Property MarketMoveInterval As Double = 0.05
     Public Property MarketMoveSpread As Double = 10
 
-    ' The values of the last successful Login, which ReLogin sends again.
+    ' The values of the last successful Login, which ReLogin sends again (the password as
+    ' oClnPrms.strEncryptPsw keeps it, which a password change updates).
     Private lastUserName As String
-    Private lastPassword As String
     Private lastAccType As AccountType
     Private lastViewAccountParam As String
     Private lastLoginType As LoginTypesEnum
@@ -73,7 +73,6 @@ Public Class clsLoginData
             If result <> DTError.NoError Then Return result
 
             lastUserName = userName
-            lastPassword = password
             lastAccType = accType
             lastViewAccountParam = viewAccountParam
             lastLoginType = loginType
@@ -106,7 +105,7 @@ Public Class clsLoginData
         If lastUserName Is Nothing Then Return DTError.ObjectNotSet
         TryingToLogin = True
         Try
-            Dim result As DTError = SendLogin(lastUserName, lastPassword, lastAccType, lastViewAccountParam, lastLoginType, True)
+            Dim result As DTError = SendLogin(lastUserName, Util1.myDeCript(oClnPrms.strEncryptPsw), lastAccType, lastViewAccountParam, lastLoginType, True)
             If result = DTError.NoError Then
                 Globals.loginCurrentServerCount = 0
             Else

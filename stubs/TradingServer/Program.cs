@@ -15,8 +15,6 @@
 //   - Withdrawal.asp commands other than W=1/W=9 (frmWithdrawal): W=2 new bank account (N,C,BC,BN,S) -> *WNACC* new id,
 //     W=3 edit (ID,N,C,BC,BN,S) -> *WUACC* id, W=4 delete (ID) -> *WDACC* 0, W=5 request (A=amount,AID=account) -> *WSREQ* OK,
 //     W=7 cancel request (RID) -> *WCANC* OK.
-//   - Change password: oP/nP arrive scrambled by the client (Util1.myCript); they are opaque tokens here: nP is stored as
-//     given, the old password can't be checked (no decoder is written), login keeps checking data.txt's password.
 //   - Master-account client user/password fields are sent empty (the client runs them through its descrambler).
 //   - No chat operator exists: a chat request becomes active, messages are stored, no answers arrive (*EMPTY*).
 // Not served: the old Level 2 pages (L2ARInst, L2GetOrd, L2NewOrd, L2ExecOrd, L2InstSpred, L2UpdateOrd; reachable only
@@ -55,7 +53,7 @@ class Chat { public long Id; public int Status; public List<(long Id, DateTime D
 
 class User
 {
-    public string Login, Psw, Name, Cur, PswToken; public int AccType, Wrong; public long ClnId, AccSid; public double Balance;
+    public string Login, Psw, Name, Cur; public int AccType, Wrong; public long ClnId, AccSid; public double Balance;
     public Dictionary<string, string> Flags = new();
     public bool Locked, ChangePassword, Afr;
     public Dictionary<string, Acc> Accs = new(); public List<AccOp> Ops = new();
@@ -97,6 +95,33 @@ static class Program
     static double Pip(Instr i) => Math.Pow(10, -(i.Kind is 2 or 4 or 5 && i.Round > 0 ? i.Round - 1 : i.Round));
     static double Units(Instr i, double cnt) => i.Kind is 2 or 4 ? cnt * FxUnit : cnt;
     static string Fr(string h, string body) => h + body + "*endp*";
+
+    // The protocol's salted encoding of credentials (the client's Util1.myCript/myDeCript): a random salt w (23..105) as two
+    // hex digits, then two hex bytes a character, 33 + f and 33 + st - f (st = w + position mod 50 + code, f = st \ 2 + 1..16),
+    // then "1". MyDeCript gives null for what is not in that form.
+    static string MyCript(string s)
+    {
+        int w = Rnd.Next(23, 106);
+        var sb = new StringBuilder(w.ToString("X2"));
+        for (int l = 1; l <= s.Length; l++)
+        {
+            int st = w + l % 50 + s[l - 1], f = st / 2 + Rnd.Next(1, 17);
+            sb.Append((33 + f).ToString("X2")).Append((33 + st - f).ToString("X2"));
+        }
+        return sb.Append('1').ToString();
+    }
+    static string MyDeCript(string s)
+    {
+        try
+        {
+            var sb = new StringBuilder();
+            int w = Convert.ToInt32(s[..2], 16);
+            for (int i = 2, l = 1; i + 4 < s.Length; i += 4, l++)
+                sb.Append((char)(Convert.ToInt32(s.Substring(i, 2), 16) + Convert.ToInt32(s.Substring(i + 2, 2), 16) - 66 - w - l % 50));
+            return sb.ToString();
+        }
+        catch (Exception) { return null; }
+    }
 
     static void Main(string[] args)
     {
@@ -708,9 +733,10 @@ static class Program
     // ---------------------------------------------------------------- password, rollover, calendar, chat, news, signals
     static string ChangePsw(User u, Dictionary<string, string> q)
     {
-        string oP = Q(q, "oP"), nP = Q(q, "nP");
-        if (oP == "" || nP == "" || oP == nP) return "*ERROR*";
-        u.PswToken = nP; u.ChangePassword = false;
+        string oP = MyDeCript(Q(q, "oP")), nP = MyDeCript(Q(q, "nP"));
+        if (string.IsNullOrEmpty(nP) || oP == nP) return "*ERROR*";
+        if (oP != u.Psw) return "*ERROR*wrong password";
+        u.Psw = nP; u.ChangePassword = false;
         return "*NOERROR*";
     }
 

@@ -283,4 +283,12 @@ Public Class JobTests
             Assert.Equal(reply.Item2, Run(window, "KeepWalking"))
         Next
     End Sub
+
+    <Fact> Public Sub ReLoginSendsTheChangedPassword()
+        Srv.Replies("ChangePsw") = "*CHPSW(end)**NOERROR**endp*"
+        Dim window As New frmChangePassword With {.oldPassword = "pw", .newPassword = "new", .newPassword1 = "new"}
+        Run(window, "btnChangePsw_Click", Nothing, Nothing)
+        Assert.Equal(DTError.NoError, Globals.oLoginData.ReLogin(True))
+        Assert.Contains(Srv.Asked, Function(q) q.StartsWith("clnLogin.asp?U=demo&P=new&"))
+    End Sub
 End Class

@@ -83,7 +83,7 @@ Public Class frmForgotPassword
 
 
             ' Company names are compared in lower case. Only evtatra_sb posts sb as "1"; the
-            ' others post it empty.
+            ' others post it empty. Any other company posts to its own server's URL_ForgotPsw.
             If companyName = "quarara" Then
                 passSendPostUrl = "https://www.broker-main.example/functions/reset-password-request.asp"
             ElseIf companyName = "evtatra" Then
@@ -91,6 +91,8 @@ Public Class frmForgotPassword
             ElseIf companyName = "evtatra_sb" Then
                 passSendPostUrl = "https://www.broker-uk.example/functions/reset-password-request.asp"
                 sb = "1"
+            Else
+                passSendPostUrl = If(Me.Demo, Company.defServerDemo, Company.defServerLive) & URL_ForgotPsw
             End If
 
             ' Maps the UI locale ID to the site's language code, e.g. 3082 gives "es". Unlisted

@@ -18,7 +18,7 @@
 //   - Master-account client user/password fields are sent empty (the client runs them through its descrambler).
 //   - No chat operator exists: a chat request becomes active, messages are stored, no answers arrive (*EMPTY*).
 // Not served: the old Level 2 pages (L2ARInst, L2GetOrd, L2NewOrd, L2ExecOrd, L2InstSpred, L2UpdateOrd; reachable only
-// from frmTest, which nothing opens), ForgotPsw (the client posts to a fixed outside host) and the browser-only pages
+// from frmTest, which nothing opens) and the browser-only pages
 // MA_SlaveClnPos.asp / MA_SlaveClnAccounts.asp. Chart pages answer in the chart-designer stand-in's format
 // (the top of stubs/ValraNorObject/ChartData.cs), with an empty body when the session is missing.
 using System.Globalization;
@@ -241,6 +241,7 @@ static class Program
     {
         if (page == "Startup.asp") return Lng(Q(q, "V")) < Lng(Set["minVersion"]) ? "0*This version is no longer supported.*" : "1**";
         if (page == "Redirect.asp") return "Page " + Q(q, "ID") + " of the trading-server stand-in.";
+        if (page == "ForgotPsw.asp") return ForgotPsw(ctx);
         if (page == "clnLogin.asp") return Login(ctx, q);
         var cookie = ctx.Request.Cookies["SID"];
         Session s = cookie == null ? null : Sessions.GetValueOrDefault(cookie.Value);
@@ -738,6 +739,18 @@ static class Program
         if (oP != u.Psw) return "*ERROR*wrong password";
         u.Psw = nP; u.ChangePassword = false;
         return "*NOERROR*";
+    }
+
+    // frmForgotPassword's form POST (accType demo/original, userName, email): the JSON it reads, from the user's e-mail.
+    static string ForgotPsw(HttpListenerContext ctx)
+    {
+        var f = System.Web.HttpUtility.ParseQueryString(new StreamReader(ctx.Request.InputStream).ReadToEnd());
+        var u = Users.FirstOrDefault(x => x.Login == f["userName"] && x.AccType == (f["accType"] == "demo" ? 0 : 1));
+        bool ok = u != null && u.F("mail") != "" && string.Equals(u.F("mail"), f["email"], StringComparison.OrdinalIgnoreCase);
+        return System.Text.Json.JsonSerializer.Serialize(new
+        {
+            success = ok, errMessage = ok ? "Your password was sent to " + u.F("mail") + "." : "The user name and e-mail address match no account."
+        });
     }
 
     static string Afr(User u, Dictionary<string, string> q)

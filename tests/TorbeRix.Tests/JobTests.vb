@@ -291,4 +291,11 @@ Public Class JobTests
         Assert.Equal(DTError.NoError, Globals.oLoginData.ReLogin(True))
         Assert.Contains(Srv.Asked, Function(q) q.StartsWith("clnLogin.asp?U=demo&P=new&"))
     End Sub
+
+    <Fact> Public Sub ForgottenPasswordIsAskedOfTheCompanyServer()
+        Srv.Replies("ForgotPsw") = "{""success"":true,""errMessage"":""Sent""}"
+        Dim window = Open(Of frmForgotPassword)(AccountType.Demo)
+        Run(window, "btnSendPassClick")
+        Assert.Contains("ForgotPsw.asp", Srv.Asked)
+    End Sub
 End Class

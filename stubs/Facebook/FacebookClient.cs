@@ -14,11 +14,14 @@ namespace Facebook
             AccessToken = accessToken;
         }
 
-        // No sign-in service answers here: the result holds no fields, so the client's
-        // ContainsKey("email") check finds no e-mail.
+        // No sign-in service answers here: an access token stands for the account of the same
+        // e-mail address (as it comes in the redirect's fragment, escaped), which "/me" answers
+        // with; an empty token holds no fields.
         public IDictionary<string, object> Get(string path)
         {
-            return new Dictionary<string, object>();
+            var result = new Dictionary<string, object>();
+            if (path == "/me" && !string.IsNullOrEmpty(AccessToken)) result["email"] = System.Uri.UnescapeDataString(AccessToken);
+            return result;
         }
     }
 }

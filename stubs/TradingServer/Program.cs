@@ -67,6 +67,7 @@ class User
 class Session
 {
     public string Sid; public User U; public bool View, NewsSent;
+    public bool Social;
     public Dictionary<string, (double, double)> Sent = new(); public List<string> Signals = new();
     public HashSet<long> L2Subs = new(); public Dictionary<long, HashSet<long>> L2Shown = new(); public int L2Col;
 }
@@ -265,7 +266,7 @@ static class Program
             "CancelOrder.asp" or "CancelGATOrder.asp" => Cancel(u, Lng(Q(q, "OID")), page == "CancelGATOrder.asp"),
             "NewOrderRequote.asp" => Requote(u, Lng(Q(q, "OI"))), "CondOrdrs.asp" => Cond(u, q),
             "PosHistory.asp" => PosHistory(u, q), "PosStat.asp" => PosStat(u, q), "getOpenPrices.asp" => OpenPrices(q),
-            "ChangePsw.asp" => ChangePsw(u, q), "AFR.asp" => Afr(u, q), "getECal.asp" => ECalendar(),
+            "ChangePsw.asp" => ChangePsw(s, q), "AFR.asp" => Afr(u, q), "getECal.asp" => ECalendar(),
             "Chat.asp" => ChatPage(u, q), "Withdrawal.asp" => Withdrawal(u, q), "MasterAccClients.asp" => Master(u, q),
             "Level2LP.asp" => Level2(s, q), "Level2NewOrder.asp" => L2New(u, q), "CancelL2Order.asp" => L2Cancel(u, Lng(Q(q, "OID"))),
             "Level2Orders.asp" => L2Orders(u, q), "Level2ExecOrders.asp" => L2ExecList(u, Lng(Q(q, "OI"))),
@@ -329,15 +330,16 @@ static class Program
     static string Login(HttpListenerContext ctx, Dictionary<string, string> q)
     {
         const string H = "*LOGIN(end)*";
-        var named = Users.Where(x => x.Login == Q(q, "U")).ToList();
+        bool social = Q(q, "LT") is not ("" or "0");  // a Facebook/Google login (LoginTypesEnum): U is the e-mail it gave
+        var named = Users.Where(x => social ? x.F("mail") == Q(q, "U") : x.Login == Q(q, "U")).ToList();
         var u = named.FirstOrDefault(x => x.AccType.ToString() == Q(q, "AT"));
         if (u == null) return Fr(H, named.Count > 0 ? "!ERROR!NOPERMITION" : "!ERROR!ERRUSR");
         if (u.F("noPlatform") == "1") return Fr(H, "!ERROR!NOPERMITION");
         if (u.F("ip") != "" && u.F("ip") != ctx.Request.RemoteEndPoint.Address.ToString()) return Fr(H, "!ERROR!");
         if (u.Locked) return Fr(H, "!ERROR!ERRMAXTR");
-        if (Q(q, "P") != u.Psw) { u.Locked = ++u.Wrong >= 5; return Fr(H, "!ERROR!ERRPSW"); }
+        if (!social && Q(q, "P") != u.Psw) { u.Locked = ++u.Wrong >= 5; return Fr(H, "!ERROR!ERRPSW"); }
         u.Wrong = 0;
-        var s = new Session { Sid = Guid.NewGuid().ToString("N"), U = u, View = Q(q, "VA") == "Y" };
+        var s = new Session { Sid = Guid.NewGuid().ToString("N"), U = u, View = Q(q, "VA") == "Y", Social = social };
         Sessions[s.Sid] = s;
         ctx.Response.Headers.Add("Set-Cookie", "SID=" + s.Sid + "; path=/");
         string b(bool v) => v ? "1" : "0";
@@ -732,12 +734,13 @@ static class Program
         .Select(i => string.Join("*", i.Id, i.Feed, P(i.OpenPx - i.Spread / 2, i), P(i.OpenPx + i.Spread / 2, i), i.Round) + "!"));
 
     // ---------------------------------------------------------------- password, rollover, calendar, chat, news, signals
-    static string ChangePsw(User u, Dictionary<string, string> q)
+    // A social login's session has no password of the user's to check (frmChangePassword sends what it has).
+    static string ChangePsw(Session s, Dictionary<string, string> q)
     {
         string oP = MyDeCript(Q(q, "oP")), nP = MyDeCript(Q(q, "nP"));
         if (string.IsNullOrEmpty(nP) || oP == nP) return "*ERROR*";
-        if (oP != u.Psw) return "*ERROR*wrong password";
-        u.Psw = nP; u.ChangePassword = false;
+        if (!s.Social && oP != s.U.Psw) return "*ERROR*wrong password";
+        s.U.Psw = nP; s.U.ChangePassword = false;
         return "*NOERROR*";
     }
 

@@ -74,7 +74,7 @@ Public Class clsLayoutsHolder
 
             If result IsNot Nothing Then
                 AddHandler Globals.DeltaEvents.LogOutEvent,
-                    Sub() result.SaveLayouts()
+                    Sub() If Not result.DontSaveOnLogout Then result.SaveLayouts()
 
                 'Updating data grid layouts to current version.
                 Try

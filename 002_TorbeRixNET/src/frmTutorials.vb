@@ -36,11 +36,11 @@ Partial Public Class frmTutorials
     End Sub
 
     Private Sub Next_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-
+        brdNext_MouseDown(sender, Nothing)
     End Sub
 
     Private Sub Prev_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-
+        brdPrev_MouseDown(sender, Nothing)
     End Sub
     Private Sub btnStart_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         ' The Start button sits in the item template with Tag bound to Type, so the Tag says which

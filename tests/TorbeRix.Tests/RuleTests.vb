@@ -109,4 +109,14 @@ Public Class RuleTests
         Globals.oSignalsData.UpdateSignals("", False)
         Assert.True(Until(Function() message = Globals.GetErrorDescr(-27)))
     End Sub
+
+    <Fact> Public Sub LayoutsOpenedFromAFileAreNotSavedAtLogout()
+        Dim opened = String.Format("{0}\Opened.dat", Globals.UserSettingsPath), saved = String.Format("{0}\UserLayouts.dat", Globals.UserSettingsPath)
+        Call New clsLayoutsHolder().SaveLayouts(opened)
+        Globals.DeltaEvents = New EventsClass
+        clsLayoutsHolder.LoadLayouts(opened).DontSaveOnLogout = True ' as the layout editor opens a file
+        IO.File.Delete(saved)
+        Globals.DeltaEvents.RaiseLogOutEvent()
+        Assert.False(IO.File.Exists(saved))
+    End Sub
 End Class

@@ -16,7 +16,7 @@
 //     W=3 edit (ID,N,C,BC,BN,S) -> *WUACC* id, W=4 delete (ID) -> *WDACC* 0, W=5 request (A=amount,AID=account) -> *WSREQ* OK,
 //     W=7 cancel request (RID) -> *WCANC* OK.
 //   - Master-account client user/password fields are sent empty (the client runs them through its descrambler).
-//   - No chat operator exists: a chat request becomes active, messages are stored, no answers arrive (*EMPTY*).
+//   - Chat: the operator of data.txt's chat line invites the user (an "x" quote signal) and answers on the N=4 poll.
 // Not served: the old Level 2 pages (L2ARInst, L2GetOrd, L2NewOrd, L2ExecOrd, L2InstSpred, L2UpdateOrd; reachable only
 // from frmTest, which nothing opens) and the browser-only pages
 // MA_SlaveClnPos.asp / MA_SlaveClnAccounts.asp. Chart pages answer in the chart-designer stand-in's format
@@ -49,7 +49,7 @@ class WAcc { public long Id; public string Num, Cur, Code, Bank, Swift; }
 class WReq { public long Id, AccId; public double Amount; public DateTime Date; public int Status; }
 class Scheme { public long Id; public string Name, Descr; public bool Active; }
 class Member { public long Scheme; public User Slave; public double Units; public int Priority; public bool Active; public string TS; }
-class Chat { public long Id; public int Status; public List<(long Id, DateTime Date, string Text)> Msgs = new(); }
+class Chat { public long Id; public int Status, Said; public List<(long Id, DateTime Date, string Text)> Msgs = new(); }
 
 class User
 {
@@ -67,7 +67,7 @@ class User
 class Session
 {
     public string Sid; public User U; public bool View, NewsSent;
-    public bool Social;
+    public bool Social, Invited; public DateTime Since = DateTime.Now;
     public Dictionary<string, (double, double)> Sent = new(); public List<string> Signals = new();
     public HashSet<long> L2Subs = new(); public Dictionary<long, HashSet<long>> L2Shown = new(); public int L2Col;
 }
@@ -80,6 +80,7 @@ static class Program
     static readonly List<User> Users = new();
     static readonly Dictionary<string, Session> Sessions = new();
     static readonly List<string[]> Lps = new(), ECal = new(), News = new();
+    static readonly List<string[]> Chats = new();
     static readonly Dictionary<string, string> Set = new();
     static long lastId = 1000, lastTicks;
     static readonly Random Rnd = new();
@@ -152,6 +153,7 @@ static class Program
                 case "lp": Lps.Add(f); break;
                 case "ecal": ECal.Add(f); break;
                 case "news": News.Add(f); break;
+                case "chat": Chats.Add(f); break;
                 case "instr":
                     var i = new Instr
                     {
@@ -423,6 +425,12 @@ static class Program
         }
         var sig = new List<string> { "1" + D(DateTime.Now), "2" + D(DateTime.Now) };
         if (!s.NewsSent && News.Count > 0) { sig.Add("n1"); s.NewsSent = true; }
+        var chat = Chats.FirstOrDefault(c => c[1] == s.U.Login);
+        if (!s.Invited && chat != null && DateTime.Now >= s.Since.AddSeconds(Dbl(chat[2])))
+        {
+            s.Invited = true;  // the operator invites each session once, unless a chat is open
+            if (s.U.Chat?.Status != 1) { s.U.Chat = new Chat { Id = NewId() }; sig.Add("x" + s.U.Chat.Id); }
+        }
         sig.AddRange(s.Signals); s.Signals.Clear();
         if (s.L2Subs.Count > 0) sig.Add("f" + L2Feed(s, s.L2Subs));
         return string.Join("!", recs) + "[" + string.Join("*", sig);
@@ -784,7 +792,14 @@ static class Program
                 u.Chat.Msgs.Add(m);
                 if (m.Item3 == "[Exit]") u.Chat.Status = 2;
                 return m.Item1 + "*" + D(m.Item2);
-            default: return u.Chat == null ? "*NOTFOUND*" : "*EMPTY*";
+            default:
+                if (u.Chat == null) return "*NOTFOUND*";
+                // The operator's messages of data.txt: the first once the chat is open, each next after the user's next one.
+                var ops = Chats.FirstOrDefault(c => c[1] == u.Login)?.Skip(3).ToList() ?? new();
+                var said = new List<string>();
+                while (u.Chat.Said <= u.Chat.Msgs.Count && u.Chat.Said < ops.Count)
+                    said.Add(string.Join("*#*", NewId(), WebUtility.HtmlEncode(ops[u.Chat.Said++]), D(DateTime.Now)));
+                return said.Count == 0 ? "*EMPTY*" : string.Join("!#!", said);
         }
     }
 

@@ -80,7 +80,7 @@ static class Program
     static readonly List<User> Users = new();
     static readonly Dictionary<string, Session> Sessions = new();
     static readonly List<string[]> Lps = new(), ECal = new(), News = new();
-    static readonly List<string[]> Chats = new();
+    static readonly List<string[]> Chats = new(), Ads = new();
     static readonly Dictionary<string, string> Set = new();
     static long lastId = 1000, lastTicks;
     static readonly Random Rnd = new();
@@ -154,6 +154,7 @@ static class Program
                 case "ecal": ECal.Add(f); break;
                 case "news": News.Add(f); break;
                 case "chat": Chats.Add(f); break;
+                case "ad": Ads.Add(f); break;
                 case "instr":
                     var i = new Instr
                     {
@@ -245,6 +246,9 @@ static class Program
         if (page == "Startup.asp") return Lng(Q(q, "V")) < Lng(Set["minVersion"]) ? "0*This version is no longer supported.*" : "1**";
         if (page == "Redirect.asp") return "Page " + Q(q, "ID") + " of the trading-server stand-in.";
         if (page == "ForgotPsw.asp") return ForgotPsw(ctx);
+        // The advertising panel's ads; AdvertisePanel keeps one character before the JSON array and drops the last one.
+        if (page == "Advertise.asp")
+            return "\n" + System.Text.Json.JsonSerializer.Serialize(Ads.Select(a => new { title = a[1], tagtitle = a[2], descr = a[3], cls = a[4], urlnet = a[5], addtype = a[6] })) + "\n";
         if (page == "clnLogin.asp") return Login(ctx, q);
         var cookie = ctx.Request.Cookies["SID"];
         Session s = cookie == null ? null : Sessions.GetValueOrDefault(cookie.Value);

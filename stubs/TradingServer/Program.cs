@@ -15,12 +15,10 @@
 //   - Withdrawal.asp commands other than W=1/W=9 (frmWithdrawal): W=2 new bank account (N,C,BC,BN,S) -> *WNACC* new id,
 //     W=3 edit (ID,N,C,BC,BN,S) -> *WUACC* id, W=4 delete (ID) -> *WDACC* 0, W=5 request (A=amount,AID=account) -> *WSREQ* OK,
 //     W=7 cancel request (RID) -> *WCANC* OK.
-//   - Change password: oP/nP arrive scrambled by the client (Util1.myCript); they are opaque tokens here: nP is stored as
-//     given, the old password can't be checked (no decoder is written), login keeps checking data.txt's password.
 //   - Master-account client user/password fields are sent empty (the client runs them through its descrambler).
-//   - No chat operator exists: a chat request becomes active, messages are stored, no answers arrive (*EMPTY*).
+//   - Chat: the operator of data.txt's chat line invites the user (an "x" quote signal) and answers on the N=4 poll.
 // Not served: the old Level 2 pages (L2ARInst, L2GetOrd, L2NewOrd, L2ExecOrd, L2InstSpred, L2UpdateOrd; reachable only
-// from frmTest, which nothing opens), ForgotPsw (the client posts to a fixed outside host) and the browser-only pages
+// from frmTest, which nothing opens) and the browser-only pages
 // MA_SlaveClnPos.asp / MA_SlaveClnAccounts.asp. Chart pages answer in the chart-designer stand-in's format
 // (the top of stubs/ValraNorObject/ChartData.cs), with an empty body when the session is missing.
 using System.Globalization;
@@ -51,11 +49,11 @@ class WAcc { public long Id; public string Num, Cur, Code, Bank, Swift; }
 class WReq { public long Id, AccId; public double Amount; public DateTime Date; public int Status; }
 class Scheme { public long Id; public string Name, Descr; public bool Active; }
 class Member { public long Scheme; public User Slave; public double Units; public int Priority; public bool Active; public string TS; }
-class Chat { public long Id; public int Status; public List<(long Id, DateTime Date, string Text)> Msgs = new(); }
+class Chat { public long Id; public int Status, Said; public List<(long Id, DateTime Date, string Text)> Msgs = new(); }
 
 class User
 {
-    public string Login, Psw, Name, Cur, PswToken; public int AccType, Wrong; public long ClnId, AccSid; public double Balance;
+    public string Login, Psw, Name, Cur; public int AccType, Wrong; public long ClnId, AccSid; public double Balance;
     public Dictionary<string, string> Flags = new();
     public bool Locked, ChangePassword, Afr;
     public Dictionary<string, Acc> Accs = new(); public List<AccOp> Ops = new();
@@ -69,6 +67,7 @@ class User
 class Session
 {
     public string Sid; public User U; public bool View, NewsSent;
+    public bool Social, Invited; public DateTime Since = DateTime.Now;
     public Dictionary<string, (double, double)> Sent = new(); public List<string> Signals = new();
     public HashSet<long> L2Subs = new(); public Dictionary<long, HashSet<long>> L2Shown = new(); public int L2Col;
 }
@@ -81,6 +80,7 @@ static class Program
     static readonly List<User> Users = new();
     static readonly Dictionary<string, Session> Sessions = new();
     static readonly List<string[]> Lps = new(), ECal = new(), News = new();
+    static readonly List<string[]> Chats = new(), Ads = new();
     static readonly Dictionary<string, string> Set = new();
     static long lastId = 1000, lastTicks;
     static readonly Random Rnd = new();
@@ -97,6 +97,33 @@ static class Program
     static double Pip(Instr i) => Math.Pow(10, -(i.Kind is 2 or 4 or 5 && i.Round > 0 ? i.Round - 1 : i.Round));
     static double Units(Instr i, double cnt) => i.Kind is 2 or 4 ? cnt * FxUnit : cnt;
     static string Fr(string h, string body) => h + body + "*endp*";
+
+    // The protocol's salted encoding of credentials (the client's Util1.myCript/myDeCript): a random salt w (23..105) as two
+    // hex digits, then two hex bytes a character, 33 + f and 33 + st - f (st = w + position mod 50 + code, f = st \ 2 + 1..16),
+    // then "1". MyDeCript gives null for what is not in that form.
+    static string MyCript(string s)
+    {
+        int w = Rnd.Next(23, 106);
+        var sb = new StringBuilder(w.ToString("X2"));
+        for (int l = 1; l <= s.Length; l++)
+        {
+            int st = w + l % 50 + s[l - 1], f = st / 2 + Rnd.Next(1, 17);
+            sb.Append((33 + f).ToString("X2")).Append((33 + st - f).ToString("X2"));
+        }
+        return sb.Append('1').ToString();
+    }
+    static string MyDeCript(string s)
+    {
+        try
+        {
+            var sb = new StringBuilder();
+            int w = Convert.ToInt32(s[..2], 16);
+            for (int i = 2, l = 1; i + 4 < s.Length; i += 4, l++)
+                sb.Append((char)(Convert.ToInt32(s.Substring(i, 2), 16) + Convert.ToInt32(s.Substring(i + 2, 2), 16) - 66 - w - l % 50));
+            return sb.ToString();
+        }
+        catch (Exception) { return null; }
+    }
 
     static void Main(string[] args)
     {
@@ -126,6 +153,8 @@ static class Program
                 case "lp": Lps.Add(f); break;
                 case "ecal": ECal.Add(f); break;
                 case "news": News.Add(f); break;
+                case "chat": Chats.Add(f); break;
+                case "ad": Ads.Add(f); break;
                 case "instr":
                     var i = new Instr
                     {
@@ -216,6 +245,10 @@ static class Program
     {
         if (page == "Startup.asp") return Lng(Q(q, "V")) < Lng(Set["minVersion"]) ? "0*This version is no longer supported.*" : "1**";
         if (page == "Redirect.asp") return "Page " + Q(q, "ID") + " of the trading-server stand-in.";
+        if (page == "ForgotPsw.asp") return ForgotPsw(ctx);
+        // The advertising panel's ads; AdvertisePanel keeps one character before the JSON array and drops the last one.
+        if (page == "Advertise.asp")
+            return "\n" + System.Text.Json.JsonSerializer.Serialize(Ads.Select(a => new { title = a[1], tagtitle = a[2], descr = a[3], cls = a[4], urlnet = a[5], addtype = a[6] })) + "\n";
         if (page == "clnLogin.asp") return Login(ctx, q);
         var cookie = ctx.Request.Cookies["SID"];
         Session s = cookie == null ? null : Sessions.GetValueOrDefault(cookie.Value);
@@ -239,7 +272,7 @@ static class Program
             "CancelOrder.asp" or "CancelGATOrder.asp" => Cancel(u, Lng(Q(q, "OID")), page == "CancelGATOrder.asp"),
             "NewOrderRequote.asp" => Requote(u, Lng(Q(q, "OI"))), "CondOrdrs.asp" => Cond(u, q),
             "PosHistory.asp" => PosHistory(u, q), "PosStat.asp" => PosStat(u, q), "getOpenPrices.asp" => OpenPrices(q),
-            "ChangePsw.asp" => ChangePsw(u, q), "AFR.asp" => Afr(u, q), "getECal.asp" => ECalendar(),
+            "ChangePsw.asp" => ChangePsw(s, q), "AFR.asp" => Afr(u, q), "getECal.asp" => ECalendar(),
             "Chat.asp" => ChatPage(u, q), "Withdrawal.asp" => Withdrawal(u, q), "MasterAccClients.asp" => Master(u, q),
             "Level2LP.asp" => Level2(s, q), "Level2NewOrder.asp" => L2New(u, q), "CancelL2Order.asp" => L2Cancel(u, Lng(Q(q, "OID"))),
             "Level2Orders.asp" => L2Orders(u, q), "Level2ExecOrders.asp" => L2ExecList(u, Lng(Q(q, "OI"))),
@@ -303,15 +336,16 @@ static class Program
     static string Login(HttpListenerContext ctx, Dictionary<string, string> q)
     {
         const string H = "*LOGIN(end)*";
-        var named = Users.Where(x => x.Login == Q(q, "U")).ToList();
+        bool social = Q(q, "LT") is not ("" or "0");  // a Facebook/Google login (LoginTypesEnum): U is the e-mail it gave
+        var named = Users.Where(x => social ? x.F("mail") == Q(q, "U") : x.Login == Q(q, "U")).ToList();
         var u = named.FirstOrDefault(x => x.AccType.ToString() == Q(q, "AT"));
         if (u == null) return Fr(H, named.Count > 0 ? "!ERROR!NOPERMITION" : "!ERROR!ERRUSR");
         if (u.F("noPlatform") == "1") return Fr(H, "!ERROR!NOPERMITION");
         if (u.F("ip") != "" && u.F("ip") != ctx.Request.RemoteEndPoint.Address.ToString()) return Fr(H, "!ERROR!");
         if (u.Locked) return Fr(H, "!ERROR!ERRMAXTR");
-        if (Q(q, "P") != u.Psw) { u.Locked = ++u.Wrong >= 5; return Fr(H, "!ERROR!ERRPSW"); }
+        if (!social && Q(q, "P") != u.Psw) { u.Locked = ++u.Wrong >= 5; return Fr(H, "!ERROR!ERRPSW"); }
         u.Wrong = 0;
-        var s = new Session { Sid = Guid.NewGuid().ToString("N"), U = u, View = Q(q, "VA") == "Y" };
+        var s = new Session { Sid = Guid.NewGuid().ToString("N"), U = u, View = Q(q, "VA") == "Y", Social = social };
         Sessions[s.Sid] = s;
         ctx.Response.Headers.Add("Set-Cookie", "SID=" + s.Sid + "; path=/");
         string b(bool v) => v ? "1" : "0";
@@ -395,6 +429,12 @@ static class Program
         }
         var sig = new List<string> { "1" + D(DateTime.Now), "2" + D(DateTime.Now) };
         if (!s.NewsSent && News.Count > 0) { sig.Add("n1"); s.NewsSent = true; }
+        var chat = Chats.FirstOrDefault(c => c[1] == s.U.Login);
+        if (!s.Invited && chat != null && DateTime.Now >= s.Since.AddSeconds(Dbl(chat[2])))
+        {
+            s.Invited = true;  // the operator invites each session once, unless a chat is open
+            if (s.U.Chat?.Status != 1) { s.U.Chat = new Chat { Id = NewId() }; sig.Add("x" + s.U.Chat.Id); }
+        }
         sig.AddRange(s.Signals); s.Signals.Clear();
         if (s.L2Subs.Count > 0) sig.Add("f" + L2Feed(s, s.L2Subs));
         return string.Join("!", recs) + "[" + string.Join("*", sig);
@@ -706,12 +746,26 @@ static class Program
         .Select(i => string.Join("*", i.Id, i.Feed, P(i.OpenPx - i.Spread / 2, i), P(i.OpenPx + i.Spread / 2, i), i.Round) + "!"));
 
     // ---------------------------------------------------------------- password, rollover, calendar, chat, news, signals
-    static string ChangePsw(User u, Dictionary<string, string> q)
+    // A social login's session has no password of the user's to check (frmChangePassword sends what it has).
+    static string ChangePsw(Session s, Dictionary<string, string> q)
     {
-        string oP = Q(q, "oP"), nP = Q(q, "nP");
-        if (oP == "" || nP == "" || oP == nP) return "*ERROR*";
-        u.PswToken = nP; u.ChangePassword = false;
+        string oP = MyDeCript(Q(q, "oP")), nP = MyDeCript(Q(q, "nP"));
+        if (string.IsNullOrEmpty(nP) || oP == nP) return "*ERROR*";
+        if (!s.Social && oP != s.U.Psw) return "*ERROR*wrong password";
+        s.U.Psw = nP; s.U.ChangePassword = false;
         return "*NOERROR*";
+    }
+
+    // frmForgotPassword's form POST (accType demo/original, userName, email): the JSON it reads, from the user's e-mail.
+    static string ForgotPsw(HttpListenerContext ctx)
+    {
+        var f = System.Web.HttpUtility.ParseQueryString(new StreamReader(ctx.Request.InputStream).ReadToEnd());
+        var u = Users.FirstOrDefault(x => x.Login == f["userName"] && x.AccType == (f["accType"] == "demo" ? 0 : 1));
+        bool ok = u != null && u.F("mail") != "" && string.Equals(u.F("mail"), f["email"], StringComparison.OrdinalIgnoreCase);
+        return System.Text.Json.JsonSerializer.Serialize(new
+        {
+            success = ok, errMessage = ok ? "Your password was sent to " + u.F("mail") + "." : "The user name and e-mail address match no account."
+        });
     }
 
     static string Afr(User u, Dictionary<string, string> q)
@@ -742,7 +796,14 @@ static class Program
                 u.Chat.Msgs.Add(m);
                 if (m.Item3 == "[Exit]") u.Chat.Status = 2;
                 return m.Item1 + "*" + D(m.Item2);
-            default: return u.Chat == null ? "*NOTFOUND*" : "*EMPTY*";
+            default:
+                if (u.Chat == null) return "*NOTFOUND*";
+                // The operator's messages of data.txt: the first once the chat is open, each next after the user's next one.
+                var ops = Chats.FirstOrDefault(c => c[1] == u.Login)?.Skip(3).ToList() ?? new();
+                var said = new List<string>();
+                while (u.Chat.Said <= u.Chat.Msgs.Count && u.Chat.Said < ops.Count)
+                    said.Add(string.Join("*#*", NewId(), WebUtility.HtmlEncode(ops[u.Chat.Said++]), D(DateTime.Now)));
+                return said.Count == 0 ? "*EMPTY*" : string.Join("!#!", said);
         }
     }
 

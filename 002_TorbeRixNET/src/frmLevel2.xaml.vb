@@ -67,6 +67,7 @@ Partial Public Class frmLevel2
         AddHandler l2Model.PropertyChanged, AddressOf L2ViewModel_PropertyChanged
         AddHandler Globals.DeltaEvents.SaveGridCustomization, AddressOf DeltaEvents_SaveGridCustomization
         AddHandler Globals.DeltaEvents.DataRecordPresenterDoubleClick, AddressOf xamDG_MouseDoubleClick
+        l2Model.AreSegaSeAboniraiZaQuotesReceived()
 
         Quantity = 1
     End Sub

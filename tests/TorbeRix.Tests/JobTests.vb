@@ -283,4 +283,14 @@ Public Class JobTests
             Assert.Equal(reply.Item2, Run(window, "KeepWalking"))
         Next
     End Sub
+
+    <Fact> Public Sub Level2BookFollowsTheQuotes()
+        Dim eurusd = Quoted()
+        Dim book As New clsLevel2ViewModel(eurusd)
+        ' As after an earlier window: the rows' class handler is a WPF delegate, which the shim can't make.
+        GetType(frmLevel2).GetField("recordDoubleClickRegistered", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, True)
+        Open(Of frmLevel2)(book)
+        Srv.Replies("QCurr") = "*QUOTE(end)*0*EURUSD*b1.2*a1.2002[*endp*"
+        Assert.True(Until(Function() book.BuyOffers.Any(Function(o) o.Price > 1.15))) ' the dealer's offer
+    End Sub
 End Class

@@ -22,7 +22,9 @@ Imports System.Net
 ''' 23 allow L2 STP, 24 max CFDs, 25 max conditional orders, 26 max L2 windows, 27 master account,
 ''' 28 in DS, 29 demo chat, 30 must change password, 31 conditional orders fee, 32 auto futures
 ''' rollover, 33 server time, 34 base server time (dd.MM.yyyy HH:mm:ss), 35 view account. Flags are
-''' 0/1, numbers have "." decimals. The reply sets the session cookie that every later request sends.
+''' 0/1, numbers have "." decimals. After the record, two "!" sections: the Level 2 fees and the Level 2
+''' providers, as clsLevel2OrdersData.LoadL2Params reads them. The reply sets the session cookie that
+''' every later request sends.
 ''' </remarks>
 Public Class clsLoginData
     Private Const LOGIN_HEADER As String = "*LOGIN(end)*"
@@ -46,6 +48,8 @@ Public Class clsLoginData
     Private lastAccType As AccountType
     Private lastViewAccountParam As String
     Private lastLoginType As LoginTypesEnum
+    ' The Level 2 sections of the last login reply, which the new data holders load.
+    Private l2Fees, l2Providers As String
 
     Public Sub New()
         AddHandler Globals.DeltaEvents.StopDataClasses, AddressOf StopDataClasses
@@ -179,11 +183,14 @@ Public Class clsLoginData
             Return DTError.SystemError
         End If
 
-        Dim f() As String = strBody.Split("#"c)
-        If f.Length < LOGIN_FIELDS Then
+        Dim sections() As String = strBody.Split("!"c)
+        Dim f() As String = sections(0).Split("#"c)
+        If f.Length < LOGIN_FIELDS OrElse sections.Length < 3 Then
             errLogin = strBody
             Return DTError.BadData
         End If
+        l2Fees = sections(1)
+        l2Providers = sections(2)
 
         Dim cln As New clsClient
         cln.clnID = CLng(f(0))
@@ -255,6 +262,8 @@ Public Class clsLoginData
         Globals.oLastOrdersData = New clsLastOrdersData
         Globals.oLevel2Data = New clsLevel2Data
         Globals.oLevel2OrdersData = New clsLevel2OrdersData
+        Dim l2Error As String = Globals.oLevel2OrdersData.LoadL2Params(l2Fees, l2Providers)
+        If l2Error <> "" Then WriteToErrorLog("clsLoginData: " & l2Error)
         Globals.oECalData = New clsECalData
         Globals.oNewsData = New clsNewsData
         Globals.oSignalsData = New Signals.clsSignalsData

@@ -316,12 +316,14 @@ static class Program
         ctx.Response.Headers.Add("Set-Cookie", "SID=" + s.Sid + "; path=/");
         string b(bool v) => v ? "1" : "0";
         var now = D(DateTime.Now);
+        // After the record, the Level 2 fees (data.txt) and the providers (a first "#" group the client skips, then
+        // "*"-separated "="-fields), as the client's clsLevel2OrdersData.LoadL2Params reads them.
         return Fr(H, string.Join("#",
             u.ClnId, u.AccSid, u.Login, u.Name, "D" + u.ClnId, u.Cur, 100000, u.AccType,
             1, 1, 1, 1, 1, 1, 1, 0, 1, 0,
             1, 1, 1, 1, u.F("l2") == "1" ? 1 : 0, u.F("l2") == "1" ? 1 : 0,
             50, 20, 3, b(u.F("master") == "1"), 1, b(u.F("demoChat") == "1"), b(u.ChangePassword), 1, b(u.Afr),
-            now, now, b(s.View)));
+            now, now, b(s.View)) + "!" + Set["l2Fees"] + "!0#" + string.Join("*", Providers.Select(p => string.Join("=", p))));
     }
 
     // ---------------------------------------------------------------- instruments and quotes
@@ -862,6 +864,10 @@ static class Program
         return D(DateTime.Now) + "{" + ++s.L2Col + "{" + string.Join("{", blocks);
     }
 
+    // The Level 2 providers (id, long name, short name, min qty, divisor, max qty): the dealer, the smart provider, the lp lines.
+    static IEnumerable<string[]> Providers => new[] { new[] { "0", "Dealer", "DS", "1000", "1", "10000000" },
+        new[] { "1", "Smart Provider", "SMART", "1000", "1", "10000000" } }.Concat(Lps.Select(lp => lp[1..7]));
+
     static string Level2(Session s, Dictionary<string, string> q)
     {
         var u = s.U;
@@ -872,8 +878,7 @@ static class Program
         var i = Instrs.FirstOrDefault(x => x.Id == Lng(Q(q, "ID")));
         if (i == null) return "*ERROR*";
         s.L2Subs.Add(i.Id); s.L2Shown.Remove(i.Id);
-        string prov = string.Join("!", new[] { "0#Dealer#DS#1000#1#10000000", "1#Smart Provider#SMART#1000#1#10000000" }
-            .Concat(Lps.Select(lp => string.Join("#", lp[1], lp[2], lp[3], lp[4], lp[5], lp[6]))));
+        string prov = string.Join("!", Providers.Select(p => string.Join("#", p)));
         return prov + "*x#1000000#1000000#" + N(i.Spread) + "*" + L2Feed(s, new[] { i.Id });
     }
 

@@ -11,7 +11,7 @@ Imports TorbeRix.NET
 Public MustInherit Class ClientTest
     Protected Shared ReadOnly Srv As Server
     Protected Const Order55 = "55#7#03.06.2024 10:00:00#03.06.2024 10:00:00#5#1#EURUSD#1000#1.09#B#2#1.09#0#2#0#N#0#EUR/USD#2#USD#Euro#5#0200#0#0#0#0#0#1#0#0"
-    Protected Const LoginReply = "*LOGIN(end)*7#70#demo#Demo#E7#USD#1000#0#1#1#1#1#1#1#1#0#0#0#1#1#1#1#1#1#5#10#2#0#0#1#0#0#0#03.06.2024 09:00:00#03.06.2024 10:00:00#0*endp*"
+    Protected Const LoginReply = "*LOGIN(end)*7#70#demo#Demo#E7#USD#1000#0#1#1#1#1#1#1#1#0#0#0#1#1#1#1#1#1#5#10#2#0#0#1#0#0#0#03.06.2024 09:00:00#03.06.2024 10:00:00#0!10000=25*100000000=20#10000=0.5*100000000=0.4!0#2=Bank=BNK=1000=1=5000000*endp*"
 
     Shared Sub New()
         WpfShim.Install()

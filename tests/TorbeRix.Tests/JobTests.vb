@@ -284,6 +284,11 @@ Public Class JobTests
         Next
     End Sub
 
+    <Fact> Public Sub Level2FeesAndProvidersLoadAtLogin()
+        Assert.Equal("BNK", Globals.oLevel2OrdersData.GetProviderItem(2).ShortName)
+        Assert.Equal(0.5, CType(Globals.oLevel2OrdersData.collL2Fees("T5*Q10000"), Classes.clsL2Fee).dblL2FeeCoeff)
+    End Sub
+
     <Fact> Public Sub Level2BookFollowsTheQuotes()
         Dim eurusd = Quoted()
         Dim book As New clsLevel2ViewModel(eurusd)

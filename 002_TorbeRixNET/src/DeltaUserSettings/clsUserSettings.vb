@@ -326,7 +326,17 @@ Namespace DeltaUserSettings
             Set(ByVal value As Double)
                 _WatchWinWidth = value
                 OnPropertyChanged("WatchWinWidth")
+                OnPropertyChanged("WatchWinHeight")
             End Set
+        End Property
+
+        ''' <summary>
+        ''' The watch-quotes tiles' height, kept at widthHeighRatio to WatchWinWidth (saved with it).
+        ''' </summary>
+        Public ReadOnly Property WatchWinHeight As Double
+            Get
+                Return WatchWinWidth / widthHeighRatio
+            End Get
         End Property
 
         Private _TileWidth As Double = 200

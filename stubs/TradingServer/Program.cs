@@ -412,11 +412,13 @@ static class Program
         return "OK";
     }
 
+    // The category tree as frmAddInstruments reads it: a root named by the kind (crosses under majors, 2), children
+    // "header#type#" whose type the catalogue's field 6 names (here the subcategory).
     static string RegSec(Dictionary<string, string> q)
     {
-        if (Q(q, "A") != "0") return string.Join("!", Instrs.Select(i => i.Cat + "*" + i.Sub).Distinct());
+        if (Q(q, "A") != "0") return string.Join("!", Instrs.Select(i => (i.Kind == 4 ? 2 : i.Kind) + "*" + i.Sub + "#" + i.Sub + "#").Distinct());
         return string.Join("!", Instrs.Where(i => string.CompareOrdinal(i.TS, Q(q, "TS")) > 0).Select(i =>
-            string.Join("*", i.Id, i.Disp, i.Kind, i.Name, i.Sub, i.Cat, i.Cat, i.TS, i.Feed, 1, i.Name + " " + i.Feed)));
+            string.Join("*", i.Id, i.Disp, i.Kind, i.Name, i.Sub, i.Cat, i.Sub, i.TS, i.Feed, 1, i.Name + " " + i.Feed)));
     }
 
     static string AddRemove(User u, Dictionary<string, string> q)

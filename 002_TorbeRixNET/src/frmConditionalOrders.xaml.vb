@@ -363,7 +363,7 @@ Partial Public Class frmConditionalOrders
     End Sub
 
     Private Sub closeNewOrder_Click(sender As Object, e As RoutedEventArgs)
-
+        ShowOrdersTree()
     End Sub
 
     Private Sub imgAllInstruments_MouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)

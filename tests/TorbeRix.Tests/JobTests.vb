@@ -298,4 +298,19 @@ Public Class JobTests
         Run(window, "btnSendPassClick")
         Assert.Contains("ForgotPsw.asp", Srv.Asked)
     End Sub
+
+    <Fact> Public Sub Level2FeesAndProvidersLoadAtLogin()
+        Assert.Equal("BNK", Globals.oLevel2OrdersData.GetProviderItem(2).ShortName)
+        Assert.Equal(0.5, CType(Globals.oLevel2OrdersData.collL2Fees("T5*Q10000"), Classes.clsL2Fee).dblL2FeeCoeff)
+    End Sub
+
+    <Fact> Public Sub Level2BookFollowsTheQuotes()
+        Dim eurusd = Quoted()
+        Dim book As New clsLevel2ViewModel(eurusd)
+        ' As after an earlier window: the rows' class handler is a WPF delegate, which the shim can't make.
+        GetType(frmLevel2).GetField("recordDoubleClickRegistered", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, True)
+        Open(Of frmLevel2)(book)
+        Srv.Replies("QCurr") = "*QUOTE(end)*0*EURUSD*b1.2*a1.2002[*endp*"
+        Assert.True(Until(Function() book.BuyOffers.Any(Function(o) o.Price > 1.15))) ' the dealer's offer
+    End Sub
 End Class

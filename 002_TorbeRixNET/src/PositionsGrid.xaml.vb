@@ -257,7 +257,7 @@ Partial Public Class PositionsGrid
             ' the count is turned into lots. CLng rounds half to even, so 2.5 lots opens an order
             ' for 2.
             Dim newCount As Long = CLng(Math.Abs(pos.dblPosCount))
-            If (pos.IntKind = InstrKindEnum.FX) Or (pos.IntKind = InstrKindEnum.Futures) Then
+            If (pos.IntKind = InstrumentKind.Majors) Or (pos.IntKind = InstrumentKind.Crosses) Or (pos.IntKind = InstrKindEnum.Futures) Then
                 newCount = CLng(Math.Abs(pos.dblPosCount) / BASE_LOT)
             End If
 
@@ -376,13 +376,16 @@ Partial Public Class PositionsGrid
     End Sub
 
     ''' <summary>
-    ''' Closes by sending a market order on the opposite side for the absolute grid amount. A count
-    ''' above zero sells (-1), a count below zero buys (1), and a zero count sends nothing and
+    ''' Closes by sending a market order on the opposite side for the absolute grid amount, FX in
+    ''' lots. A count above zero sells (-1), a count below zero buys (1), and a zero count sends nothing and
     ''' returns Nothing. A declined confirmation, an unknown instrument or an exception also return
     ''' Nothing, and each of these restores the close button.
     ''' </summary>
     Private Function ClosePosition(ByVal position As clsPosition) As clsNewOrd
         Dim sngBuySell As Integer = 0
+        ' The grid shows FX in units, an order takes lots (clsNewOrd multiplies by lngOneLot).
+        Dim qty As Double = Math.Abs(position.GridPosCount)
+        If position.IntKind = InstrumentKind.Majors Or position.IntKind = InstrumentKind.Crosses Then qty = qty / oClnPrms.lngOneLot
         Try
             If position.dblPosCount > 0 Then
                 sngBuySell = -1
@@ -394,19 +397,19 @@ Partial Public Class PositionsGrid
                 Dim instr As clsInstr = calc.getInstrByInstrID(position.lngInstrID)
                 If instr IsNot Nothing Then
 
-                    If oNewOrdsData.ConfirmMarketOrder(instr, Math.Abs(position.GridPosCount), CType(sngBuySell, BuySell), Me.Name) Then
+                    If oNewOrdsData.ConfirmMarketOrder(instr, qty, CType(sngBuySell, BuySell), Me.Name) Then
                         Dim ord As clsNewOrd
 
                         ' A logical position passes its own lngClnPosID to the order. Any other
                         ' position passes 0 with the following flag set to True instead.
                         If position.IsLogicalPos Then
                             ord = oNewOrdsData.CreateNewOrder(position.lngInstrID, position.strDispCode,
-                                        CType(sngBuySell, BuySell), Math.Abs(position.GridPosCount), position.dblCurPrice, 0,
+                                        CType(sngBuySell, BuySell), qty, position.dblCurPrice, 0,
                                         OrdType.Market, OrdValidity.Day, UserSettings.ClickAndDeal,
                                         1, 0, False, Nothing, True, position.lngClnPosID, False, False)
                         Else
                             ord = oNewOrdsData.CreateNewOrder(position.lngInstrID, position.strDispCode,
-                                        CType(sngBuySell, BuySell), Math.Abs(position.GridPosCount), position.dblCurPrice, 0,
+                                        CType(sngBuySell, BuySell), qty, position.dblCurPrice, 0,
                                         OrdType.Market, OrdValidity.Day, UserSettings.ClickAndDeal,
                                         0, 0, False, Nothing, True, 0, True, False)
                         End If

@@ -53,14 +53,17 @@ Public Class frmClosePosition
         ' A master account's close-all is sent with MSO 3, which the order checks against the
         ' active scheme; any other close with MSO 0.
         Dim intMSO As Integer = If(isMACloseAll, 3, 0)
+        ' The window shows FX in units, an order takes lots (clsNewOrd multiplies by lngOneLot).
+        Dim qty As Double = Math.Abs(Position.GridPosCount)
+        If Position.IntKind = InstrumentKind.Majors Or Position.IntKind = InstrumentKind.Crosses Then qty = qty / oClnPrms.lngOneLot
         If Position.IsLogicalPos Then
             oNewOrdsData.CreateNewOrder(Position.lngInstrID, Position.strDispCode,
-                        CType(sngBuySell, BuySell), Math.Abs(Position.GridPosCount), Position.dblCurPrice, 0,
+                        CType(sngBuySell, BuySell), qty, Position.dblCurPrice, 0,
                         OrdType.Market, OrdValidity.Day, UserSettings.ClickAndDeal,
                         1, intMSO, False, Nothing, True, Position.lngClnPosID, False, False)
         Else
             oNewOrdsData.CreateNewOrder(Position.lngInstrID, Position.strDispCode,
-                        CType(sngBuySell, BuySell), Math.Abs(Position.GridPosCount), Position.dblCurPrice, 0,
+                        CType(sngBuySell, BuySell), qty, Position.dblCurPrice, 0,
                         OrdType.Market, OrdValidity.Day, UserSettings.ClickAndDeal,
                         0, intMSO, False, Nothing, True, 0, True, False)
         End If

@@ -317,7 +317,7 @@ static class Program
         string b(bool v) => v ? "1" : "0";
         var now = D(DateTime.Now);
         return Fr(H, string.Join("#",
-            u.ClnId, u.AccSid, u.Login, u.Name, "D" + u.ClnId, u.Cur, 100000, u.AccType,
+            u.ClnId, u.AccSid, u.Login, u.Name, "D" + u.ClnId, u.Cur, FxUnit, u.AccType,
             1, 1, 1, 1, 1, 1, 1, 0, 1, 0,
             1, 1, 1, 1, u.F("l2") == "1" ? 1 : 0, u.F("l2") == "1" ? 1 : 0,
             50, 20, 3, b(u.F("master") == "1"), 1, b(u.F("demoChat") == "1"), b(u.ChangePassword), 1, b(u.Afr),

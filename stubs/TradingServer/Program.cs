@@ -269,7 +269,7 @@ static class Program
             foreach (var day in u.Ops.Where(o => o.Name == "Realized P/L").GroupBy(o => o.Date.Date))
             {
                 double open = cum, hi = cum, lo = cum;
-                foreach (var o in day) { cum += o.Credit - o.Debit; hi = Math.Max(hi, cum); lo = Math.Min(lo, cum); }
+                foreach (var o in day) { cum += o.Debit - o.Credit; hi = Math.Max(hi, cum); lo = Math.Min(lo, cum); }
                 lines.Add(string.Join(",", D(day.Key), N(open), N(hi), N(lo), N(cum), day.Count()));
             }
             return string.Join("\r\n", lines);
@@ -441,9 +441,10 @@ static class Program
     {
         if (!u.Accs.TryGetValue(cur, out var a)) u.Accs[cur] = a = new Acc { Cur = cur };
         a.Total = Math.Round(a.Total + amount, 2);
-        if (amount >= 0) a.Credit = Math.Round(a.Credit + amount, 2); else a.Debit = Math.Round(a.Debit - amount, 2);
+        // As the client reads an account: field 6 (debit) the deposits, field 7 (credit) the withdrawals; P/L only in the total.
+        if (name != "Realized P/L") { if (amount >= 0) a.Debit = Math.Round(a.Debit + amount, 2); else a.Credit = Math.Round(a.Credit - amount, 2); }
         a.TS = Ts();
-        u.Ops.Add(new AccOp { Id = NewId(), Date = DateTime.Now, Name = name, Cur = cur, Note = note, Credit = Math.Max(amount, 0), Debit = Math.Max(-amount, 0) });
+        u.Ops.Add(new AccOp { Id = NewId(), Date = DateTime.Now, Name = name, Cur = cur, Note = note, Debit = Math.Max(amount, 0), Credit = Math.Max(-amount, 0) });
     }
 
     static string Accounts(User u, string ts) => string.Join("!", u.Accs.Values.Where(a => string.CompareOrdinal(a.TS, ts) > 0)

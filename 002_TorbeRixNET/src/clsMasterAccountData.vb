@@ -130,7 +130,7 @@ Public Class clsMasterAccountData
         arrResponse = Split(strResponse, "*")
 
         ' A response with fewer than six "*" sections is ignored, and Parse still returns 0.
-        ' An "EMPTY" section leaves that part of the data as it was.
+        ' An "EMPTY" section of schemes or members is an empty list; the others leave their data.
         If arrResponse.Length >= 6 Then
 
             ' Sections are parsed in a fixed order. Schemes must exist before scheme members
@@ -140,13 +140,9 @@ Public Class clsMasterAccountData
                 intResultMark = ParseClients(arrResponse(1))
             End If
 
-            If Not arrResponse(0) = "EMPTY" Then
-                intResultMark = ParseSchemes(arrResponse(0))
-            End If
+            intResultMark = ParseSchemes(If(arrResponse(0) = "EMPTY", "", arrResponse(0)))
 
-            If Not arrResponse(2) = "EMPTY" Then
-                intResultMark = ParseSchemeClients(arrResponse(2))
-            End If
+            intResultMark = ParseSchemeClients(If(arrResponse(2) = "EMPTY", "", arrResponse(2)))
 
             ' Fields 3 and 4 are counts. A non-numeric value jumps to L0, so Parse returns 1
             ' and balances are not parsed.

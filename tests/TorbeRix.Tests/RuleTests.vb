@@ -109,4 +109,12 @@ Public Class RuleTests
         Globals.oSignalsData.UpdateSignals("", False)
         Assert.True(Until(Function() message = Globals.GetErrorDescr(-27)))
     End Sub
+
+    <Fact> Public Sub AnEmptySchemesSectionRemovesTheLastScheme()
+        Dim data As New clsMasterAccountData
+        data.Parse("*MACLN(end)*0#3#Main#Y#split!*EMPTY*EMPTY*0*0*EMPTY*endp*")
+        Assert.Single(data.Schemes)
+        data.Parse("*MACLN(end)*EMPTY*EMPTY*EMPTY*0*0*EMPTY*endp*")
+        Assert.Empty(data.Schemes)
+    End Sub
 End Class

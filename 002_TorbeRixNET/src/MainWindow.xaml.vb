@@ -35,6 +35,8 @@ Public Class MainWindow
             btnLevel2Orders.Visibility = Visibility.Collapsed
         End If
         If Not Globals.oClnPrms.isMasterAccount Then btnMasterAccount.Visibility = Visibility.Collapsed
+        ' A master account's view computes its schemes' totals, which the split preview and close-all read.
+        If Globals.oClnPrms.isMasterAccount Then ContentPane_MasterAccount.Content = New MasterAccountClientsView
 
         Dim instruments As New ListCollectionView(Globals.oInstData.Collection)
         instruments.SortDescriptions.Add(New SortDescription("DispCode", ListSortDirection.Ascending))

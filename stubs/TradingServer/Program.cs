@@ -17,11 +17,10 @@
 //     W=7 cancel request (RID) -> *WCANC* OK.
 //   - Change password: oP/nP arrive scrambled by the client (Util1.myCript); they are opaque tokens here: nP is stored as
 //     given, the old password can't be checked (no decoder is written), login keeps checking data.txt's password.
-//   - Master-account client user/password fields are sent empty (the client runs them through its descrambler).
+//   - Master-account client user/password fields are encoded as the client's Util1.myCript encodes (Crypt).
 //   - No chat operator exists: a chat request becomes active, messages are stored, no answers arrive (*EMPTY*).
 // Not served: the old Level 2 pages (L2ARInst, L2GetOrd, L2NewOrd, L2ExecOrd, L2InstSpred, L2UpdateOrd; reachable only
-// from frmTest, which nothing opens), ForgotPsw (the client posts to a fixed outside host) and the browser-only pages
-// MA_SlaveClnPos.asp / MA_SlaveClnAccounts.asp. Chart pages answer in the chart-designer stand-in's format
+// from frmTest, which nothing opens) and ForgotPsw (the client posts to a fixed outside host). Chart pages answer in the chart-designer stand-in's format
 // (the top of stubs/ValraNorObject/ChartData.cs), with an empty body when the session is missing.
 using System.Globalization;
 using System.Net;
@@ -97,6 +96,27 @@ static class Program
     static double Pip(Instr i) => Math.Pow(10, -(i.Kind is 2 or 4 or 5 && i.Round > 0 ? i.Round - 1 : i.Round));
     static double Units(Instr i, double cnt) => i.Kind is 2 or 4 ? cnt * FxUnit : cnt;
     static string Fr(string h, string body) => h + body + "*endp*";
+
+    // The protocol's salted encoding of credentials, both ways (the client's Util1.myCript / myDeCript): a hex salt w,
+    // then per character c at 1-based place l two hex bytes 33+f and 33+(w+l%50+c)-f, f a random half, then "1".
+    static string Crypt(string s)
+    {
+        int w = Rnd.Next(23, 106); var sb = new StringBuilder(w.ToString("X2"));
+        for (int l = 1; l <= s.Length; l++)
+        {
+            int st = w + l % 50 + s[l - 1], f = st / 2 + Rnd.Next(1, 17);
+            sb.Append((33 + f).ToString("X2")).Append((33 + st - f).ToString("X2"));
+        }
+        return sb + "1";
+    }
+    static string Decrypt(string s)
+    {
+        var sb = new StringBuilder();
+        if (s.Length < 3 || !int.TryParse(s[..2], NumberStyles.HexNumber, IC, out int w)) return "";
+        for (int i = 2, l = 1; i + 4 < s.Length; i += 4, l++)
+            sb.Append((char)(Convert.ToInt32(s.Substring(i, 2), 16) + Convert.ToInt32(s.Substring(i + 2, 2), 16) - 66 - w - l % 50));
+        return sb.ToString();
+    }
 
     static void Main(string[] args)
     {
@@ -216,6 +236,7 @@ static class Program
     {
         if (page == "Startup.asp") return Lng(Q(q, "V")) < Lng(Set["minVersion"]) ? "0*This version is no longer supported.*" : "1**";
         if (page == "Redirect.asp") return "Page " + Q(q, "ID") + " of the trading-server stand-in.";
+        if (page is "MA_SlaveClnPos.asp" or "MA_SlaveClnAccounts.asp") return SlavePage(page, q);
         if (page == "clnLogin.asp") return Login(ctx, q);
         var cookie = ctx.Request.Cookies["SID"];
         Session s = cookie == null ? null : Sessions.GetValueOrDefault(cookie.Value);
@@ -821,10 +842,22 @@ static class Program
         string sec<T>(IEnumerable<T> items, Func<T, string> rec) { var r = string.Concat(items.Select(x => "x#" + rec(x) + "!")); return r == "" ? "EMPTY" : r; }
         return string.Join("*",
             sec(u.Schemes, x => string.Join("#", x.Id, x.Name, x.Active ? "Y" : "N", x.Descr)),
-            sec(slaves, x => string.Join("#", x.ClnId, x.AccSid, "D" + x.ClnId, x.Name, x.Cur, 1, "", "")),
+            sec(slaves, x => string.Join("#", x.ClnId, x.AccSid, "D" + x.ClnId, x.Name, x.Cur, 1, Crypt(x.Login), Crypt(x.Psw))),
             sec(u.Members, m => string.Join("#", m.Scheme, m.Slave.ClnId, m.Slave.AccSid, "D" + m.Slave.ClnId, m.Slave.Name, N(m.Units), m.Priority, m.TS, m.Slave.Cur, m.Active ? "Y" : "N")),
             u.Orders.Count(o => !o.Gat && o.Status is 1 or 2), u.Orders.Count(o => o.Gat && o.Status is 1 or 2),
             sec(slaves, x => string.Join("#", x.AccSid, N(x.Accs.GetValueOrDefault(x.Cur)?.Total ?? 0), D(DateTime.Now))));
+    }
+
+    // A slave's positions or accounts as the master's browser opens them (MasterAccountClientsView): the master signs in
+    // with its client id, user name and password encoded (CID, CUN, CP); A is the slave's account. Plain text, as Redirect.asp.
+    static string SlavePage(string page, Dictionary<string, string> q)
+    {
+        var m = Users.FirstOrDefault(x => x.F("master") == "1" && x.ClnId.ToString() == Decrypt(Q(q, "CID")) && x.Login == Decrypt(Q(q, "CUN")) && x.Psw == Decrypt(Q(q, "CP")));
+        var s = Users.FirstOrDefault(x => m != null && x.F("masterOf") == m.Login && x.AccSid == Lng(Q(q, "A")));
+        if (s == null) return "No such account of yours.";
+        return page == "MA_SlaveClnPos.asp"
+            ? $"Positions of {s.Name} ({s.AccSid})\n" + string.Concat(s.Roots.Values.Where(p => p.Cnt != 0).Select(p => $"{p.I.Disp} {N(p.Cnt)} at {N(p.Avg)}\n"))
+            : $"Accounts of {s.Name} ({s.AccSid})\n" + string.Concat(s.Accs.Values.Select(a => $"{a.Cur} total {N(a.Total)}, deposits {N(a.Debit)}, withdrawals {N(a.Credit)}\n"));
     }
 
     // ---------------------------------------------------------------- Level 2 (market depth)

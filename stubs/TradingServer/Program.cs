@@ -38,7 +38,7 @@ class AccOp { public long Id; public DateTime Date; public string Name, Cur, Not
 class Pos { public long Id; public Instr I; public double Cnt, Avg, Stop, Limit, Win; public int Tr; public string TS; public DateTime Date; public long OpenOrd; public int OpenType; }
 class Order
 {
-    public long Id, Hpi; public Instr I; public int Type, Valid, BS, Status; public double Cnt, P1, P2, Price, OldCnt, OldAvg;
+    public long Id, Hpi; public Instr I; public int Type, Valid, BS, Status, Mso; public double Cnt, P1, P2, Price, OldCnt, OldAvg;
     public DateTime Date, Place, ExecAt; public string TS; public bool Gat;
 }
 class CondNode { public long Id, Root, Parent, ExeId; public Instr I; public double P1, P2, Cnt; public int Type, BS, Status; public DateTime Date, Place; }
@@ -598,7 +598,7 @@ static class Program
         var o = new Order
         {
             Id = NewId(), I = i, Type = type, Valid = (int)Lng(Q(q, "Valid")), BS = bs, Cnt = Units(i, Dbl(Q(q, "Cnt"))), P1 = Dbl(Q(q, "Pr")),
-            P2 = Dbl(Q(q, "Pr1")), Hpi = Lng(Q(q, "hpi")), Date = DateTime.Now, Place = DateTime.Now, Status = 1, Gat = gat, ExecAt = ed, TS = Ts()
+            P2 = Dbl(Q(q, "Pr1")), Hpi = Lng(Q(q, "hpi")), Mso = (int)Lng(Q(q, "MSO")), Date = DateTime.Now, Place = DateTime.Now, Status = 1, Gat = gat, ExecAt = ed, TS = Ts()
         };
         u.Orders.Add(o);
         if (gat) o.Status = 2;
@@ -624,6 +624,28 @@ static class Program
         Fill(u, o.I, o.BS * o.Cnt, px, o.Id, o.Type, o.Hpi, out o.OldCnt, out o.OldAvg);
         o.Status = 3; o.Price = px; o.Date = DateTime.Now; o.TS = Ts();
         Push(u, $"s{o.Id}#2#{(o.Type == 1 ? 12 : o.Type)}#{P(px, o.I)}"); Push(u, "u1");
+        if (o.Mso is 1 or 3) Split(u, o, px);
+    }
+
+    // A master order (MSO 1, close-all 3) fills for the active scheme's members as the client's split preview computes it
+    // (clsMasterAccountData.CalcSlavesOrderQty): the order's lots divided by the scheme's units, times each member's
+    // units, the rest in priority order, each member taking at most its units of it.
+    static void Split(User u, Order o, double px)
+    {
+        var sc = u.Schemes.FirstOrDefault(x => x.Active);
+        var ms = u.Members.Where(m => sc != null && m.Scheme == sc.Id && m.Active && m.Units > 0).OrderBy(m => m.Priority).ToList();
+        long n = (long)Math.Round(o.Cnt / Units(o.I, 1)), total = (long)Math.Round(ms.Sum(m => m.Units)), left = n;
+        if (total <= 0) return;
+        double rest = n - n / total * total;
+        foreach (var m in ms)
+        {
+            if (left < 1) break;
+            double share = n / total * m.Units + Math.Min(rest, m.Units);
+            rest -= Math.Min(rest, m.Units);
+            if (share <= 0) continue;
+            var so = new Order { Id = NewId(), I = o.I, Type = 1, Valid = 1, BS = o.BS, Cnt = Units(o.I, share), Date = DateTime.Now, Place = DateTime.Now, Status = 1 };
+            m.Slave.Orders.Add(so); Exec(m.Slave, so, px); left -= (long)share;
+        }
     }
 
     static string Cancel(User u, long id, bool gat)

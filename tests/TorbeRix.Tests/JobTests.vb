@@ -283,4 +283,15 @@ Public Class JobTests
             Assert.Equal(reply.Item2, Run(window, "KeepWalking"))
         Next
     End Sub
+
+    <Fact> Public Sub ClosingAnFXPositionOrdersItsUnitsAsLots()
+        Srv.Replies("clnPos") = Pos31
+        Srv.Replies("NewOrder") = "*NEWOR(end)*4712!0502!{ReqID}*endp*"
+        Quoted()
+        Globals.oPosData = New clsPositionsData
+        Assert.True(Until(Function() Globals.oPosData.GetPosItemByID(31) IsNot Nothing))
+        Run(Open(Of frmClosePosition)(Globals.oPosData.GetPosItemByID(31), False), "btnClose_Click", Nothing, Nothing)
+        ' 2000 units are 2 lots of lngOneLot 1000, which clsNewOrd sends as they are (BASE_LOT 1000).
+        Assert.True(Until(Function() Srv.Asked.Any(Function(q) q.StartsWith("NewOrder.asp?") AndAlso q.Contains("&Cnt=2&ICode=EUR/USD&Type=1&Valid=1&BS=-1&"))))
+    End Sub
 End Class

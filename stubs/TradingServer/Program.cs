@@ -15,11 +15,10 @@
 //   - Withdrawal.asp commands other than W=1/W=9 (frmWithdrawal): W=2 new bank account (N,C,BC,BN,S) -> *WNACC* new id,
 //     W=3 edit (ID,N,C,BC,BN,S) -> *WUACC* id, W=4 delete (ID) -> *WDACC* 0, W=5 request (A=amount,AID=account) -> *WSREQ* OK,
 //     W=7 cancel request (RID) -> *WCANC* OK.
-//   - Master-account client user/password fields are sent empty (the client runs them through its descrambler).
+//   - Master-account client user/password fields are encoded as the client's Util1.myCript encodes (MyCript).
 //   - Chat: the operator of data.txt's chat line invites the user (an "x" quote signal) and answers on the N=4 poll.
 // Not served: the old Level 2 pages (L2ARInst, L2GetOrd, L2NewOrd, L2ExecOrd, L2InstSpred, L2UpdateOrd; reachable only
-// from frmTest, which nothing opens) and the browser-only pages
-// MA_SlaveClnPos.asp / MA_SlaveClnAccounts.asp. Chart pages answer in the chart-designer stand-in's format
+// from frmTest, which nothing opens). Chart pages answer in the chart-designer stand-in's format
 // (the top of stubs/ValraNorObject/ChartData.cs), with an empty body when the session is missing.
 using System.Globalization;
 using System.Net;
@@ -37,7 +36,7 @@ class AccOp { public long Id; public DateTime Date; public string Name, Cur, Not
 class Pos { public long Id; public Instr I; public double Cnt, Avg, Stop, Limit, Win; public int Tr; public string TS; public DateTime Date; public long OpenOrd; public int OpenType; }
 class Order
 {
-    public long Id, Hpi; public Instr I; public int Type, Valid, BS, Status; public double Cnt, P1, P2, Price, OldCnt, OldAvg;
+    public long Id, Hpi; public Instr I; public int Type, Valid, BS, Status, Mso; public double Cnt, P1, P2, Price, OldCnt, OldAvg;
     public DateTime Date, Place, ExecAt; public string TS; public bool Gat;
 }
 class CondNode { public long Id, Root, Parent, ExeId; public Instr I; public double P1, P2, Cnt; public int Type, BS, Status; public DateTime Date, Place; }
@@ -249,6 +248,7 @@ static class Program
         // The advertising panel's ads; AdvertisePanel keeps one character before the JSON array and drops the last one.
         if (page == "Advertise.asp")
             return "\n" + System.Text.Json.JsonSerializer.Serialize(Ads.Select(a => new { title = a[1], tagtitle = a[2], descr = a[3], cls = a[4], urlnet = a[5], addtype = a[6] })) + "\n";
+        if (page is "MA_SlaveClnPos.asp" or "MA_SlaveClnAccounts.asp") return SlavePage(page, q);
         if (page == "clnLogin.asp") return Login(ctx, q);
         var cookie = ctx.Request.Cookies["SID"];
         Session s = cookie == null ? null : Sessions.GetValueOrDefault(cookie.Value);
@@ -302,7 +302,7 @@ static class Program
             foreach (var day in u.Ops.Where(o => o.Name == "Realized P/L").GroupBy(o => o.Date.Date))
             {
                 double open = cum, hi = cum, lo = cum;
-                foreach (var o in day) { cum += o.Credit - o.Debit; hi = Math.Max(hi, cum); lo = Math.Min(lo, cum); }
+                foreach (var o in day) { cum += o.Debit - o.Credit; hi = Math.Max(hi, cum); lo = Math.Min(lo, cum); }
                 lines.Add(string.Join(",", D(day.Key), N(open), N(hi), N(lo), N(cum), day.Count()));
             }
             return string.Join("\r\n", lines);
@@ -353,7 +353,7 @@ static class Program
         // After the record, the Level 2 fees (data.txt) and the providers (a first "#" group the client skips, then
         // "*"-separated "="-fields), as the client's clsLevel2OrdersData.LoadL2Params reads them.
         return Fr(H, string.Join("#",
-            u.ClnId, u.AccSid, u.Login, u.Name, "D" + u.ClnId, u.Cur, 100000, u.AccType,
+            u.ClnId, u.AccSid, u.Login, u.Name, "D" + u.ClnId, u.Cur, FxUnit, u.AccType,
             1, 1, 1, 1, 1, 1, 1, 0, 1, 0,
             1, 1, 1, 1, u.F("l2") == "1" ? 1 : 0, u.F("l2") == "1" ? 1 : 0,
             50, 20, 3, b(u.F("master") == "1"), 1, b(u.F("demoChat") == "1"), b(u.ChangePassword), 1, b(u.Afr),
@@ -485,9 +485,10 @@ static class Program
     {
         if (!u.Accs.TryGetValue(cur, out var a)) u.Accs[cur] = a = new Acc { Cur = cur };
         a.Total = Math.Round(a.Total + amount, 2);
-        if (amount >= 0) a.Credit = Math.Round(a.Credit + amount, 2); else a.Debit = Math.Round(a.Debit - amount, 2);
+        // As the client reads an account: field 6 (debit) the deposits, field 7 (credit) the withdrawals; P/L only in the total.
+        if (name != "Realized P/L") { if (amount >= 0) a.Debit = Math.Round(a.Debit + amount, 2); else a.Credit = Math.Round(a.Credit - amount, 2); }
         a.TS = Ts();
-        u.Ops.Add(new AccOp { Id = NewId(), Date = DateTime.Now, Name = name, Cur = cur, Note = note, Credit = Math.Max(amount, 0), Debit = Math.Max(-amount, 0) });
+        u.Ops.Add(new AccOp { Id = NewId(), Date = DateTime.Now, Name = name, Cur = cur, Note = note, Debit = Math.Max(amount, 0), Credit = Math.Max(-amount, 0) });
     }
 
     static string Accounts(User u, string ts) => string.Join("!", u.Accs.Values.Where(a => string.CompareOrdinal(a.TS, ts) > 0)
@@ -620,7 +621,7 @@ static class Program
         var o = new Order
         {
             Id = NewId(), I = i, Type = type, Valid = (int)Lng(Q(q, "Valid")), BS = bs, Cnt = Units(i, Dbl(Q(q, "Cnt"))), P1 = Dbl(Q(q, "Pr")),
-            P2 = Dbl(Q(q, "Pr1")), Hpi = Lng(Q(q, "hpi")), Date = DateTime.Now, Place = DateTime.Now, Status = 1, Gat = gat, ExecAt = ed, TS = Ts()
+            P2 = Dbl(Q(q, "Pr1")), Hpi = Lng(Q(q, "hpi")), Mso = (int)Lng(Q(q, "MSO")), Date = DateTime.Now, Place = DateTime.Now, Status = 1, Gat = gat, ExecAt = ed, TS = Ts()
         };
         u.Orders.Add(o);
         if (gat) o.Status = 2;
@@ -646,6 +647,28 @@ static class Program
         Fill(u, o.I, o.BS * o.Cnt, px, o.Id, o.Type, o.Hpi, out o.OldCnt, out o.OldAvg);
         o.Status = 3; o.Price = px; o.Date = DateTime.Now; o.TS = Ts();
         Push(u, $"s{o.Id}#2#{(o.Type == 1 ? 12 : o.Type)}#{P(px, o.I)}"); Push(u, "u1");
+        if (o.Mso is 1 or 3) Split(u, o, px);
+    }
+
+    // A master order (MSO 1, close-all 3) fills for the active scheme's members as the client's split preview computes it
+    // (clsMasterAccountData.CalcSlavesOrderQty): the order's lots divided by the scheme's units, times each member's
+    // units, the rest in priority order, each member taking at most its units of it.
+    static void Split(User u, Order o, double px)
+    {
+        var sc = u.Schemes.FirstOrDefault(x => x.Active);
+        var ms = u.Members.Where(m => sc != null && m.Scheme == sc.Id && m.Active && m.Units > 0).OrderBy(m => m.Priority).ToList();
+        long n = (long)Math.Round(o.Cnt / Units(o.I, 1)), total = (long)Math.Round(ms.Sum(m => m.Units)), left = n;
+        if (total <= 0) return;
+        double rest = n - n / total * total;
+        foreach (var m in ms)
+        {
+            if (left < 1) break;
+            double share = n / total * m.Units + Math.Min(rest, m.Units);
+            rest -= Math.Min(rest, m.Units);
+            if (share <= 0) continue;
+            var so = new Order { Id = NewId(), I = o.I, Type = 1, Valid = 1, BS = o.BS, Cnt = Units(o.I, share), Date = DateTime.Now, Place = DateTime.Now, Status = 1 };
+            m.Slave.Orders.Add(so); Exec(m.Slave, so, px); left -= (long)share;
+        }
     }
 
     static string Cancel(User u, long id, bool gat)
@@ -885,10 +908,22 @@ static class Program
         string sec<T>(IEnumerable<T> items, Func<T, string> rec) { var r = string.Concat(items.Select(x => "x#" + rec(x) + "!")); return r == "" ? "EMPTY" : r; }
         return string.Join("*",
             sec(u.Schemes, x => string.Join("#", x.Id, x.Name, x.Active ? "Y" : "N", x.Descr)),
-            sec(slaves, x => string.Join("#", x.ClnId, x.AccSid, "D" + x.ClnId, x.Name, x.Cur, 1, "", "")),
+            sec(slaves, x => string.Join("#", x.ClnId, x.AccSid, "D" + x.ClnId, x.Name, x.Cur, 1, MyCript(x.Login), MyCript(x.Psw))),
             sec(u.Members, m => string.Join("#", m.Scheme, m.Slave.ClnId, m.Slave.AccSid, "D" + m.Slave.ClnId, m.Slave.Name, N(m.Units), m.Priority, m.TS, m.Slave.Cur, m.Active ? "Y" : "N")),
             u.Orders.Count(o => !o.Gat && o.Status is 1 or 2), u.Orders.Count(o => o.Gat && o.Status is 1 or 2),
             sec(slaves, x => string.Join("#", x.AccSid, N(x.Accs.GetValueOrDefault(x.Cur)?.Total ?? 0), D(DateTime.Now))));
+    }
+
+    // A slave's positions or accounts as the master's browser opens them (MasterAccountClientsView): the master signs in
+    // with its client id, user name and password encoded (CID, CUN, CP); A is the slave's account. Plain text, as Redirect.asp.
+    static string SlavePage(string page, Dictionary<string, string> q)
+    {
+        var m = Users.FirstOrDefault(x => x.F("master") == "1" && x.ClnId.ToString() == MyDeCript(Q(q, "CID")) && x.Login == MyDeCript(Q(q, "CUN")) && x.Psw == MyDeCript(Q(q, "CP")));
+        var s = Users.FirstOrDefault(x => m != null && x.F("masterOf") == m.Login && x.AccSid == Lng(Q(q, "A")));
+        if (s == null) return "No such account of yours.";
+        return page == "MA_SlaveClnPos.asp"
+            ? $"Positions of {s.Name} ({s.AccSid})\n" + string.Concat(s.Roots.Values.Where(p => p.Cnt != 0).Select(p => $"{p.I.Disp} {N(p.Cnt)} at {N(p.Avg)}\n"))
+            : $"Accounts of {s.Name} ({s.AccSid})\n" + string.Concat(s.Accs.Values.Select(a => $"{a.Cur} total {N(a.Total)}, deposits {N(a.Debit)}, withdrawals {N(a.Credit)}\n"));
     }
 
     // ---------------------------------------------------------------- Level 2 (market depth)

@@ -119,4 +119,12 @@ Public Class RuleTests
         Globals.DeltaEvents.RaiseLogOutEvent()
         Assert.False(IO.File.Exists(saved))
     End Sub
+
+    <Fact> Public Sub AnEmptySchemesSectionRemovesTheLastScheme()
+        Dim data As New clsMasterAccountData
+        data.Parse("*MACLN(end)*0#3#Main#Y#split!*EMPTY*EMPTY*0*0*EMPTY*endp*")
+        Assert.Single(data.Schemes)
+        data.Parse("*MACLN(end)*EMPTY*EMPTY*EMPTY*0*0*EMPTY*endp*")
+        Assert.Empty(data.Schemes)
+    End Sub
 End Class

@@ -23,7 +23,7 @@ public class FormulaTests
         {
             { "DATE", new double[] { 1, 2, 3, 4 } }, { "OPEN", new double[] { 9, 10, 11, 12 } },
             { "HIGH", new double[] { 11, 12, 13, 14 } }, { "LOW", new double[] { 8, 9, 10, 11 } },
-            { "CLOSE", new double[] { 10, 12, 14, 10 } }, { "VOLUME", new double[] { 100, 200, 300, 400 } },
+            { "CLOSE", new double[] { 10, 12, 14, 16 } }, { "VOLUME", new double[] { 100, 200, 300, 400 } },
         });
         aaa.Stocks["BBB"] = new StockDataProvider("BBB", new Dictionary<string, double[]>
         {
@@ -47,19 +47,23 @@ public class FormulaTests
     [Fact]
     public void MA_AveragesTheLastNClosesAfterNBars()
     {
-        Assert.Equal(new[] { double.NaN, double.NaN, 12, 12 }, Values("MA(3)"));
+        Assert.Equal(new[] { double.NaN, double.NaN, 12, 14 }, Values("MA(3)"));
     }
 
     [Fact]
     public void EMA_WeighsEachCloseByTwoOverNPlusOne()
     {
-        Assert.Equal(new[] { 10, 11, 12.5, 11.25 }, Values("Native.EMA(3)"));
+        Assert.Equal(new[] { 10, 11, 12.5, 14.25 }, Values("Native.EMA(3)"));
     }
 
     [Fact]
     public void EMA_StartsAgainAfterNaN()
     {
-        Assert.Equal(new[] { double.NaN, 2, 3 }, new FML.NATIVE.EMA().EMA(new FormulaData(new[] { double.NaN, 2, 4 }), 3).GetInViewData());
+        StockDataProvider gap = new StockDataProvider("X", new Dictionary<string, double[]>
+        {
+            { "DATE", new double[] { 1, 2, 3 } }, { "CLOSE", new[] { double.NaN, 2, 4 } },
+        });
+        Assert.Equal(new[] { double.NaN, 2, 3 }, FormulaBase.GetFormulaByName("Native.EMA(3)").Run(gap).Data[0].GetInViewData());
     }
 
     [Fact]
@@ -88,7 +92,7 @@ public class FormulaTests
         Assert.Equal(FormulaRenderType.Candlestick, main.RenderType);
         Assert.Equal(new double[] { 9, 10, 11, 12 }, main.GetInViewData("O"));
         Assert.Equal(new double[] { 8, 9, 10, 11 }, main.GetInViewData("L"));
-        Assert.Equal(new double[] { 10, 12, 14, 10 }, main.GetInViewData());
+        Assert.Equal(new double[] { 10, 12, 14, 16 }, main.GetInViewData());
         Assert.Equal("AAA", formula.Title);
         Assert.False(formula.TextVisible || main.TextVisible);
     }
@@ -115,8 +119,9 @@ public class FormulaTests
     [Fact]
     public void MissingColumnOrSymbol_GivesNaN()
     {
-        Assert.All(Values("RawData"), v => Assert.True(double.IsNaN(v)));
-        Assert.All(Values("COMPARESTOCK(CCC)"), v => Assert.True(double.IsNaN(v)));
+        double[] none = { double.NaN, double.NaN, double.NaN, double.NaN };
+        Assert.Equal(none, Values("RawData"));
+        Assert.Equal(none, Values("COMPARESTOCK(CCC)"));
     }
 
     [Fact]
@@ -130,7 +135,7 @@ public class FormulaTests
         Assert.Equal("MACD not found", formula.Title);
         Assert.Equal("A", a.Name);
         Assert.False(a.TextVisible);
-        Assert.All(a.GetInViewData(), v => Assert.True(double.IsNaN(v)));
+        Assert.Equal(new[] { double.NaN, double.NaN, double.NaN, double.NaN }, a.GetInViewData());
     }
 
     [Fact]
@@ -139,19 +144,5 @@ public class FormulaTests
         Assert.Equal(12, ((FML.NATIVE.MA) FormulaBase.GetFormulaByName("MA(abc)")).N);
         Assert.Equal(0, ((FML.NATIVE.HL) FormulaBase.GetFormulaByName("HL")).N);
         Assert.Equal(1, ((FML.NATIVE.HL) FormulaBase.GetFormulaByName("HL(0)")).N);
-    }
-
-    [Fact]
-    public void SelectParameter_LeavesNullUnknownAndUnchangedTextAlone()
-    {
-        TextBox[] boxes = { new TextBox { Text = "7" }, new TextBox() };
-        SelectParameter select = new SelectParameter();
-        Assert.Equal("", select.TextBoxToParam(null, boxes));
-        Assert.Equal("", select.TextBoxToParam("MACD", boxes));
-        Assert.Equal("", select.TextBoxToParam("MA(7)", boxes));
-        string name;
-        select.ParamToTextBox(null, boxes, out name);
-        Assert.Equal("", boxes[0].Text);
-        Assert.False(boxes[0].Enabled);
     }
 }

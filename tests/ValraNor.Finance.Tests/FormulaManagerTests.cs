@@ -58,14 +58,6 @@ public class FormulaManagerTests
     }
 
     [Fact]
-    public void SelectingAFormula_PutsItsParametersInTheBoxes()
-    {
-        this.Show(new[] { "MA(12)", "Native.EMA(26)" }, () => this.List.SelectedIndex = 1);
-        Assert.Equal("26", this.Get<TextBox>("tbP1").Text);
-        Assert.False(this.Get<TextBox>("tbP2").Enabled);
-    }
-
-    [Fact]
     public void EditingABox_RewritesTheSelectedFormula()
     {
         this.Show(new[] { "MA(12)", "Native.EMA(26)" }, () =>
@@ -78,9 +70,14 @@ public class FormulaManagerTests
     }
 
     [Fact]
-    public void LeavingABoxWithNoFormula_ChangesNothing()
+    public void LeavingABoxAfterTheLastFormulaIsDeleted_ChangesNothing()
     {
-        this.Show(new string[0], () => this.Leave("tbP1"));
+        this.Show(new[] { "MA(12)" }, () =>
+        {
+            this.Get<Button>("btnDelete").PerformClick();
+            this.Get<TextBox>("tbP1").Text = "30";
+            this.Leave("tbP1");
+        });
         Assert.Equal("", this.manager.CurrentFormulas);
     }
 

@@ -102,7 +102,9 @@ Public Class JobTests
 
     <Fact> Public Sub NewsLoadOnTheQuotesSignal()
         Srv.Replies("News") = "*NEWS_(end)*3#03.06.2024 09:00:00#Old!4#03.06.2024 10:00:00#New!*endp*"
-        Globals.DeltaEvents.RaiseUpdateNewsCollection()
+        ' The signal comes with the first quotes of the instruments loaded here alone (F=1).
+        Srv.Replies("QCurr.asp?F=1") = "*QUOTE(end)*0*EURUSD*b1.1*a1.1002[n1*endp*"
+        Quoted()
         Assert.True(Until(Function() Globals.oNewsData.Collection.Count = 2))
         Assert.Equal("New", Globals.oNewsData.Collection(0).Title)
     End Sub

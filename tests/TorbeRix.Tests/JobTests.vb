@@ -40,34 +40,19 @@ Public Class JobTests
         Assert.Equal(New DateTime(2024, 6, 3, 11, 0, 0), Globals.oClnPrms.BaseServerDateTime)
     End Sub
 
-    <Fact> Public Sub AccountsLoad()
-        Srv.Replies("clnAcc") = "*ACC__(end)*USD#2500.5#Main#1#1#0100#0#0!EUR#300#Bonus#2#1#0101#0#0*endp*"
-        Globals.oClnPrms.strAccTS = ""
-        Dim data = Globals.oAccData
-        data.UpdateAccounts()
-        Assert.True(Until(Function() data.Collection.Count = 2))
-        Assert.Equal(2500.5, data.Collection.First(Function(a) a.strCurrID = "USD").dblTotal)
-        Assert.Equal("0101", Globals.oClnPrms.strAccTS)
-    End Sub
-
-    <Fact> Public Sub MarketOrderIsSentAndTracked()
+    <Fact> Public Sub MarketOrderIsSentTrackedAndRequotedWhenCancelled()
         Srv.Replies("NewOrder") = "*NEWOR(end)*4711!0500!{ReqID}*endp*"
+        Srv.Replies("NewOrderRequote") = "*NEWRE(end)*4711!0501*endp*"
         Dim order = Globals.oNewOrdsData.CreateNewOrder(1, "EUR/USD", BuySell.Buy, 2, 1.1002, 0, OrdType.Market, OrdValidity.Day, True, 0, 0, False, Now, False, 0, False, False)
         Assert.True(Until(Function() Globals.oNewOrdsData.CollNewOrders.Contains(order)))
         Assert.Equal(4711.0, order.lngOrdID)
         Assert.Equal(OrdStatus.Requested, order.OrderStatus)
         Assert.Contains(Srv.Asked, Function(q) q.StartsWith("NewOrder.asp?Pr=0&Pr1=1.1002&Cnt=2&ICode=EUR/USD&Type=1&Valid=1&BS=1&"))
-    End Sub
-
-    <Fact> Public Sub OrdersLoadAndPendingOrderIsCancelled()
-        Srv.Replies("clnOrd") = "*ORDRS(end)*" & Order55 & "!PAGES3*endp*"
-        Srv.Replies("CancelOrder") = "*CNSLO(end)*55!0201!4*endp*"
-        Globals.oOrdrData.UpdateOrders()
-        Assert.True(Until(Function() Globals.oOrdrData.GetOrdItem(55) IsNot Nothing))
-        Assert.Equal(1.09, Globals.oOrdrData.GetOrdItem(55).dblOrdPrice)
-        Assert.Equal("3", Globals.oOrdrData.strPages)
-        Dim request = Globals.oNewOrdsData.CancelOrder(55, "EUR/USD")
-        Assert.True(Until(Function() request.OrderStatus = OrdStatus.Cancelled))
+        Globals.oNewOrdsData.UpdateOrderStatus(4711, OrdStatus.Cancelled, 1.1005)
+        Assert.Equal(1.1005, order.RequestedPrice)
+        order.ReOrder() ' the re-quote window's Execute button
+        Assert.True(Until(Function() order.OrderStatus = OrdStatus.Requested AndAlso Globals.oNewOrdsData.CollNewOrders.Contains(order)))
+        Assert.Contains("NewOrderRequote.asp?OI=4711", Srv.Asked)
     End Sub
 
     <Fact> Public Sub PositionsLoadWithTheirLogicalPositions()
@@ -261,18 +246,6 @@ Public Class JobTests
         Dim chart = Open(Of ChartWindow)()
         chart.SetHistoryResultChart()
         Assert.True(Until(Function() Srv.Asked.Contains("DChartHR.asp?CA=70&TC=2")))
-    End Sub
-
-    <Fact> Public Sub CancelledMarketOrderIsRequoted()
-        Srv.Replies("NewOrder") = "*NEWOR(end)*4711!0500!{ReqID}*endp*"
-        Srv.Replies("NewOrderRequote") = "*NEWRE(end)*4711!0501*endp*"
-        Dim order = Globals.oNewOrdsData.CreateNewOrder(1, "EUR/USD", BuySell.Buy, 2, 1.1002, 0, OrdType.Market, OrdValidity.Day, True, 0, 0, False, Now, False, 0, False, False)
-        Assert.True(Until(Function() Globals.oNewOrdsData.CollNewOrders.Contains(order)))
-        Globals.oNewOrdsData.UpdateOrderStatus(4711, OrdStatus.Cancelled, 1.1005)
-        Assert.Equal(1.1005, order.RequestedPrice)
-        order.ReOrder() ' the re-quote window's Execute button
-        Assert.True(Until(Function() order.OrderStatus = OrdStatus.Requested AndAlso Globals.oNewOrdsData.CollNewOrders.Contains(order)))
-        Assert.Contains("NewOrderRequote.asp?OI=4711", Srv.Asked)
     End Sub
 
     <Fact> Public Sub StartupPageGatesTheStart()

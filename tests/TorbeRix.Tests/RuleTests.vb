@@ -90,10 +90,15 @@ Public Class RuleTests
         Assert.True(Until(Function() data.Collection.Count = 1))
     End Sub
 
-    <Fact> Public Sub OrdersDeletedByTheServerLeaveTheList()
-        Srv.Replies("clnOrd") = "*ORDRS(end)*" & Order55 & "*endp*"
+    <Fact> Public Sub PendingOrderIsCancelledAndLeavesTheListWhenTheServerDeletesIt()
+        Srv.Replies("clnOrd") = "*ORDRS(end)*" & Order55 & "!PAGES3*endp*"
+        Srv.Replies("CancelOrder") = "*CNSLO(end)*55!0201!4*endp*"
         Globals.oOrdrData.UpdateOrders()
         Assert.True(Until(Function() Globals.oOrdrData.GetOrdItem(55) IsNot Nothing))
+        Assert.Equal(1.09, Globals.oOrdrData.GetOrdItem(55).dblOrdPrice)
+        Assert.Equal("3", Globals.oOrdrData.strPages)
+        Dim request = Globals.oNewOrdsData.CancelOrder(55, "EUR/USD")
+        Assert.True(Until(Function() request.OrderStatus = OrdStatus.Cancelled))
         Srv.Replies("clnOrd") = "*ORDRS(end)*" & Order55.Replace("#2#0#N#", "#2#3#N#").Replace("#0200#", "#0201#") & "*endp*"
         Globals.oOrdrData.UpdateOrders()
         Assert.True(Until(Function() Globals.oOrdrData.GetOrdItem(55) Is Nothing))

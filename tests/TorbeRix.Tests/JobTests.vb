@@ -208,6 +208,8 @@ Public Class JobTests
     <Fact> Public Sub InstrumentIsAddedAndRemoved()
         Srv.Replies("GetRegSec") = "*TREE_(end)*3*Indices*endp*"
         Srv.Replies("GetRegSec.asp?A=0") = "*TREE_(end)*9*GER30*3*Germany 30*IDX*IDX*IDX*0005*GER30*1*dax*endp*"
+        ' No catalogue cached by an earlier run: its rows would show before the update that resets them.
+        IO.File.Delete(String.Format("{0}\Settings\Demo\DBInstruments.dat", Globals.UserApplicationDataFolderPath))
         Dim window = Open(Of frmAddInstruments)(0)
         Assert.True(Until(Function() window.getInstrByID("9") IsNot Nothing))
         Dim ger30 = window.getInstrByID("9")

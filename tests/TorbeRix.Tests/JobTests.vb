@@ -64,14 +64,19 @@ Public Class JobTests
         Assert.Equal("0400", Globals.oClnPrms.strHPosTS)
     End Sub
 
-    <Fact> Public Sub LimitAndStopAreConfirmed()
+    ' Position 31, loaded by a new positions holder once EUR/USD is quoted.
+    Private Function QuotedPos31() As clsPosition
         Srv.Replies("clnPos") = Pos31
-        Srv.Replies("ReqLSP") = "*LSP__(end)*77!2!2!{ClnRID}*endp*"
         Quoted()
         Globals.oPosData = New clsPositionsData
         Assert.True(Until(Function() Globals.oPosData.GetPosItemByID(31) IsNot Nothing))
+        Return Globals.oPosData.GetPosItemByID(31)
+    End Function
+
+    <Fact> Public Sub LimitAndStopAreConfirmed()
+        Srv.Replies("ReqLSP") = "*LSP__(end)*77!2!2!{ClnRID}*endp*"
         Dim limit As LSP_REQ_STATUS
-        AddHandler Globals.oPosData.GetPosItemByID(31).LSPStatusChangedEvent, Sub(l, s, t) limit = l
+        AddHandler QuotedPos31().LSPStatusChangedEvent, Sub(l, s, t) limit = l
         Assert.Equal(DTError.NoError, Globals.oPosData.SendLSP(31, 1.2, 1.05, 0, 0, False, 0, 0, False))
         Assert.True(Until(Function() limit = 2))
         Assert.Contains(Srv.Asked, Function(q) q.StartsWith("ReqLSP.asp?PI=31&LP=1.2&SP=1.05&WP=3&TR=0&II=1&RT=C"))
@@ -290,12 +295,8 @@ Public Class JobTests
     End Sub
 
     <Fact> Public Sub ClosingAnFXPositionOrdersItsUnitsAsLots()
-        Srv.Replies("clnPos") = Pos31
         Srv.Replies("NewOrder") = "*NEWOR(end)*4712!0502!{ReqID}*endp*"
-        Quoted()
-        Globals.oPosData = New clsPositionsData
-        Assert.True(Until(Function() Globals.oPosData.GetPosItemByID(31) IsNot Nothing))
-        Run(Open(Of frmClosePosition)(Globals.oPosData.GetPosItemByID(31), False), "btnClose_Click", Nothing, Nothing)
+        Run(Open(Of frmClosePosition)(QuotedPos31(), False), "btnClose_Click", Nothing, Nothing)
         ' 2000 units are 2 lots of lngOneLot 1000, which clsNewOrd sends as they are (BASE_LOT 1000).
         Assert.True(Until(Function() Srv.Asked.Any(Function(q) q.StartsWith("NewOrder.asp?") AndAlso q.Contains("&Cnt=2&ICode=EUR/USD&Type=1&Valid=1&BS=-1&"))))
     End Sub

@@ -13,10 +13,43 @@ Public MustInherit Class ClientTest
     Protected Const Order55 = "55#7#03.06.2024 10:00:00#03.06.2024 10:00:00#5#1#EURUSD#1000#1.09#B#2#1.09#0#2#0#N#0#EUR/USD#2#USD#Euro#5#0200#0#0#0#0#0#1#0#0"
     Protected Const LoginReply = "*LOGIN(end)*7#70#demo#Demo#E7#USD#1000#0#1#1#1#1#1#1#1#0#0#0#1#1#1#1#1#1#5#10#2#0#0#1#0#0#0#03.06.2024 09:00:00#03.06.2024 10:00:00#0!10000=25*100000000=20#10000=0.5*100000000=0.4!0#2=Bank=BNK=1000=1=5000000*endp*"
 
+    ''' <summary>
+    ''' This thread's context, as the program's UI thread has its dispatcher: while Until waits, the
+    ''' client's worker completions run on this thread, between its checks. Else they run on the
+    ''' thread pool as they come, for xunit waits for them when a test ends, and this thread then runs
+    ''' none. A control of this thread takes them: on Mono, a WindowsFormsSynchronizationContext made
+    ''' on another thread than the first to use WinForms runs nothing, and xunit runs the tests on
+    ''' more than one thread.
+    ''' </summary>
+    Private NotInheritable Class UIContext
+        Inherits Threading.SynchronizationContext
+        Private ReadOnly Forms As New System.Windows.Forms.Control
+        Public Waiting As Boolean
+
+        Public Sub New()
+            Forms.CreateControl()
+        End Sub
+
+        Public Overrides Sub Post(d As Threading.SendOrPostCallback, state As Object)
+            SyncLock Me
+                If Waiting Then Forms.BeginInvoke(d, state) Else MyBase.Post(d, state)
+            End SyncLock
+        End Sub
+    End Class
+
+    <ThreadStatic> Private Shared UI As UIContext
+
     Shared Sub New()
         WpfShim.Install()
         Srv = New Server
+        UseUI()
         Start()
+    End Sub
+
+    ''' <summary>UI becomes this thread's context, which xunit's context for a test hands on to.</summary>
+    Private Shared Sub UseUI()
+        If UI Is Nothing Then UI = New UIContext
+        Threading.SynchronizationContext.SetSynchronizationContext(UI)
     End Sub
 
     ' Apart from the constructors, which are compiled before they run: Mono would look for WPF first.
@@ -37,6 +70,7 @@ Public MustInherit Class ClientTest
 
     ''' <summary>Each test starts from the server's default replies and a new session.</summary>
     Protected Sub New()
+        UseUI()
         NewSession()
     End Sub
 
@@ -95,14 +129,24 @@ Public MustInherit Class ClientTest
         Return window.GetType().GetMethod(method, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(window, args)
     End Function
 
-    ''' <summary>Waits up to 20 s for what a worker or timer does, pumping this thread's timers.</summary>
+    ''' <summary>
+    ''' Waits up to 20 s for what a worker or timer does, pumping this thread's timers and the
+    ''' completions that come meanwhile.
+    ''' </summary>
     Protected Shared Function Until(done As Func(Of Boolean)) As Boolean
-        Dim watch = Stopwatch.StartNew()
-        While Not done()
-            If watch.ElapsedMilliseconds > 20000 Then Return False
-            System.Windows.Forms.Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
-        Return True
+        UI.Waiting = True
+        Try
+            Dim watch = Stopwatch.StartNew()
+            While Not done() AndAlso watch.ElapsedMilliseconds <= 20000
+                System.Windows.Forms.Application.DoEvents()
+                Threading.Thread.Sleep(20)
+            End While
+        Finally
+            SyncLock UI
+                UI.Waiting = False
+            End SyncLock
+            System.Windows.Forms.Application.DoEvents() ' the completions that came with the last check
+        End Try
+        Return done()
     End Function
 End Class

@@ -59,7 +59,7 @@ Public Class JobTests
         Srv.Replies("clnPos") = Pos31
         Srv.Replies("ClnHpos") = "*HPOS_(end)*41#1#EURUSD#2000#1.09#0#0#0#0#0#USD#03.06.2024 10:00:00#0400#55#1*endp*"
         Globals.oPosData.UpdatePositions()
-        Assert.True(Until(Function() Globals.oPosData.GetLogicalPosItemByID(41) IsNot Nothing))
+        Assert.True(Until(Function() Globals.oPosData.GetLogicalPosItemByID(41) IsNot Nothing AndAlso Globals.oPosData.GetPosItemByID(31) IsNot Nothing))
         Assert.Equal(2000, Globals.oPosData.GetPosItemByID(31).dblPosCount)
         Assert.Equal("0400", Globals.oClnPrms.strHPosTS)
     End Sub
@@ -95,8 +95,8 @@ Public Class JobTests
         ' The signal comes with the first quotes of the instruments loaded here alone (F=1).
         Srv.Replies("QCurr.asp?F=1") = "*QUOTE(end)*0*EURUSD*b1.1*a1.1002[n1*endp*"
         Quoted()
-        Assert.True(Until(Function() Globals.oNewsData.Collection.Count = 2))
-        Assert.Equal("New", Globals.oNewsData.Collection(0).Title)
+        ' Sorted once both are in (ApplyNews runs on the worker's thread here: the shim's BeginInvoke runs at once).
+        Assert.True(Until(Function() Globals.oNewsData.Collection.Count = 2 AndAlso Globals.oNewsData.Collection(0).Title = "New"))
     End Sub
 
     <Fact> Public Sub SignalsLoad()
@@ -196,11 +196,7 @@ Public Class JobTests
         ' dealer offers would race it (clsLevel2ViewModel.New).
         Srv.Delays("Level2LP") = 500
         Dim eurusd = Quoted()
-        ' From a UI thread, as the program does: the book's load then completes after Subscribe.
-        Dim context = Threading.SynchronizationContext.Current
-        Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext)
         Globals.oLevel2Data.Subscribe(eurusd)
-        Threading.SynchronizationContext.SetSynchronizationContext(context)
         Assert.True(Until(Function() Globals.oLevel2Data.GetLevel2ViewModel(1) IsNot Nothing))
         Dim book = Globals.oLevel2Data.GetLevel2ViewModel(1)
         Assert.Equal({1.1, 1.0998}, book.BuyOffers.Select(Function(o) o.Price))

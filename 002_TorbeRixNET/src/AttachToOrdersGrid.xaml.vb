@@ -30,7 +30,7 @@ Partial Public Class AttachToOrdersGrid
         End Get
     End Property
 
-    Dim selectedDRP As DataRecordPresenter
+    Shared selectedDRP As DataRecordPresenter
     Dim ordersLCV As ListCollectionView
     Dim instrumentLCV As ListCollectionView
 
@@ -114,10 +114,16 @@ Partial Public Class AttachToOrdersGrid
             End Try
         End If
 
-        ' Class handlers fire for every DataRecordPresenter in the application, not just for this
-        ' grid's records.
-        Windows.EventManager.RegisterClassHandler(GetType(DataRecordPresenter), _
-            UIElement.PreviewMouseRightButtonDownEvent, New MouseButtonEventHandler(AddressOf Presenter_PreviewMouseRightButtonDown))
+        ' Class handlers fire for every DataRecordPresenter in the application, so they are
+        ' registered once. A right-click selects the record in any grid; a double-click is
+        ' passed to the control that contains the record.
+        If Not _classHandlersRegistered Then
+            _classHandlersRegistered = True
+            Windows.EventManager.RegisterClassHandler(GetType(DataRecordPresenter), _
+                UIElement.PreviewMouseRightButtonDownEvent, New MouseButtonEventHandler(AddressOf Presenter_PreviewMouseRightButtonDown))
+            Windows.EventManager.RegisterClassHandler(GetType(DataRecordPresenter), _
+                Control.MouseDoubleClickEvent, New MouseButtonEventHandler(AddressOf Class_MouseDoubleClick))
+        End If
 
 
         'Orders Grid
@@ -126,9 +132,6 @@ Partial Public Class AttachToOrdersGrid
         RefreshOrdersGrid()
 
         DayOrdersDate = Date.Today
-
-        Windows.EventManager.RegisterClassHandler(GetType(DataRecordPresenter), _
-            Control.MouseDoubleClickEvent, New MouseButtonEventHandler(AddressOf DataGrid_MouseDoubleClick))
 
     End Sub
 
@@ -266,7 +269,24 @@ Partial Public Class AttachToOrdersGrid
     Private timer1 As New System.Windows.Forms.Timer
     Private DayOrdersDate As Date
 
-    Private Sub Presenter_PreviewMouseRightButtonDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
+    Private Shared _classHandlersRegistered As Boolean
+
+    Private Shared Function FindOwner(ByVal sender As Object) As AttachToOrdersGrid
+        Dim d As DependencyObject = TryCast(sender, DependencyObject)
+        While d IsNot Nothing
+            Dim owner As AttachToOrdersGrid = TryCast(d, AttachToOrdersGrid)
+            If owner IsNot Nothing Then Return owner
+            d = System.Windows.Media.VisualTreeHelper.GetParent(d)
+        End While
+        Return Nothing
+    End Function
+
+    Private Shared Sub Class_MouseDoubleClick(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
+        Dim owner As AttachToOrdersGrid = FindOwner(sender)
+        If owner IsNot Nothing Then owner.DataGrid_MouseDoubleClick(sender, e)
+    End Sub
+
+    Private Shared Sub Presenter_PreviewMouseRightButtonDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
         ' A right-click selects only the clicked record and deselects the one that the previous
         ' right-click selected.
         If selectedDRP IsNot Nothing Then selectedDRP.IsSelected = False

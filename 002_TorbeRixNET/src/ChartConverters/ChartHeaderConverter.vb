@@ -52,7 +52,7 @@ Namespace ChartConverters
     Public Function Convert(ByVal values As Object(), ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IMultiValueConverter.Convert
       For Each value As Object In values
         If value Is DependencyProperty.UnsetValue Then
-          Return False
+          Return Visibility.Collapsed
         End If
       Next
 

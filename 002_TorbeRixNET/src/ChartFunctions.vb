@@ -120,7 +120,7 @@ Partial Public Class ChartWindow
         Me.WrapPanel_toolBar.Children.Add(gb)
         ' Kept so the arrow button can be reached again after the toolbar is built.
         arrowToggleButton = gb
-        iIdx = 0
+        iIdx = 1
         For Each tm In mi
             If tm Is Nothing Then Continue For
 

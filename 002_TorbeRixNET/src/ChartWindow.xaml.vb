@@ -165,6 +165,8 @@ Partial Public Class ChartWindow
     End Sub
 
 #Region "Freeze chart"
+    Private Declare Function DeleteObject Lib "gdi32.dll" (ByVal hObject As IntPtr) As Boolean
+
     Private Sub FreezeChart()
         ' DrawToBitmap on a disposed chart would throw, so freezing during teardown does nothing.
         If odf.IsDisposed Or odf.Disposing Then
@@ -192,7 +194,13 @@ Partial Public Class ChartWindow
             FreezeChartImage.Width = odf.Width
             FreezeChartImage.Height = odf.Height
             odf.DrawToBitmap(odfImage, odf.Bounds)
-            Dim bitmapsrc As System.Windows.Media.Imaging.BitmapSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(odfImage.GetHbitmap(), IntPtr.Zero, Int32Rect.Empty, System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
+            Dim hBitmap As IntPtr = odfImage.GetHbitmap()
+            Dim bitmapsrc As System.Windows.Media.Imaging.BitmapSource
+            Try
+                bitmapsrc = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
+            Finally
+                DeleteObject(hBitmap)
+            End Try
             bitmapsrc.Freeze()
 
             FreezeChartImage.Source = bitmapsrc

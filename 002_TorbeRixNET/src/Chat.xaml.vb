@@ -212,6 +212,7 @@ Public Class Chat
                 ' If a send is still running, nothing is sent and False is returned.
                 ' CurrentMessage then stays as typed.
                 If workerSend.IsBusy = False And (Status = ChatStatus.Active Or Status = ChatStatus.Requested) Then
+                    SendingMessage = True
                     workerSend.RunWorkerAsync(msg)
                     Return True
                 End If
@@ -256,9 +257,9 @@ Public Class Chat
 
     Private Sub worker_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         Dim objReq As HttpWebRequest
-        Dim objResp As HttpWebResponse
+        Dim objResp As HttpWebResponse = Nothing
         Dim aspResponse As String
-        Dim objReader As StreamReader
+        Dim objReader As StreamReader = Nothing
         Try
             objReq = CType(WebRequest.Create(e.Argument), HttpWebRequest)
             ' The shared cookie container sends the client's login session with each chat request.
@@ -271,6 +272,9 @@ Public Class Chat
             Parser(aspResponse)
         Catch ex As Exception
             Util1.WriteToErrorLog("Chat worker_DoWork: " & ex.Message)
+        Finally
+            If objReader IsNot Nothing Then objReader.Close()
+            If objResp IsNot Nothing Then objResp.Close()
         End Try
     End Sub
 
@@ -286,11 +290,11 @@ Public Class Chat
 
 
     Private Sub workerSend_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
+        Dim objResp As HttpWebResponse = Nothing
+        Dim objReader As StreamReader = Nothing
         Try
             Dim objReq As HttpWebRequest
-            Dim objResp As HttpWebResponse
             Dim aspResponse As String
-            Dim objReader As StreamReader
 
             Dim text As String = CStr(e.Argument)
             If String.IsNullOrEmpty(text) Then Return
@@ -309,6 +313,9 @@ Public Class Chat
             Parser(aspResponse)
         Catch ex As Exception
             Util1.WriteToErrorLog("Chat workerSend_DoWork: " & ex.Message)
+        Finally
+            If objReader IsNot Nothing Then objReader.Close()
+            If objResp IsNot Nothing Then objResp.Close()
         End Try
     End Sub
 
@@ -407,7 +414,7 @@ Public Class Chat
                         b.Text = content
                     End If
                 Catch ex2 As Exception
-                    Util1.WriteToErrorLog("Chat.Message_initilized, message backup error: " & ex.Message)
+                    Util1.WriteToErrorLog("Chat.Message_initilized, message backup error: " & ex2.Message)
                 End Try
             End If
 

@@ -70,18 +70,22 @@ Namespace Controls
 
         End Property
 
+        Private _appliedFontSizeRatio As Double = 1.0
+
         ''' <summary>
-        ''' Each change multiplies the current font sizes, so ratios compound. Setting 2 and then
-        ''' 1.5 leaves 3 times the XAML size, and going back to 1 changes nothing. Zero is skipped.
+        ''' Each change rescales the font sizes from the last applied ratio, so the sizes stay the
+        ''' XAML size times the current ratio. Zero is skipped.
         ''' </summary>
         Public Shared Sub FontSizeRatio_PropertyChanged(ByVal sender As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
             Dim obj = TryCast(sender, QuoteDisplayOLD)
             If obj Is Nothing Then Return
 
             If e.NewValue <> 0 Then
-                obj.txtBlock1.FontSize *= e.NewValue
-                obj.txtBlock2.FontSize *= e.NewValue
-                obj.txtBlock3.FontSize *= e.NewValue
+                Dim factor As Double = CDbl(e.NewValue) / obj._appliedFontSizeRatio
+                obj._appliedFontSizeRatio = CDbl(e.NewValue)
+                obj.txtBlock1.FontSize *= factor
+                obj.txtBlock2.FontSize *= factor
+                obj.txtBlock3.FontSize *= factor
 
                 ' Height is twice the middle size minus the first size. For example, sizes 12 and
                 ' 20 give 28.

@@ -332,8 +332,8 @@ Namespace Controls
             If (TypeOf oldParent Is FrameworkElement) Then
                 RemoveHandler CType(oldParent, FrameworkElement).SizeChanged, AddressOf ParentSizeChanged
             End If
-            If (TypeOf Parent Is FrameworkElement) Then
-                AddHandler CType(Parent, FrameworkElement).SizeChanged, AddressOf ParentSizeChanged
+            If (TypeOf VisualParent Is FrameworkElement) Then
+                AddHandler CType(VisualParent, FrameworkElement).SizeChanged, AddressOf ParentSizeChanged
             End If
 
         End Sub

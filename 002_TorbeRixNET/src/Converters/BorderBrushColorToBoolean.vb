@@ -12,7 +12,7 @@ Namespace Converters
                 If TypeOf value Is System.Windows.Media.Brush Then
                     ' Reference check: only the shared Brushes.Red instance matches, not a
                     ' separately created red brush.
-                    If DirectCast(value, System.Windows.Media.SolidColorBrush) Is System.Windows.Media.Brushes.Red Then
+                    If TryCast(value, System.Windows.Media.SolidColorBrush) Is System.Windows.Media.Brushes.Red Then
                         Return True
                     End If
                 End If

@@ -71,9 +71,9 @@ Public Class NumberToForegroundStringConverter
             ' Nothing compares equal to "" and so gets the normal brush. Zero counts as an
             ' increase. A value that cannot be turned into a number throws and falls through to
             ' the normal brush.
-            If value <> "" AndAlso CDbl(value) >= 0 Then
+            If CStr(value) <> "" AndAlso CDbl(value) >= 0 Then
                 Return Application.Current.TryFindResource("ValueIncreaseForeground")
-            ElseIf (value <> "") Then
+            ElseIf (CStr(value) <> "") Then
                 Return Application.Current.TryFindResource("ValueDecreaseForeground")
             Else
                 Return Application.Current.TryFindResource("ValueNormalForeground")

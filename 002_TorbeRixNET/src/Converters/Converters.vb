@@ -310,6 +310,8 @@ Namespace Converters
                     intOriginalSpread = .OriginalSpread
                 End With
 
+                If intFakeBid = 0 Or intFakeAsk = 0 Then Return Brushes.Gray
+
                 bIsBuy = CBool(values(1))
 
                 If bIsBuy Then

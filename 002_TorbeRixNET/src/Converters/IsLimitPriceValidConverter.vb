@@ -27,6 +27,9 @@ Namespace Converters
                 End If
                 Dim bid As Double = instrument.FakeBid
                 Dim ask As Double = instrument.FakeAsk
+                If bid = 0.0# OrElse ask = 0.0# Then
+                    Return True
+                End If
                 Dim spread As Double = instrument.OriginalSpread
                 ' A sell limit must be at least two spreads above the bid, a buy limit at least
                 ' two below the ask: bid 1.1998 with spread 0.0002 needs 1.2002 or more.

@@ -56,11 +56,14 @@ Namespace Converters
 					' The text contains at least one hyperlink
 					' Match the hyperlink to the rest of the text
 					Dim urls(runs.Count - 1) As String
+					Dim arr(runs.Count) As String
+					Dim pos As Integer = 0
 					For i As Integer = 0 To runs.Count - 1
 						urls(i) = runs(i).Value
+						arr(i) = content.Substring(pos, runs(i).Index - pos)
+						pos = runs(i).Index + runs(i).Length
 					Next
-
-					Dim arr As String() = content.Split(urls, StringSplitOptions.None)
+					arr(runs.Count) = content.Substring(pos)
 
 					For i As Integer = 0 To arr.Length - 1
 

@@ -135,6 +135,8 @@ Partial Public Class ChartWindow
             ' A position whose count has dropped to zero is discarded so that the lookup below
             ' fetches it again.
             If curPosition.dblPosCount = 0 Then
+                RemoveHandler curPosition.PropertyChanged, AddressOf UpdatePosLimitStop
+                RemoveHandler curPosition.LSPStatusChangedEvent, AddressOf LSPStatusChangedEventHandler
                 curPosition = Nothing
                 OnPropertyChanged("PositionOnChart")
             End If
@@ -249,6 +251,7 @@ Partial Public Class ChartWindow
 
                 If curPosition IsNot Nothing Then
                     RemoveHandler curPosition.PropertyChanged, AddressOf UpdatePosLimitStop
+                    RemoveHandler curPosition.LSPStatusChangedEvent, AddressOf LSPStatusChangedEventHandler
                 End If
 
                 If Not Globals.oPosData Is Nothing Then
@@ -426,6 +429,7 @@ Partial Public Class ChartWindow
                     For Each oldItem As Object In e.OldItems
                         If oldItem Is curPosition Then
                             RemoveHandler curPosition.PropertyChanged, AddressOf UpdatePosLimitStop
+                            RemoveHandler curPosition.LSPStatusChangedEvent, AddressOf LSPStatusChangedEventHandler
                             odf.SetLSP(0, 0, 0, False)
                             curPosition = Nothing
                             OnPropertyChanged("PositionOnChart")

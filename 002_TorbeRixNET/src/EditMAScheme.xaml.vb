@@ -20,6 +20,7 @@ Partial Public Class EditMAScheme
 
         Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
         AddHandler Globals.oMasterAccount.Loaded, AddressOf MasterAccount_Loaded
+        AddHandler Me.Closed, AddressOf EditMAScheme_Closed
 
     End Sub
 
@@ -101,6 +102,11 @@ Partial Public Class EditMAScheme
 
     Private Sub MasterAccount_Loaded()
         _hasPendingOrGATOrders = Globals.oMasterAccount.hasPendingOrders Or Globals.oMasterAccount.hasGATOrders
+    End Sub
+
+    Private Sub EditMAScheme_Closed(ByVal sender As Object, ByVal e As EventArgs)
+        RemoveHandler Globals.oMasterAccount.Loaded, AddressOf MasterAccount_Loaded
+        RemoveHandler Me.Closed, AddressOf EditMAScheme_Closed
     End Sub
 
 #End Region

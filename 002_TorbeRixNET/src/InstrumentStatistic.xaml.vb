@@ -272,6 +272,12 @@ Public Class InstrumentStatistic
         End Try
     End Sub
 
+    Private Sub InstrumentStatistic_Closed(sender As Object, e As System.EventArgs) Handles Me.Closed
+        If Not chart Is Nothing Then
+            RemoveHandler chart.ChartClosed, AddressOf ChartClosedEventHandler
+        End If
+    End Sub
+
     Private Sub btnRefresh_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Recalculate()
     End Sub

@@ -21,11 +21,11 @@ Public Class ListCollectionViewEx
     End Function
 
     ''' <summary>
-    ''' Once the view already holds maxCount items, every further item is rejected before the base
-    ''' filter runs, which caps the view's length.
+    ''' Once the view already holds maxCount items, every further item not already in the view is
+    ''' rejected before the base filter runs, which caps the view's length.
     ''' </summary>
     Public Overrides Function PassesFilter(ByVal item As Object) As Boolean
-        If Me.Count >= maxCount Then
+        If Me.Count >= maxCount AndAlso Not Me.Contains(item) Then
             Return False
         End If
 

@@ -504,7 +504,7 @@ Partial Public Class MasterAccountClientsView
         End If
         ' The server call decides the outcome. A failed save restores the previous isActive
         ' value.
-        If Not Globals.oMasterAccount.EditClient(Me.SelectedAccount.SchemeID, dataObject) Then
+        If Not Globals.oMasterAccount.EditClient(dataObject.SchemeID, dataObject) Then
             dataObject.isActive = Not dataObject.isActive
             DeltaFormsManager.ShowDialogWindow("Communication error, please try again", "", DeltaDialogTypeEnum.OK, False, "", MessageTypeEnum.Info)
         End If

@@ -24,8 +24,9 @@ Partial Public Class PositionsGrid
     ''' </summary>
     Private PositionsToMergeCollection As ObservableCollection(Of clsPosition) = New ObservableCollection(Of clsPosition)
 
-    Private selectedDRP As DataRecordPresenter
+    Private Shared selectedDRP As DataRecordPresenter
     Private gridDefaultCustomization As String = String.Empty
+    Private Shared classHandlersRegistered As Boolean = False
 
 #End Region
 
@@ -100,10 +101,15 @@ Partial Public Class PositionsGrid
             End Try
         End If
 
-        ' Class handlers fire for every DataRecordPresenter, with the presenter as sender. They
-        ' keep selectedDRP pointing at the row the context menu and double-click act on.
-        EventManager.RegisterClassHandler(GetType(DataRecordPresenter), PreviewMouseRightButtonDownEvent, New MouseButtonEventHandler(AddressOf DataRecordPresenter_MouseRightButtonDown))
-        EventManager.RegisterClassHandler(GetType(DataRecordPresenter), MouseDoubleClickEvent, New MouseButtonEventHandler(AddressOf DataGrid_MouseDoubleClick))
+        ' Class handlers fire for every DataRecordPresenter, with the presenter as sender. They are
+        ' registered once. A right-click selects the record in any grid, and a double-click is
+        ' passed to the PositionsGrid holding the presenter; both keep selectedDRP pointing at the
+        ' row the context menu and double-click act on.
+        If Not classHandlersRegistered Then
+            classHandlersRegistered = True
+            EventManager.RegisterClassHandler(GetType(DataRecordPresenter), PreviewMouseRightButtonDownEvent, New MouseButtonEventHandler(AddressOf DataRecordPresenter_MouseRightButtonDown))
+            EventManager.RegisterClassHandler(GetType(DataRecordPresenter), MouseDoubleClickEvent, New MouseButtonEventHandler(AddressOf RouteMouseDoubleClick))
+        End If
 
         AddHandler DeltaEvents.RefreshPositionsGrid, AddressOf DeltaEvents_Refresh
     End Sub
@@ -366,7 +372,7 @@ Partial Public Class PositionsGrid
             DeltaFormsManager.OpenClosePosition(pos, False)
         Else
             If Not pos.CurInstrument.IsMrktOpen Then
-
+                pos.DontShowClosePosButton = False
                 DeltaFormsManager.ShowDialogWindow(My.Resources.MarketIsClosed, My.Resources.NewOrderWarning, DeltaDialogTypeEnum.Message,,
                              Name, MessageTypeEnum.Info)
             Else
@@ -503,6 +509,7 @@ Partial Public Class PositionsGrid
         Else
 
             If Not pos.CurInstrument.IsMrktOpen Then
+                pos.DontShowClosePosButton = False
                 DeltaFormsManager.ShowDialogWindow(My.Resources.MarketIsClosed, My.Resources.NewOrderWarning, DeltaDialogTypeEnum.Message,,
                              Name, MessageTypeEnum.Info)
             Else
@@ -1086,7 +1093,7 @@ Partial Public Class PositionsGrid
     ''' Runs on preview right-click before the context menu opens, so the menu handlers read this
     ''' row. The previously selected row is deselected first so only one row stays highlighted.
     ''' </summary>
-    Private Sub DataRecordPresenter_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
+    Private Shared Sub DataRecordPresenter_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
         If selectedDRP IsNot Nothing Then
             selectedDRP.IsSelected = False
         End If
@@ -1097,6 +1104,18 @@ Partial Public Class PositionsGrid
             selectedDRP.IsActive = True
         End If
     End Sub
+
+    Private Shared Sub RouteMouseDoubleClick(sender As Object, e As MouseButtonEventArgs)
+        Dim grid As PositionsGrid = FindOwningGrid(TryCast(sender, DependencyObject))
+        If grid IsNot Nothing Then grid.DataGrid_MouseDoubleClick(sender, e)
+    End Sub
+
+    Private Shared Function FindOwningGrid(ByVal element As DependencyObject) As PositionsGrid
+        While element IsNot Nothing AndAlso TypeOf element IsNot PositionsGrid
+            element = VisualTreeHelper.GetParent(element)
+        End While
+        Return TryCast(element, PositionsGrid)
+    End Function
 
     Private Sub DeltaEvents_Refresh()
         ' The view is refreshed through the dispatcher's queue, and BeginInvoke returns without

@@ -301,7 +301,8 @@ Public Class ReadyTutorials
             Main.ContentPane_Positions.Focus()
             CType(Main.ContentPane_Positions.Content, PositionsGrid).Blink()
             Dim tutorialControl As Object = Main
-            If Main.ContentPane_Positions.PaneLocation = Infragistics.Windows.DockManager.PaneLocation.Floating Then tutorialControl = Main.ContentPane_Positions.Content
+            If Main.ContentPane_Positions.PaneLocation = Infragistics.Windows.DockManager.PaneLocation.Floating _
+                Or Main.ContentPane_Positions.PaneLocation = Infragistics.Windows.DockManager.PaneLocation.Document Then tutorialControl = Main.ContentPane_Positions.Content
             AddTutorialStep(tutorialControl, Main.ContentPane_Positions.Content, My.Resources.Tutorial_FirstOrder_Step7, VideoTutorial:=VideoTutorial.Positions)
             AddHandler AddTutorialStep(tutorialControl, CType(Main.ContentPane_Positions.Content, PositionsGrid).BottomMenu, My.Resources.Tutorial_FirstOrder_Step8, VideoTutorial:=VideoTutorial.Positions).StepEnd, AddressOf BeforeAddChartStep
 

@@ -34,8 +34,8 @@ Public Class Screen
 
         ' Overhangs the work area by 3 on each side, so a 1920 by 1040 work area gives 1926 by
         ' 1046.
-        win.Left = -3
-        win.Top = -3
+        win.Left = SystemParameters.WorkArea.Left - 3
+        win.Top = SystemParameters.WorkArea.Top - 3
         win.Width = Width + 6
         win.Height = Height + 6
         win.ResizeMode = ResizeMode.NoResize

@@ -39,6 +39,7 @@ Public Class clsSignals
             Me._sigInstrDispCode = value
 
             ' Looks up by display code first and falls back to the feed code.
+            If (CurInstrument IsNot Nothing) Then RemoveHandler CurInstrument.PropertyChanged, AddressOf CurInstrumentPropertyChanged
             CurInstrument = Globals.oInstData.getInstrByDCode(value)
             If CurInstrument Is Nothing Then CurInstrument = Globals.oInstData.GetInstrByFCode(value)
             ' The instrument's Bid and Ask changes drive the alert check below.
@@ -79,7 +80,7 @@ Public Class clsSignals
                             strOrd = "?flg=" & "A" & "&sID=" & Me.sigID & "&T=" & Me.sigCond & "&C=" & sigRepeat
                             strOrd &= "&M=" & Me.sigTimeGap.ToString & "&V=" & calc.Loc2SrvDbl(Me.sigPrice) & "&IC=" & CurInstrument.FeedCode
 
-                            strOrd &= "&N=" & Me.sigNote & "&S=" & Me.sigMailOrSound
+                            strOrd &= "&N=" & Uri.EscapeDataString(If(Me.sigNote, "")) & "&S=" & Me.sigMailOrSound
                             Globals.oSignalsData.UpdateSignals(strOrd, False)
                             ' The update is still sent when sounds are muted. Muting only
                             ' suppresses the event.
@@ -91,7 +92,7 @@ Public Class clsSignals
                             strOrd = "?flg=" & "A" & "&sID=" & Me.sigID & "&T=" & Me.sigCond & "&C=" & sigRepeat
                             strOrd &= "&M=" & Me.sigTimeGap.ToString & "&V=" & calc.Loc2SrvDbl(Me.sigPrice) & "&IC=" & CurInstrument.FeedCode
 
-                            strOrd &= "&N=" & Me.sigNote & "&S=" & Me.sigMailOrSound
+                            strOrd &= "&N=" & Uri.EscapeDataString(If(Me.sigNote, "")) & "&S=" & Me.sigMailOrSound
                             Globals.oSignalsData.UpdateSignals(strOrd, False)
                             If Not Globals.UserSettings.SignalsSettings.MuteAllSounds Then Globals.DeltaEvents.RaiseSignalReceivedEvent(sFullMessage, OrdType.Limit, True)
                         End If

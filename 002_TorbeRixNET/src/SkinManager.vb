@@ -153,9 +153,12 @@ Public Class SkinManager
         ' be set first.
         If System.IO.File.Exists(Globals.UserSettingsPath & "\allChartsSkin.chs") Then
             Dim XmlField As New System.Xml.Serialization.XmlSerializer(GetType(ObjectDesignerForm.Skin_HolderClass))
-            Dim fstream As New System.IO.FileStream(Globals.UserSettingsPath & "\allChartsSkin.chs", IO.FileMode.Open)
-            Dim skinHolderField As ObjectDesignerForm.Skin_HolderClass = DirectCast(XmlField.Deserialize(System.Xml.XmlReader.Create(fstream)), ObjectDesignerForm.Skin_HolderClass)
-            fstream.Close()
+            Dim skinHolderField As ObjectDesignerForm.Skin_HolderClass = Nothing
+            Using fstream As New System.IO.FileStream(Globals.UserSettingsPath & "\allChartsSkin.chs", IO.FileMode.Open)
+                Using reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(fstream)
+                    skinHolderField = DirectCast(XmlField.Deserialize(reader), ObjectDesignerForm.Skin_HolderClass)
+                End Using
+            End Using
             If skinHolderField IsNot Nothing AndAlso Globals.UserSettings.ChartSkin IsNot Nothing Then
                 ObjectDesignerForm.ApplyLoadedSkin(skinHolderField, Globals.UserSettings.ChartSkin)
             End If

@@ -27,7 +27,7 @@ Module Util1
 
             If archivo.Length > 256000 Then
 
-                newFile = String.Format(directory & "\" & "Errors {0}-{1}-{2}  {3}-{4}-{5}.log", System.DateTime.Now.Day, System.DateTime.Now.Month, System.DateTime.Now.Day, System.DateTime.Now.Hour, System.DateTime.Now.Minute, System.DateTime.Now.Second)
+                newFile = String.Format(directory & "\" & "Errors {0}-{1}-{2}  {3}-{4}-{5}.log", System.DateTime.Now.Day, System.DateTime.Now.Month, System.DateTime.Now.Year, System.DateTime.Now.Hour, System.DateTime.Now.Minute, System.DateTime.Now.Second)
 
                 Try
 
@@ -38,7 +38,7 @@ Module Util1
                     If IO.Directory.GetFiles(directory).Length > 3 Then
 
                         Dim files() As String = IO.Directory.GetFiles(directory)
-                        IO.File.Delete(files(0))
+                        IO.File.Delete(files.OrderBy(Function(f) IO.File.GetLastWriteTime(f)).First())
 
                     End If
 
@@ -69,6 +69,13 @@ Module Util1
         Catch ex As Exception
             valid = False
             Exit Function
+        Finally
+            If oStrWriter IsNot Nothing Then
+                Try
+                    oStrWriter.Close()
+                Catch
+                End Try
+            End If
         End Try
 
         If (Err.Number <> 0) Then

@@ -23,7 +23,7 @@ Partial Public Class WatchQuotes
                          )
     Public Shared ReadOnly OrderExecutingProperty As DependencyProperty = DependencyProperty.Register( _
                                  "OrderExecuting", _
-                                 GetType(OrdStatus), _
+                                 GetType(Boolean), _
                                  GetType(frmWatchQuotesWindow) _
                          )
 

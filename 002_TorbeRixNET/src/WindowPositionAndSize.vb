@@ -134,7 +134,7 @@ Public Class WindowPositionAndSize
         End If
 
         Dim wpPath As String = String.Format("{0}\{1}.xml", TorbeRix.NET.Globals.UserSettingsPath, Name)
-        Dim writer As IO.StreamWriter
+        Dim writer As IO.StreamWriter = Nothing
 
         Try
             If Globals.UserSettingsPath IsNot Nothing Then
@@ -146,6 +146,8 @@ Public Class WindowPositionAndSize
             End If
         Catch ex As Exception
             Util1.WriteToErrorLog("Error saving Window position and size, window name : " & Name & "  exception : " & ex.Message)
+        Finally
+            If writer IsNot Nothing Then writer.Close()
         End Try
     End Sub
 
@@ -157,7 +159,7 @@ Public Class WindowPositionAndSize
         End If
 
         Dim wpPath As String = String.Format("{0}\{1}.xml", TorbeRix.NET.Globals.UserSettingsPath, Name)
-        Dim reader As IO.StreamReader
+        Dim reader As IO.StreamReader = Nothing
         Dim _WindowPositionAndSize As WindowPositionAndSize
 
         Try
@@ -179,6 +181,8 @@ Public Class WindowPositionAndSize
             End If
         Catch ex As Exception
             Util1.WriteToErrorLog("Error loading window size and position, window name : " & Name & "  exception : " & ex.Message)
+        Finally
+            If reader IsNot Nothing Then reader.Close()
         End Try
     End Sub
 

@@ -51,8 +51,8 @@ Namespace Withdrawal
         Private Sub worker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs)
 
             Dim objHttpReq As HttpWebRequest
-            Dim objHttpResp As HttpWebResponse
-            Dim objStreamReader As StreamReader
+            Dim objHttpResp As HttpWebResponse = Nothing
+            Dim objStreamReader As StreamReader = Nothing
             Dim strResponse As String
 
             Dim strPrefix As String = ""
@@ -106,6 +106,8 @@ Namespace Withdrawal
 
             Catch ex As Exception
                 WriteToErrorLog("*** clsOrdersData_worker_DoWork: Unexpected error " & ex.Message & ".")
+                If objStreamReader IsNot Nothing Then objStreamReader.Close()
+                If objHttpResp IsNot Nothing Then objHttpResp.Close()
                 e.Result = Nothing
             End Try
         End Sub
@@ -504,7 +506,7 @@ L0:
             Loop
 
             ' When remainder = 1 then IBAN check disgit is OK
-            If strMode = "1" Then
+            If CLng(strMode) = 1 Then
                 ValidIBAN = True
             Else
                 ValidIBAN = False

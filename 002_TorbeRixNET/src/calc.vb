@@ -42,7 +42,7 @@ Module calc
                         dblTotalAcc = dblTotalAcc + dblAccBal
                     End If
                 Next
-                dblTotalAcc = dblTotalAcc + GetTotalTR(Error_loc) + oClnPrms.TotalPL
+                If Error_loc = DTError.NoError Then dblTotalAcc = dblTotalAcc + GetTotalTR(Error_loc) + oClnPrms.TotalPL
             End If
         Catch ex As Exception
             Error_loc = DTError.UnexpectedError
@@ -1039,6 +1039,7 @@ L0:
             Else 'Buy
                 dblPrice = GetMrktPrxOf(oInstr.oMrkt, "S", Error_loc)
             End If
+            If Error_loc <> DTError.NoError Then Return Double.NaN
 
             If oInstr.intKind = InstrumentKind.SPB Or oInstr.intKind = InstrumentKind.LineSPB Then
                 dblQ = System.Math.Round((dblQ - dblQ Mod oClnPrms.lngOneLot)) / oClnPrms.lngOneLot
@@ -1061,7 +1062,7 @@ L0:
         Dim dblTotalPL As Double
         Try
             dblTotalAcc = GetTotalAcc(Error_loc)
-            dblTotalTR = GetTotalTR(Error_loc)
+            If Error_loc = DTError.NoError Then dblTotalTR = GetTotalTR(Error_loc)
             dblTotalPL = oClnPrms.TotalPL
             GetTotalResult = dblTotalAcc - dblTotalTR + dblTotalPL
         Catch ex As Exception

@@ -57,9 +57,12 @@ Public Class clsAccData
             objResponse = objRequest.GetResponse()
 
 
-            objStrRead = New StreamReader(objResponse.GetResponseStream)
-            strResponse = objStrRead.ReadToEnd
-            objResponse.Close()
+            Try
+                objStrRead = New StreamReader(objResponse.GetResponseStream)
+                strResponse = objStrRead.ReadToEnd
+            Finally
+                objResponse.Close()
+            End Try
             objStrRead.Close()
 
             ' Result is the parse code on success or the exception message on failure, and the

@@ -269,6 +269,7 @@ Public Class clsCondOrdProp
         Set(value As Double)
             dblOrdPrice1 = value
             OnPropertyChanged("Price1")
+            OnPropertyChanged("CurrPrice")
         End Set
     End Property
 

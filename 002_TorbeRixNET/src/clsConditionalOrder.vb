@@ -153,7 +153,7 @@ Public Class clsConditionalOrder
                                 S.CondOrderProp.PL = Math.Round((S.CondOrderProp.Price1 - S.Parent.CondOrderProp.AvgPrice) * S.Parent.CondOrderProp.TotalCount, 2)
                                 S.CondOrderProp.AvgPrice = S.CondOrderProp.Price1
                                 S.CondOrderProp.TotalCount = intTotalCount
-                                S.CondOrderProp.TotalPL = S.Parent.CondOrderProp.TotalPL + S.CondOrderProp.PL
+                                S.CondOrderProp.TotalPL = S.Parent.CondOrderProp.TotalPL + S.CondOrderProp.PL - S.Parent.CondOrderProp.PL
                                 S.CondOrderProp.PL = 0
 
                             Else
@@ -171,7 +171,7 @@ Public Class clsConditionalOrder
                     Else
                         ' A different instrument starts a fresh position, and TotalPL is not
                         ' carried over.
-                        S.CondOrderProp.TotalCount = S.CondOrderProp.Count
+                        S.CondOrderProp.TotalCount = S.CondOrderProp.OrdBuySell * S.CondOrderProp.Count
                         S.CondOrderProp.AvgPrice = S.CondOrderProp.Price1
 
                     End If

@@ -42,11 +42,12 @@ Public Class clsECalData
         Try
             Dim httpRequest = CType(System.Net.WebRequest.Create(Globals.strURLServer & Globals.URL_getECal), System.Net.HttpWebRequest)
             httpRequest.CookieContainer = Globals.CookieContainer
-            Dim httpResponse = CType(httpRequest.GetResponse(), System.Net.HttpWebResponse)
-            Dim reader = New IO.StreamReader(httpResponse.GetResponseStream())
-            Dim strResponse = reader.ReadToEnd()
-            httpResponse.Close()
-            reader.Close()
+            Dim strResponse As String = ""
+            Using httpResponse = CType(httpRequest.GetResponse(), System.Net.HttpWebResponse)
+                Using reader = New IO.StreamReader(httpResponse.GetResponseStream())
+                    strResponse = reader.ReadToEnd()
+                End Using
+            End Using
 
             Dim errR As DTError = ParsECal(strResponse)
             If Not errR = DTError.NoError Then WriteToErrorLog("clsECalData workerUpdateEcal_DoWork : " & errR.ToString)
@@ -180,9 +181,9 @@ Public Class clsECalData
         If eCalCollection.Count > 0 Then
             ' Ranks by Impact, highest first, then by earliest news. Impact is a String, so it is
             ' compared as text, not as a number.
-            result = (From item In eCalCollection Where ((instKind = InstrumentKind.Majors Or instKind = InstrumentKind.Crosses)) AndAlso (((item.Currency = FirstCurreny) Or (item.Currency = Currency) Or item.CountryID = "") And item.Status = StatusECal.Waiting) Or (item.CountryID = Country And Not item.CountryID = "" Or (item.CountryID = "EU" And item.Currency = Currency) And item.Status = StatusECal.Waiting) Select item Order By item.Impact Descending, item.newsDate Ascending).FirstOrDefault
+            result = (From item In eCalCollection Where ((instKind = InstrumentKind.Majors Or instKind = InstrumentKind.Crosses)) AndAlso (((item.Currency = FirstCurreny) Or (item.Currency = Currency) Or item.CountryID = "") And item.Status = StatusECal.Waiting) Or ((item.CountryID = Country And Not item.CountryID = "" Or (item.CountryID = "EU" And item.Currency = Currency)) And item.Status = StatusECal.Waiting) Select item Order By item.Impact Descending, item.newsDate Ascending).FirstOrDefault
             ' Used when the first query finds nothing. This one orders by latest news first.
-            If result Is Nothing Then result = (From item In eCalCollection Where ((instKind = InstrumentKind.Majors Or instKind = InstrumentKind.Crosses)) AndAlso (((item.Currency = FirstCurreny) Or (item.Currency = Currency) Or item.CountryID = "" Or item.Status = StatusECal.Finished)) Or (item.CountryID = Country And Not item.CountryID = "" Or (item.CountryID = "EU" And item.Currency = Currency) Or item.Status = StatusECal.Finished) Select item Order By item.Impact Descending, item.newsDate Descending).FirstOrDefault
+            If result Is Nothing Then result = (From item In eCalCollection Where ((instKind = InstrumentKind.Majors Or instKind = InstrumentKind.Crosses)) AndAlso (((item.Currency = FirstCurreny) Or (item.Currency = Currency) Or item.CountryID = "") And item.Status = StatusECal.Finished) Or ((item.CountryID = Country And Not item.CountryID = "" Or (item.CountryID = "EU" And item.Currency = Currency)) And item.Status = StatusECal.Finished) Select item Order By item.Impact Descending, item.newsDate Descending).FirstOrDefault
         End If
         Return result
     End Function

@@ -242,7 +242,7 @@ Public Class clsInstrData
             ' 1.1000/1.1006 with offer spread 0.0002 gives half 0.0002 and bid 1.1002.
             dblCurrSpread = Math.Round((dblCurrSpread - dblNewSpread) / 2, intInstRound)
             oL2Offers.dblDSBigBid = Math.Round(dblMrktBid + dblCurrSpread, intInstRound)
-            oL2Offers.dblDSBigAsk = dblMrktAsk + dblNewSpread
+            oL2Offers.dblDSBigAsk = Math.Round(dblMrktBid + dblCurrSpread + dblNewSpread, intInstRound)
             Return DTError.NoError
         Catch ex As Exception
             WriteToErrorLog("*** ChngL2Spread: Unexpected error " & ex.Message & ".")
@@ -1326,13 +1326,12 @@ Public Class clsInstrData
         Try
             Dim WebRequestQuote As HttpWebRequest = WebRequest.Create(Globals.strURLServer & Globals.URL_GInstr & URLParameters)
             WebRequestQuote.CookieContainer = Globals.CookieContainer
-            Dim WebResponseQuote As HttpWebResponse = WebRequestQuote.GetResponse()
-
-            Dim ResponseStreamObjectQuote As StreamReader = New StreamReader(WebResponseQuote.GetResponseStream())
-            Dim strFromServer As String = ResponseStreamObjectQuote.ReadToEnd()
-
-            WebResponseQuote.Close()
-            ResponseStreamObjectQuote.Close()
+            Dim strFromServer As String
+            Using WebResponseQuote As HttpWebResponse = WebRequestQuote.GetResponse()
+                Using ResponseStreamObjectQuote As StreamReader = New StreamReader(WebResponseQuote.GetResponseStream())
+                    strFromServer = ResponseStreamObjectQuote.ReadToEnd()
+                End Using
+            End Using
 
             Dim res As DTError = ParsInstr(strFromServer)
             If res = DTError.NoError Then

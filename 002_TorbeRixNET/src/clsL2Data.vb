@@ -91,6 +91,7 @@ Public Class clsL2Data
     Public strReqID As String = ""
 
     Private flgInParsL2 As Integer = 0
+    Private strPendingARInstrReq As String = ""
 
     Private collL2 As Collection = New Collection
     Private collL2Fees As Collection = New Collection
@@ -160,11 +161,12 @@ Public Class clsL2Data
             L2DataRequest = WebRequest.Create(Globals.strURLServer & e.Argument.strURL)
             L2DataRequest.CookieContainer = Globals.CookieContainer
             L2DataResponse = L2DataRequest.GetResponse
-            L2DataRdr = New System.IO.StreamReader(L2DataResponse.GetResponseStream)
-
-            L2DataResponse_string = L2DataRdr.ReadToEnd
-            L2DataResponse.Close()
-            L2DataRdr.Close()
+            Using L2DataResponse
+                L2DataRdr = New System.IO.StreamReader(L2DataResponse.GetResponseStream)
+                Using L2DataRdr
+                    L2DataResponse_string = L2DataRdr.ReadToEnd
+                End Using
+            End Using
             ' L2ORD_LEFTCOUNT is used here as the number 12, the length of every reply header such
             ' as "*L2AR_(end)*". A reply with any other header leaves e.Result as Nothing.
             firstLine = Strings.Left(L2DataResponse_string, L2ORD_LEFTCOUNT)
@@ -206,6 +208,9 @@ Public Class clsL2Data
     ' in the RunWorkerCompletedEventArgs object.  
     Private Sub WorkerL2_AsyncCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
         Dim intResult As Integer = 0
+        If strPendingARInstrReq <> "" Then
+            If oL2Data.ExecuteRequest(strPendingARInstrReq, ENUM_CHANNEL.ENUM_CHANNEL_AR_INSTR) = 0 Then strPendingARInstrReq = ""
+        End If
         If intResult > 0 Then
 
         End If
@@ -589,6 +594,10 @@ hErr:
         On Error GoTo hErr
         Dim intRet As Integer = 0
 
+        If Strings.Left(strResponse, L2ORD_LEFTCOUNT) = "*L2ISP(end)*" Then
+            strResponse = Strings.Right(strResponse, strResponse.Length - L2ORD_LEFTCOUNT)
+            If Strings.Right(strResponse, 6) = "*endp*" Then strResponse = Strings.Left(strResponse, strResponse.Length - 6)
+        End If
         arrL2InstrSpreadDataAll = Strings.Split(strResponse, "|")
         i = arrL2InstrSpreadDataAll.Length - 1
         For j = 0 To i
@@ -685,7 +694,7 @@ hErr:
                 End If
                 strINITLEVEL1_InstrIDList += objL2Offers.strInstrDispCode
             Next
-            oL2Data.ExecuteRequest(Globals.URL_L2ARInst & "?S=A&I=" & strINITLEVEL1_InstrIDList, ENUM_CHANNEL.ENUM_CHANNEL_AR_INSTR)  ' Before each formal request L2 subscription flag in OldDataServer must be "reset"
+            If oL2Data.ExecuteRequest(Globals.URL_L2ARInst & "?S=A&I=" & strINITLEVEL1_InstrIDList, ENUM_CHANNEL.ENUM_CHANNEL_AR_INSTR) <> 0 Then strPendingARInstrReq = Globals.URL_L2ARInst & "?S=A&I=" & strINITLEVEL1_InstrIDList ' Before each formal request L2 subscription flag in OldDataServer must be "reset"
         ElseIf Strings.Left(strResponse, L2ORD_LEFTCOUNT) = "(INITLEVEL2)" Then
         Else
             ' Interpret L2 offer data

@@ -59,9 +59,9 @@ Public Class clsL2NewOrd
 
     Private Sub worker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
 
-        Dim oRead As StreamReader
+        Dim oRead As StreamReader = Nothing
         Dim oReq As HttpWebRequest
-        Dim oResp As HttpWebResponse
+        Dim oResp As HttpWebResponse = Nothing
         Dim Data As String
         Dim strFilter As String = ""
         Try
@@ -89,6 +89,9 @@ Public Class clsL2NewOrd
             WriteToErrorLog("*** ClsNewOrd_worker_DoWork: Unexpected error " & ex.Message & ".")
             ' The message text is not numeric, so worker_AsyncCompleted takes no follow-up action.
             e.Result = ex.Message
+        Finally
+            If oRead IsNot Nothing Then oRead.Close()
+            If oResp IsNot Nothing Then oResp.Close()
         End Try
 
     End Sub
@@ -96,9 +99,21 @@ Public Class clsL2NewOrd
     Private Sub worker_AsyncCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         ' Only numeric results act here. Negative error codes and the 0 from the check parser
         ' match neither flag.
-        If IsNumeric(e.Result.ToString()) Then
+        If e.Result IsNot Nothing AndAlso IsNumeric(e.Result.ToString()) Then
             If e.Result = FLG_NEW_L2_ORD_PARSED Then  'Order placed
+                ' The entry keyed "R" + request ID is re-keyed to this instance under "O" + order ID,
+                ' here on the UI thread.
+                Try
+                    If Not GetThisItem(collNewL2Orders, "R" & strReqID) Is Nothing Then
+                        collNewL2Orders.Remove("R" & strReqID)
+                    End If
+                    collNewL2Orders.Add(Me, "O" & lngOrdID, Nothing, Nothing)
+                Catch ex As Exception
+                    WriteToErrorLog("*** worker_AsyncCompleted: An error occurred while the new order was being stored. Check a new order was placed.")
+                    Exit Sub
+                End Try
                 If Not (NewOrderTurboChecker.isBusy) Then
+                    NewOrderTurboChecker.URL = strURLServer & URL_L2GetOrd & "?OI=" & lngOrdID
                     NewOrderTurboChecker.StartWork()
                 End If
             ElseIf e.Result = FLG_CANCEL_L2_ORD_PARSED Then
@@ -172,19 +187,12 @@ Public Class clsL2NewOrd
 
             lngOrdID = lngOrdID_l
             strOrdTS = strOrdTS_l
-            ' Must be set before the removal below, which builds its key from strReqID.
+            ' Must be set before worker_AsyncCompleted re-keys the entry, which builds its key from strReqID.
             strReqID = strReqID_l
             intStatus = OrdStatus.Requested
             strDCode = ""
-            ' The entry keyed "R" + request ID is re-keyed to this instance under "O" + order ID.
-            ' This runs inside DoWork, so the collection changes and the PropertyChanged event
-            ' happen on a background thread.
-            oNewO_l = GetThisItem(collNewL2Orders, "R" & strReqID_l)
-
-            If Not oNewO_l Is Nothing Then
-                collNewL2Orders.Remove("R" & strReqID)
-            End If
-            collNewL2Orders.Add(Me, "O" & lngOrdID_l, Nothing, Nothing)
+            ' This runs inside DoWork, so the PropertyChanged event happens on a background thread.
+            ' The collection is re-keyed in worker_AsyncCompleted.
             intRes = FLG_NEW_L2_ORD_PARSED
         Catch ex As Exception
             WriteToErrorLog("*** ParsNewL2Ordr: An error occurred while data was being parsed " & strResponse & ".Check a new order was placed.")

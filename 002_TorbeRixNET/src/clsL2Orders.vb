@@ -260,9 +260,9 @@ Public Class clsLastOrdersData
     End Sub
 
     Private Sub worker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
-        Dim strResponseStream As System.IO.StreamReader
+        Dim strResponseStream As System.IO.StreamReader = Nothing
         Dim req As System.Net.HttpWebRequest
-        Dim resp As System.Net.HttpWebResponse
+        Dim resp As System.Net.HttpWebResponse = Nothing
         Dim strResponse As String
         Dim strServerMessage As String = ""
 
@@ -291,6 +291,9 @@ Public Class clsLastOrdersData
         Catch ex As Exception
             Util1.WriteToErrorLog("*** clsOrdersData_worker_DoWork: Unexpected error " & ex.Message & ".")
             e.Result = Nothing
+        Finally
+            If strResponseStream IsNot Nothing Then strResponseStream.Close()
+            If resp IsNot Nothing Then resp.Close()
         End Try
 
     End Sub
@@ -361,9 +364,10 @@ Public Class clsLastOrdersData
                     lastOrdersCollection_loc.Clear()
                 End If
 
-                ' The count is taken once, before the loop. Each new order past 1000 therefore
-                ' removes the item at this same index, while new orders are appended after it.
+                ' The count is taken once, before the loop. Each new order past 1000 removes the
+                ' last of the earlier items, while new orders are appended after them.
                 Dim lastOrdersCount As Integer = lastOrdersCollection_loc.Count
+                Dim removeIndex As Integer = lastOrdersCount - 1
 
                 ' A trailing "!" leaves an empty last element, which is skipped.
                 If strRequestIDArray(intOrdCount) = "" Then
@@ -390,7 +394,8 @@ Public Class clsLastOrdersData
                             ord = New clsOrder
                             If lastOrdersCount > 1000 Then
                                 Try
-                                    lastOrdersCollection_loc.RemoveAt(lastOrdersCount - 1)
+                                    lastOrdersCollection_loc.RemoveAt(removeIndex)
+                                    removeIndex -= 1
                                 Catch ex As Exception
 
                                 End Try

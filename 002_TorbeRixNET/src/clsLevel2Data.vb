@@ -360,7 +360,7 @@ Public Class clsLevel2Data
                         If TokensArray.Length > 0 Then
                             ' ModelID is set only from a field that starts with "I". For
                             ' example, a first offer of "I42#..." gives 42.
-                            Dim ModelID As Long
+                            Dim ModelID As Long = 0
 
                             ' This is only logged. Splitting an empty string still yields one
                             ' empty field, so no "I" field is found.
@@ -393,9 +393,9 @@ Public Class clsLevel2Data
     End Sub
 
     ''' <summary>
-    ''' Does nothing while the worker is busy. Reinitializing covers only the preparation and
-    ''' the start of the async request. It is cleared right after RunWorkerAsync returns, and
-    ''' again in worker_RunWorkerCompleted.
+    ''' Does nothing while the worker is busy. Reinitializing covers the preparation and the
+    ''' async request. It stays set until worker_RunWorkerCompleted, or is cleared at once if
+    ''' the request could not be started.
     ''' </summary>
     Private Sub ReinitializeOffers()
         If Not worker.IsBusy Then
@@ -410,7 +410,7 @@ Public Class clsLevel2Data
                 WriteToErrorLog("Level2 data ReinitializeOffers: " & ex.Message)
             End Try
 
-            Reinitializing = False
+            If Not worker.IsBusy Then Reinitializing = False
         End If
     End Sub
 
@@ -549,13 +549,15 @@ Public Class clsLevel2Data
     ''' </summary>
     Private Sub worker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         Dim queryString As String = CStr(e.Argument)
+        Dim response As System.Net.HttpWebResponse = Nothing
+        Dim reader As StreamReader = Nothing
 
         Try
             ' Shares the client's cookie container so the request runs in the same session.
             Dim WebRequest As System.Net.HttpWebRequest = System.Net.WebRequest.Create(Globals.strURLServer & Globals.URL_Level2LP & queryString)
             WebRequest.CookieContainer = Globals.CookieContainer
-            Dim response As System.Net.HttpWebResponse = WebRequest.GetResponse()
-            Dim reader As New StreamReader(response.GetResponseStream)
+            response = WebRequest.GetResponse()
+            reader = New StreamReader(response.GetResponseStream)
             Dim responseString As String = reader.ReadToEnd
 
             Dim code As DTError = ParseLevel2SubscriptResult(responseString)
@@ -565,6 +567,9 @@ Public Class clsLevel2Data
             reader.Close()
         Catch ex As Exception
             WriteToErrorLog("*** worker_DoWork: " & ex.Message)
+        Finally
+            If reader IsNot Nothing Then reader.Close()
+            If response IsNot Nothing Then response.Close()
         End Try
     End Sub
 

@@ -126,11 +126,11 @@ Public Class clsLevel2NewOrder
     ''' when an exception is caught here.
     ''' </summary>
     Private Sub worker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
-        Dim sr As System.IO.StreamReader
+        Dim sr As System.IO.StreamReader = Nothing
         Dim req As System.Net.HttpWebRequest
         Dim leftside As String = String.Empty
         Dim aspResponse As String
-        Dim res As System.Net.HttpWebResponse
+        Dim res As System.Net.HttpWebResponse = Nothing
         Dim command As String = String.Empty
         Try
             command = CType(e.Argument, String)
@@ -153,6 +153,9 @@ Public Class clsLevel2NewOrder
             Status = OrdStatus.NotSent
             Util1.WriteToErrorLog("New Level2 Order worker_DoWork: Unexpected error " & ex.Message)
             e.Result = ex.Message
+        Finally
+            If sr IsNot Nothing Then sr.Close()
+            If res IsNot Nothing Then res.Close()
         End Try
     End Sub
 

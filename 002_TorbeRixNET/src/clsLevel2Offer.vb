@@ -150,7 +150,7 @@ Public Class clsLevel2Offer
         End Get
         Set(ByVal Value As Long)
             _clnAccsID = Value
-            OnPropertyChange("clnAccsID")
+            OnPropertyChange("ClnAccsID")
         End Set
     End Property
 

@@ -54,11 +54,11 @@ Public Class clsLevel2OrdersData
             Dim aRequest As HttpWebRequest = DirectCast(WebRequest.Create(strURLServer & URL_Level2Orders & ordFilterParams & TS), HttpWebRequest)
             aRequest.CookieContainer = Globals.CookieContainer
             ' A non-success HTTP status throws here and is handled by the Catch below.
-            Dim aResponse As HttpWebResponse = DirectCast(aRequest.GetResponse(), HttpWebResponse)
-            Dim responseStream As System.IO.StreamReader = New System.IO.StreamReader(aResponse.GetResponseStream())
-            strResponse = responseStream.ReadToEnd()
-            aResponse.Close()
-            responseStream.Close()
+            Using aResponse As HttpWebResponse = DirectCast(aRequest.GetResponse(), HttpWebResponse)
+                Using responseStream As System.IO.StreamReader = New System.IO.StreamReader(aResponse.GetResponseStream())
+                    strResponse = responseStream.ReadToEnd()
+                End Using
+            End Using
 
             ' вызываем функцию обработки полученных с BO данных
             e.Result = ParseL2Orders(strResponse)
@@ -84,11 +84,11 @@ Public Class clsLevel2OrdersData
             ' формируем и выполняем HTTP-запрос
             Dim aRequest As HttpWebRequest = DirectCast(WebRequest.Create(strURLServer & URL_Level2ExecOrders & filterParams), HttpWebRequest)
             aRequest.CookieContainer = Globals.CookieContainer
-            Dim aResponse As HttpWebResponse = DirectCast(aRequest.GetResponse(), HttpWebResponse)
-            Dim responseStream As System.IO.StreamReader = New System.IO.StreamReader(aResponse.GetResponseStream())
-            strResponse = responseStream.ReadToEnd()
-            aResponse.Close()
-            responseStream.Close()
+            Using aResponse As HttpWebResponse = DirectCast(aRequest.GetResponse(), HttpWebResponse)
+                Using responseStream As System.IO.StreamReader = New System.IO.StreamReader(aResponse.GetResponseStream())
+                    strResponse = responseStream.ReadToEnd()
+                End Using
+            End Using
 
             ' вызываем функцию обработки полученных с BO данных
             e.Result = ParseL2ExecOrders(strResponse)
@@ -99,9 +99,8 @@ Public Class clsLevel2OrdersData
 
         End Try
 
-        ' This also records ordFilterParams as the last orders request and resets prePages, so
-        ' loading executions changes how the next orders load behaves.
-        LastAspReq = ordFilterParams
+        ' This also resets prePages, so loading executions changes how the next orders load
+        ' behaves.
         flgClearCollection = 0
         prePages = 0
     End Sub
@@ -288,14 +287,11 @@ L0:
         For i = 0 To n
             rec1 = record(i).Split("#"c)
             clnID = rec1(0)
-            o = GetOrdItem(CLng(clnID))
-            If o Is Nothing Then
-                o = New clsLevel2Order
-                With o
-                    .ID = CLng(clnID)
-                    Level2ExecOrdersCollection.Add(o)
-                End With
-            End If
+            o = New clsLevel2Order
+            With o
+                .ID = CLng(clnID)
+                Level2ExecOrdersCollection.Add(o)
+            End With
 
             With o
                 ' Each execution record needs 7 "#"-separated fields, indexes 0 to 6.

@@ -381,8 +381,10 @@ Public Class clsLevel2ViewModel
 
             ' The dealer offers are added once here. Reinitialisation keeps them, so they are
             ' never added twice.
-            Me.BuyOffers.Add(Me.DSBuyOffer)
-            Me.SellOffers.Add(Me.DSSellOffer)
+            SyncLock lockSortOffersCollections
+                Me.BuyOffers.Add(Me.DSBuyOffer)
+                Me.SellOffers.Add(Me.DSSellOffer)
+            End SyncLock
         End If
 
     End Sub
@@ -415,10 +417,12 @@ Public Class clsLevel2ViewModel
 
     Private samoVednuj As Boolean
     Private Sub QuotesReceivedEventHandler(ByVal sender As Object, ByVal e As System.EventArgs)
-        Me.UpdateDSOffers()
+        If Not Me.IsLoading Then Me.UpdateDSOffers()
     End Sub
 
     Private Sub WorkerLevel2Params_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
+        Dim response As HttpWebResponse = Nothing
+        Dim readStream As StreamReader = Nothing
         Try
             If e.Argument IsNot Nothing AndAlso e.Argument <> String.Empty Then
                 ' The previous instrument is unsubscribed synchronously on this worker thread,
@@ -430,23 +434,28 @@ Public Class clsLevel2ViewModel
             Dim request As HttpWebRequest = HttpWebRequest.Create(strURLServer & URL_Level2LP & WorkerLevel2Params_ASPParams)
             request.CookieContainer = Globals.CookieContainer
 
-            Dim response As HttpWebResponse = request.GetResponse()
+            response = request.GetResponse()
             ' Get the stream associated with the response.
             Dim receiveStream As Stream = response.GetResponseStream()
 
             ' Pipes the stream to a higher level stream reader with the required encoding format. 
-            Dim readStream As New StreamReader(receiveStream)
+            readStream = New StreamReader(receiveStream)
             Dim response_ASPResult As String = readStream.ReadToEnd()
             ' The parameters are cleared after each request, so every load needs them set again.
             WorkerLevel2Params_ASPParams = String.Empty
 
-            Dim result As TorbeRix.NET.DTError = Me.ParseLevel2InstrOffersParams(response_ASPResult)
+            SyncLock lockSortOffersCollections
+                Dim result As TorbeRix.NET.DTError = Me.ParseLevel2InstrOffersParams(response_ASPResult)
+            End SyncLock
             response.Close()
             readStream.Close()
             Me.SortOffersCollections()
 
         Catch ex As Exception
             Util1.WriteToErrorLog("*** worker_DoWork: " & ex.Message)
+        Finally
+            If readStream IsNot Nothing Then readStream.Close()
+            If response IsNot Nothing Then response.Close()
         End Try
     End Sub
 
@@ -479,16 +488,18 @@ Public Class clsLevel2ViewModel
     Private Sub workerUnsubscribe_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
 
         Dim unsubscribeSqlParams As String = CStr(e.Argument)
+        Dim response As HttpWebResponse = Nothing
+        Dim readStream As StreamReader = Nothing
         Try
             Dim request As HttpWebRequest = HttpWebRequest.Create(strURLServer & URL_Level2LP & unsubscribeSqlParams)
             request.CookieContainer = Globals.CookieContainer
 
-            Dim response As HttpWebResponse = request.GetResponse()
+            response = request.GetResponse()
             ' Get the stream associated with the response.
             Dim receiveStream As Stream = response.GetResponseStream()
 
             ' Pipes the stream to a higher level stream reader with the required encoding format. 
-            Dim readStream As New StreamReader(receiveStream)
+            readStream = New StreamReader(receiveStream)
 
             Dim response_Level2Result As String = readStream.ReadToEnd()
 
@@ -503,6 +514,9 @@ Public Class clsLevel2ViewModel
         Catch ex As Exception
             Util1.WriteToErrorLog("*** worker_DoWork: " & ex.Message)
             Return
+        Finally
+            If readStream IsNot Nothing Then readStream.Close()
+            If response IsNot Nothing Then response.Close()
         End Try
 
     End Sub

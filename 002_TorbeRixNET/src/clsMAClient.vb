@@ -183,13 +183,13 @@ Public Class clsMAClientToAdd
     End Property
     ''' <summary>
     ''' A null or empty search matches every client. Otherwise it is a case-insensitive substring
-    ''' match on Name or ExtNumber. Or does not short-circuit, so both IndexOf calls always run and
-    ''' both Name and ExtNumber must be non-Nothing.
+    ''' match on Name or ExtNumber. A Name or ExtNumber that is Nothing does not match, and ExtNumber
+    ''' is only checked when Name does not match.
     ''' </summary>
     Public Function SearchedClientContains(ByVal searchStr As String) As Boolean
         If String.IsNullOrEmpty(searchStr) Then Return True
-        Return Name.IndexOf(searchStr, StringComparison.OrdinalIgnoreCase) >= 0 Or _
-        ExtNumber.IndexOf(searchStr, StringComparison.OrdinalIgnoreCase) >= 0
+        Return (Name IsNot Nothing AndAlso Name.IndexOf(searchStr, StringComparison.OrdinalIgnoreCase) >= 0) OrElse _
+        (ExtNumber IsNot Nothing AndAlso ExtNumber.IndexOf(searchStr, StringComparison.OrdinalIgnoreCase) >= 0)
     End Function
 
 End Class

@@ -272,11 +272,12 @@ Public Class clsNewOrd
             Dim myRequest As HttpWebRequest = WebRequest.Create(strURL)
             ' The shared cookie container carries the logged-in session to the server.
             myRequest.CookieContainer = Globals.CookieContainer
-            Dim myResponse As HttpWebResponse = myRequest.GetResponse()
-            Dim sr As StreamReader = New StreamReader(myResponse.GetResponseStream())
-            Dim rawresp As String = sr.ReadToEnd()
-            myResponse.Close()
-            sr.Close()
+            Dim rawresp As String
+            Using myResponse As HttpWebResponse = myRequest.GetResponse()
+                Using sr As StreamReader = New StreamReader(myResponse.GetResponseStream())
+                    rawresp = sr.ReadToEnd()
+                End Using
+            End Using
 
             ' Left returns the whole string when the reply is shorter than 12 characters, so a
             ' short reply matches no case.

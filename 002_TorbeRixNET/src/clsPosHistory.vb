@@ -76,10 +76,13 @@ Public Class clsPosHistory
             request = System.Net.WebRequest.Create(strURL & "&" & "TS=" & lastTimeStamp)
             request.CookieContainer = CookieContainer
             response = request.GetResponse()
-            Reader = New IO.StreamReader(response.GetResponseStream())
-            Datastream = Reader.ReadToEnd()
-            response.Close()
-            Reader.Close()
+            Try
+                Reader = New IO.StreamReader(response.GetResponseStream())
+                Datastream = Reader.ReadToEnd()
+                Reader.Close()
+            Finally
+                response.Close()
+            End Try
 
             intRet = ParsPosHist(Datastream)
             If intRet <> 0 Then
@@ -91,10 +94,20 @@ Public Class clsPosHistory
     End Sub
 
     Private isCollectionChanged As Boolean
+    Private _pendingURL As String = ""
 
     Private Sub worker_AsyncCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
         Dim lCount As Long = 0
         Try
+            ' A request held back by ChangeInstrument replaces whatever the finished load added.
+            If _pendingURL <> "" Then
+                Dim strNext As String = _pendingURL
+                _pendingURL = ""
+                ClearFields()
+                worker.RunWorkerAsync(strNext)
+                Return
+            End If
+
             ' Pages restart at every flat row except the first item, and the flat row itself opens
             ' the new page. Example: position counts 5, 0, 3, 0 give pages 1, 2, 2, 3. The whole
             ' collection is renumbered on each load.
@@ -430,7 +443,7 @@ ErrHandler:   'Error handler has been brought down here for better visibility
 
                 ' The trailer's position count and average price from the last parse are sent
                 ' back.
-                strURL = strURL & "&P=" & _dblPosCount & "&AVP=" & Loc2SrvDbl(_dblPosAverPrice)
+                strURL = strURL & "&P=" & Loc2SrvDbl(_dblPosCount) & "&AVP=" & Loc2SrvDbl(_dblPosAverPrice)
 
                 worker.RunWorkerAsync(strURL)
 
@@ -461,9 +474,11 @@ ErrHandler:   'Error handler has been brought down here for better visibility
 
         strURL = strURLServer & URL_PosHistory & "?IID=" & _currentInstrument.lngInstrID & "&OD=" & "&F=1" & "&P=0" & "&AVP=0"
 
-        ' While a load is running no new one starts, even though the fields were already cleared.
+        ' While a load is running the new request waits and starts when that load completes.
         If Not worker.IsBusy Then
             worker.RunWorkerAsync(strURL)
+        Else
+            _pendingURL = strURL
         End If
     End Sub
 

@@ -141,10 +141,12 @@ Public Class clsPosStatData
       End If
       myHttpWebRequest.CookieContainer = Globals.CookieContainer
       myHttpWebResponse = DirectCast(myHttpWebRequest.GetResponse(), HttpWebResponse)
-      myReader = New StreamReader(myHttpWebResponse.GetResponseStream())
-      SR = myReader.ReadToEnd()
-      myHttpWebResponse.Close()
-      myReader.Close()
+      Using myHttpWebResponse
+        myReader = New StreamReader(myHttpWebResponse.GetResponseStream())
+        Using myReader
+          SR = myReader.ReadToEnd()
+        End Using
+      End Using
 
 
       If isReload2 Then
@@ -162,10 +164,12 @@ Public Class clsPosStatData
           myHttpWebRequest = DirectCast(HttpWebRequest.Create(Globals.strURLServer + "getOpenPrices.asp?IC=" + instrumentsList + "&IT=" + ConvertIntervals(what2Load)), HttpWebRequest)
           myHttpWebRequest.CookieContainer = Globals.CookieContainer
           myHttpWebResponse = DirectCast(myHttpWebRequest.GetResponse(), HttpWebResponse)
-          myReader = New StreamReader(myHttpWebResponse.GetResponseStream())
-          SR = myReader.ReadToEnd()
-          myHttpWebResponse.Close()
-          myReader.Close()
+          Using myHttpWebResponse
+            myReader = New StreamReader(myHttpWebResponse.GetResponseStream())
+            Using myReader
+              SR = myReader.ReadToEnd()
+            End Using
+          End Using
           dtErr = ParseOpenPrices(SR)
         Else
           dtErr = DTError.NoError
@@ -742,19 +746,18 @@ Public Class clsPosStatData
 
                   ' Brings the reference price to the order price's scale when they differ by a
                   ' whole factor. For example, refPrice 50 against order price 5000 gives factor
-                  ' 100 and refPrice 5000. refPrice 5010 against 50 gives 100 and 50.1. Here \
-                  ' rounds both operands to Long, so a divisor below 0.5 throws; the Catch logs it
-                  ' and the remaining orders are skipped.
+                  ' 100 and refPrice 5000. refPrice 5010 against 50 gives 100 and 50.1. The
+                  ' quotient of the unrounded prices is truncated to a whole factor.
                   Dim ScaleFactorPos As Integer = 1
                   If (refPrice < orderOpenPrice) Then
-                    ScaleFactorPos = CInt(orderOpenPrice \ refPrice)
+                    ScaleFactorPos = CInt(Math.Floor(orderOpenPrice / refPrice))
 
                     If ScaleFactorPos > 1 Then
                       refPrice = refPrice * ScaleFactorPos
 
                     End If
                   Else
-                    ScaleFactorPos = CInt(refPrice \ orderOpenPrice)
+                    ScaleFactorPos = CInt(Math.Floor(refPrice / orderOpenPrice))
                     If ScaleFactorPos > 1 Then
                       refPrice = refPrice / ScaleFactorPos
                     End If

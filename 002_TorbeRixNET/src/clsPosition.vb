@@ -1276,7 +1276,7 @@ L0:
     ''' </summary>
     Private Sub SaveTrailingStop(s As Object, e As EventArgs)
         Try
-            If intTrStopIsMoved > 0 And intTrPips > 0 And dblPosCount > 0 And oPosData IsNot Nothing Then
+            If intTrStopIsMoved > 0 And intTrPips > 0 And dblPosCount <> 0 And oPosData IsNot Nothing Then
                 ' if the trailing stop order had triggered, then to send a delayed stoploss request to the dealing server
                 oPosData.SendLSP(lngClnPosID, dblPosLPrx_loc, dblPosSPrx_loc, LSP_TYPE.StopLoss, intTrPips_loc, _isLogicalPos, 0, 0, True)
             End If
@@ -1285,7 +1285,7 @@ L0:
 
     End Sub
 
-    Private Sub AFRChangeInfo()
+    Private Sub AFRChangeInfo(s As Object, e As EventArgs)
         OnPropertyChanged("AFR")
     End Sub
 
@@ -1301,6 +1301,8 @@ L0:
             RemoveHandler clnInst.PropertyChanged, AddressOf CurInstrumentPropertyChanged
         End If
         RemoveHandler DeltaEvents.LogOutEvent, AddressOf SaveTrailingStop
+        RemoveHandler DeltaEvents.AFRChange, AddressOf AFRChangeInfo
+        RemoveHandler DeltaEvents.QuotesReceived, AddressOf QuotesInitialized
 
         Me.Finalize()
     End Sub

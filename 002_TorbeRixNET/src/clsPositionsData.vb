@@ -282,11 +282,14 @@ Public Class clsPositionsData
                     objRequest.CookieContainer = CookieContainer
 
                     objResponse = objRequest.GetResponse()
-                    strreader = New StreamReader(objResponse.GetResponseStream)
-                    strResponse = strreader.ReadToEnd
+                    Try
+                        strreader = New StreamReader(objResponse.GetResponseStream)
+                        strResponse = strreader.ReadToEnd
 
-                    objResponse.Close()
-                    strreader.Close()
+                        strreader.Close()
+                    Finally
+                        objResponse.Close()
+                    End Try
 
                     'Parse Response for All Positions (no reply then an error returned)
                     Error_Number = ParsPos(strResponse)
@@ -946,9 +949,11 @@ Public Class clsPositionsData
                 Else
                     flgLSPUpdatePos = flgLSPUpdatePos Or UPDATE_POSITIONS
                 End If
-                If oPosData.collLSPRequest.Contains(CStr(oLSPReq.lngLSP_PosID)) Then
-                    oPosData.collLSPRequest.Remove(CStr(oLSPReq.lngLSP_PosID))
-                End If
+                Application.Current.Dispatcher.Invoke(Sub()
+                                                          If oPosData.collLSPRequest.Contains(CStr(oLSPReq.lngLSP_PosID)) Then
+                                                              oPosData.collLSPRequest.Remove(CStr(oLSPReq.lngLSP_PosID))
+                                                          End If
+                                                      End Sub)
             End If
         End If
 

@@ -95,13 +95,15 @@ Public Class frmAddInstruments
             ' e.Result stays Nothing, which every parser treats as an error.
             Dim request As HttpWebRequest = HttpWebRequest.Create(TryCast(e.Argument, String))
             request.CookieContainer = Globals.CookieContainer
-            Dim response As HttpWebResponse = request.GetResponse
-            Dim reader As New IO.StreamReader(response.GetResponseStream)
+            Using response As HttpWebResponse = request.GetResponse
+                Using reader As New IO.StreamReader(response.GetResponseStream)
 
-            Dim result As String = reader.ReadToEnd
-            response.Close()
-            reader.Close()
-            e.Result = result
+                    Dim result As String = reader.ReadToEnd
+                    response.Close()
+                    reader.Close()
+                    e.Result = result
+                End Using
+            End Using
         Catch ex As System.Exception
             Util1.WriteToErrorLog("AddInstrument, DoWork : " & ex.Message)
         End Try
@@ -118,7 +120,7 @@ Public Class frmAddInstruments
 
         ' Responses are framed by a 12-character header and the 6-character "*endp*" trailer.
         ' The two exact error bodies are refused even though they are framed correctly.
-        If result.Substring(0, 12) <> "*TREE_(end)*" Or Right(result, 6) <> "*endp*" Or result = "*TREE_(end)**ERR:L**endp*" Or
+        If result.Length < 18 OrElse result.Substring(0, 12) <> "*TREE_(end)*" Or Right(result, 6) <> "*endp*" Or result = "*TREE_(end)**ERR:L**endp*" Or
            result = "*TREE_(end)**ERROR**endp*" Then
             Util1.WriteToErrorLog("Error while Load Categories : " & result)
             Return DTError.UnexpectedError
@@ -269,7 +271,7 @@ Public Class frmAddInstruments
             Return DTError.BadData
         End If
 
-        If result.Substring(0, 12) <> "*ARIW_(end)*" Or Right(result, 6) <> "*endp*" Or result = "*ARIW_(end)**ERR:L**endp*" Or
+        If result.Length < 18 OrElse result.Substring(0, 12) <> "*ARIW_(end)*" Or Right(result, 6) <> "*endp*" Or result = "*ARIW_(end)**ERR:L**endp*" Or
            result = "*ARIW_(end)**ERROR**endp*" Then
             Util1.WriteToErrorLog("Error while add remove instruments : " & result)
             Return DTError.BadData
@@ -294,7 +296,7 @@ Public Class frmAddInstruments
                 strArgs = line.Split("#"c)
                 'strArgs(0)=instrid, 
                 'strArgs(1)= addRemove / -1 -> remove; 0 -> couldn't add it; 1 -> add; "" -> already inside db_instruments.xml
-                If strArgs.Length > 1 Then
+                If strArgs.Length > 1 AndAlso strArgs(1) <> "" Then
                     Select Case strArgs(1)
                         Case -1 ' -1 -> remove 
                             ' Remove the instrument from the Portfolio
@@ -644,6 +646,7 @@ Public Class frmAddInstruments
                 ' The bit is tested before it is subtracted, so the subtraction only clears
                 ' this tab's bit. For example, on tab 2 a CwTabIndxs of 5 becomes 1. Without
                 ' the test, an unset bit would be taken from the other tabs' bits.
+                If instrItem.CwTabIndxs = 2 ^ TabNumber AndAlso workerAR.IsBusy Then Exit Sub
                 If (instrItem.CwTabIndxs And 2 ^ TabNumber) = 2 ^ TabNumber Then
                     instrItem.CwTabIndxs = instrItem.CwTabIndxs - 2 ^ TabNumber
                 End If

@@ -63,7 +63,7 @@ Public Class frmAutoFuturesRollover
         Dim sURL As String = e.Argument
         Dim objHTTPSReader As StreamReader
         Dim objHTTPSReq As HttpWebRequest
-        Dim objHTTPSResp As HttpWebResponse
+        Dim objHTTPSResp As HttpWebResponse = Nothing
         Dim sResponse As String
         Dim strProdCode As String = ""
         Dim strUserID As String = ""
@@ -88,6 +88,8 @@ Public Class frmAutoFuturesRollover
         Catch ex As Exception
             Util1.WriteToErrorLog("*** frmAutoFuturesRollover_worker_DoWork: Unexpected error " & ex.Message & ".")
             e.Result = Nothing
+        Finally
+            If objHTTPSResp IsNot Nothing Then objHTTPSResp.Close()
         End Try
     End Sub
 

@@ -144,11 +144,12 @@ Partial Public Class frmChangePassword
 
             Dim rq As HttpWebRequest = WebRequest.Create(strUrl)
             rq.CookieContainer = CookieContainer
-            Dim resp As HttpWebResponse = rq.GetResponse()
-            Dim reader As StreamReader = New StreamReader(resp.GetResponseStream)
-            Dim textResp As String = reader.ReadToEnd()
-            resp.Close()
-            reader.Close()
+            Dim textResp As String
+            Using resp As HttpWebResponse = rq.GetResponse()
+                Using reader As StreamReader = New StreamReader(resp.GetResponseStream)
+                    textResp = reader.ReadToEnd()
+                End Using
+            End Using
 
             RTEmessage = textResp.Substring(0, 12)
             message = Right(textResp, 6)
@@ -183,6 +184,7 @@ Partial Public Class frmChangePassword
         Catch ex As Exception
             retVal = ChangePasswordDialogResult.Err
             WriteToErrorLog("*** frmChangePassword: Unexpected error " & ex.Message & ".")
+            DeltaFormsManager.ShowDialogWindow(My.Resources.PasswordNotChanged, My.Resources.ChangePassword, 0, False, Me.Name, MessageTypeEnum.Warning)
         End Try
 
     End Sub

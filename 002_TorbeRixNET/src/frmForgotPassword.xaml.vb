@@ -150,8 +150,9 @@ Public Class frmForgotPassword
                 End If
             End Using
         Catch ex As Exception
-            ' Any failure is only written to the error log. The user sees no dialog.
+            ' Any failure is written to the error log and shown to the user as a warning.
             Util1.WriteToErrorLog("btnSendPassClick " + ex.Message)
+            DeltaFormsManager.ShowDialogWindow(ex.Message, My.Resources.ForgottenPassword, DeltaDialogTypeEnum.Ok, False, "frmForgotPassword", MessageTypeEnum.Warning)
         End Try
     End Sub
 End Class

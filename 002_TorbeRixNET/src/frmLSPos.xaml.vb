@@ -184,7 +184,7 @@ Partial Public Class frmLSPos
         Set(value As Object)
             _trailingStop = value
             OnPropertyChanged("TrailingStop")
-            OnPropertyChanged("IsLSPChanged")
+            OnPropertyChanged("IsLSPSaved")
         End Set
     End Property
 
@@ -306,11 +306,13 @@ Partial Public Class frmLSPos
         ' that one change, so it does not write a recomputed price back over the loaded one.
         lockLimitResultChanged = True
         LimitPrice = position.dblPosLPrx
+        lockLimitResultChanged = False
 
         ' Same guard for the stop pair: the StopResult change caused by loading StopPrice is
         ' skipped once.
         lockStopResultChanged = True
         StopPrice = position.dblPosSPrx
+        lockStopResultChanged = False
         If Not position.intTrPips = 0 Then
             lockTrailingStopChanged = True
         End If
@@ -616,9 +618,8 @@ Partial Public Class frmLSPos
             Dim err As DTError = DTError.NoError
             Dim mp As Double = calc.GetFMMrktPrx(CurPosition.oFM, "BS", err)
             If Not err = DTError.NoError Then
-                ' On conversion failure the stop path zeroes the price, while the limit path
-                ' zeroes the result.
-                StopPrice = 0
+                ' On conversion failure the result is zeroed, as in the limit path.
+                StopResult = 0
                 Return
             End If
 
@@ -768,6 +769,7 @@ Partial Public Class frmLSPos
             Exit Sub
         End If
 
+        If CurInstrument Is Nothing Then Exit Sub
         Dim SmlTS As Double
 
         ' Minimum trailing distance is 3× the spread, rounded to intRound_Pips. For
@@ -791,9 +793,11 @@ Partial Public Class frmLSPos
                 End If
                 'SetMinimumTrailingStop
                 TrailingStop = minimalTrailingStop_prx_treshold
+                Exit Sub
             Else
                 If TrailingStop = Math.Round(SmlTS - XamNumInput_TrailingStop.SpinIncrement, CurInstrument.intRound) Then
                     TrailingStop = 0
+                    Exit Sub
                 End If
 
             End If
@@ -866,6 +870,14 @@ Partial Public Class frmLSPos
             OnPropertyChanged("LSPHeader")
             ' A count of zero marks the position closed, and Save then only closes the dialog.
             PositionClosed = CurPosition.dblPosCount = 0
+        End If
+    End Sub
+
+    Private Sub frmLSPos_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        If CurPosition IsNot Nothing Then
+            RemoveHandler CurPosition.LSPStatusChangedEvent, lspStatus_Delegate
+            RemoveHandler CurPosition.PropertyChanged, AddressOf CurPositionPropertyChanged
+            RemoveHandler CurPosition.PropertyChanged, AddressOf PositionPropertyChanged
         End If
     End Sub
 

@@ -36,6 +36,7 @@ Partial Public Class frmLevel2
             OnPropertyChanged("FeeLimitOrder")
             OnPropertyChanged("IsQuantityValid")
             OnPropertyChanged("FeeLabel")
+            OnPropertyChanged("FeePriceDifference")
         End Set
     End Property
 
@@ -82,6 +83,8 @@ Partial Public Class frmLevel2
         Set(ByVal value As Boolean)
             _priceDifferenceInPips = value
             OnPropertyChanged("PriceDifferenceInPips")
+            OnPropertyChanged("FeeMarketOrder")
+            OnPropertyChanged("FeeLimitOrder")
         End Set
     End Property
 
@@ -332,6 +335,7 @@ Partial Public Class frmLevel2
             Me.OnPropertyChanged("FeeMarketOrder")
             Me.OnPropertyChanged("FeeLimitOrder")
             Me.OnPropertyChanged("FeeLabel")
+            Me.OnPropertyChanged("FeePriceDifference")
         End If
     End Sub
 

@@ -39,4 +39,8 @@ Partial Public Class frmLoading
     Private Sub CloseFormRAW()
         Me.Close()
     End Sub
+    Protected Overrides Sub OnClosed(ByVal e As System.EventArgs)
+        RemoveHandler TorbeRix.NET.Globals.DeltaEvents.CloseLoadingForm, AddressOf CloseForm
+        MyBase.OnClosed(e)
+    End Sub
 End Class

@@ -21,5 +21,9 @@ Partial Public Class frmLoading2
     Private Sub CloseFormRAW()
         Me.Close()
     End Sub
+    Protected Overrides Sub OnClosed(ByVal e As System.EventArgs)
+        RemoveHandler TorbeRix.NET.Globals.DeltaEvents.CloseLoadingForm, AddressOf CloseForm
+        MyBase.OnClosed(e)
+    End Sub
 
 End Class

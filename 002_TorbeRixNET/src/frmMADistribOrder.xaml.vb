@@ -25,6 +25,7 @@ Public Class frmMA_DistribOrder
         ' call replace the rows instead of appending.
         Me.Loading = True
         Me.DistributedQtyCollection.Clear()
+        Me.strMessage = ""
         If oClnPrms.isMasterAccount Then
             Try
                 Dim strMasterName = ""
@@ -58,8 +59,8 @@ Public Class frmMA_DistribOrder
                 ' Errors are only logged, so the grid keeps any rows added before the failure.
                 Util1.WriteToErrorLog("frmMA_DistribOrder DistribQty MA Distrib button error: " & ex.Message)
             End Try
-            Me.Loading = False
         End If
+        Me.Loading = False
 
     End Sub
 

@@ -29,11 +29,12 @@ Public Class frmNewConditionalOrder
         '' This call is required by the designer.
         InitializeComponent()
 
-        If Not oInstData.getInstrByDCode(parentOrder.CondOrderProp.DispCode) Is Nothing Then
-            SelectedInstrument = oInstData.getInstrByDCode(parentOrder.CondOrderProp.DispCode)
+        Dim initDispCode As String = If(curOrder Is Nothing, parentOrder.CondOrderProp.DispCode, curOrder.CondOrderProp.DispCode)
+        If Not oInstData.getInstrByDCode(initDispCode) Is Nothing Then
+            SelectedInstrument = oInstData.getInstrByDCode(initDispCode)
         End If
         Try
-            ' If the parent's DispCode is unknown, the first instrument in the collection is
+            ' If the DispCode is unknown, the first instrument in the collection is
             ' preselected so the price and fee fields have something to work from.
             If SelectedInstrument Is Nothing AndAlso oInstData.Collection.Count > 0 Then
                 XamCombo_Instruments.SelectedItem = oInstData.Collection(0)
@@ -46,6 +47,9 @@ Public Class frmNewConditionalOrder
         FakeInstrument = clsConditionalOrdersModel.CondOrderToFakeInstrument(SelectedInstrument, sendedParentOrder)
         If Not curOrder Is Nothing Then
             Quantity = curOrder.CondOrderProp.Count
+            If SelectedInstrument IsNot Nothing AndAlso (SelectedInstrument.Kind = InstrumentKind.Majors Or SelectedInstrument.Kind = InstrumentKind.Crosses) Then
+                Quantity = curOrder.CondOrderProp.Count / BASE_LOT
+            End If
 
             ' The OrderType argument is replaced by the edited order's own type.
             OrderType = curOrder.CondOrderProp.OrderType
@@ -55,6 +59,9 @@ Public Class frmNewConditionalOrder
                 LimitPrice = curOrder.CondOrderProp.Price1
             ElseIf OrderType = TorbeRix.NET.OrdType.Stop_ Then
                 StopPrice = curOrder.CondOrderProp.Price1
+            ElseIf curOrder.CondOrderProp.OrdBuySell = BuySell.Buy Then
+                StopPrice = curOrder.CondOrderProp.Price1
+                LimitPrice = curOrder.CondOrderProp.Price2
             Else
                 LimitPrice = curOrder.CondOrderProp.Price1
                 StopPrice = curOrder.CondOrderProp.Price2
@@ -487,6 +494,7 @@ Public Class frmNewConditionalOrder
 
             ' When editing, the same object is updated in place, so the parent keeps its
             ' reference.
+            Dim isNewOrder As Boolean = curOrder Is Nothing
             If curOrder Is Nothing Then curOrder = New clsConditionalOrder
             ' OCO price slots depend on the side. A sell stores limit in Price1 and stop in
             ' Price2. A buy stores stop in Price1 and limit in Price2.
@@ -528,9 +536,11 @@ Public Class frmNewConditionalOrder
             curOrder.CondOrderProp.InstSBSize = SelectedInstrument.SpreadBettingSize
             curOrder.CondOrderProp.Price1 = lngPrice1
             curOrder.CondOrderProp.Price2 = lngPrice2
-            ' A fresh TreeID is drawn on every save, including edits, and children of this
-            ' order link to it.
-            curOrder.CondOrderProp.TreeID = System.Convert.ToInt64(GetReqID())
+            ' A fresh TreeID is drawn for a new order, or one without a TreeID, and children
+            ' of this order link to it.
+            If isNewOrder OrElse curOrder.CondOrderProp.TreeID = 0 Then
+                curOrder.CondOrderProp.TreeID = System.Convert.ToInt64(GetReqID())
+            End If
             curOrder.CondOrderProp.OrdBuySell = OrdBuySell
 
 

@@ -67,6 +67,7 @@ Public Class SortInstrumentsAlphabeticalOrder
 
     Public Function Compare(x As clsInstr, y As clsInstr) As Integer Implements System.Collections.Generic.IComparer(Of clsInstr).Compare
         If x.DispCode > y.DispCode Then Return 1
+        If x.DispCode = y.DispCode Then Return 0
         Return -1
     End Function
 End Class

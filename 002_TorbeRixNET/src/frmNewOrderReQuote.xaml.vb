@@ -26,6 +26,7 @@ Public Class frmNewOrderReQuote
 		timer1.Interval = 1000
 
 		AddHandler timer1.Tick, AddressOf timer1_Tick
+		AddHandler Me.Closed, AddressOf StopTimer
 
 		timer1.Start()
 	End Sub
@@ -39,6 +40,11 @@ Public Class frmNewOrderReQuote
 		Else
 			TimeLeft -= 1
 		End If
+	End Sub
+
+	Private Sub StopTimer(ByVal sender As Object, ByVal e As System.EventArgs)
+		timer1.Stop()
+		timer1.Dispose()
 	End Sub
 
 	Private _timeLeft As Integer = 6

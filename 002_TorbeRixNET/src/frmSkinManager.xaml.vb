@@ -64,8 +64,10 @@ Public Class frmSkinManager
             End Try
         End If
 
-        AddHandler Globals.DeltaEvents.SaveGridCustomization, AddressOf SaveCustomizations
+        Dim saveGridHandler As EventHandler = AddressOf SaveCustomizations
+        AddHandler Globals.DeltaEvents.SaveGridCustomization, saveGridHandler
         AddHandler Closing, AddressOf SaveCustomizations
+        AddHandler Closed, Sub() RemoveHandler Globals.DeltaEvents.SaveGridCustomization, saveGridHandler
 
         Me.Owner = DeltaFormsManager.GetOpenWindow(GetType(MainWindow))
 
@@ -85,8 +87,8 @@ Public Class frmSkinManager
             If firstLoad = False Then
                 ResWasherColorPicker.IsEnabled = False
                 ResWasherColorPicker.ToolTip = ("Reopen skin manager to enable hue saturation")
-                firstLoad = True
             End If
+            firstLoad = False
 
             ResourcesCollection.Clear()
 
@@ -184,10 +186,11 @@ Public Class frmSkinManager
         If dlg.FileName = "" Then Exit Sub
 
         Try
-            Dim skinFile As XmlReader = XmlReader.Create(dlg.FileName)
-
-            Dim newSkin As ResourceDictionary = XamlReader.Load(skinFile)
-            skinFile.Close()
+            Dim newSkin As ResourceDictionary
+            Using skinFile As XmlReader = XmlReader.Create(dlg.FileName)
+                newSkin = XamlReader.Load(skinFile)
+                skinFile.Close()
+            End Using
 
             ApplySkin(newSkin)
 
@@ -217,12 +220,13 @@ Public Class frmSkinManager
             If Dlg.FileName = "" Then Exit Sub
 
             Try
-                Dim sw2 As New StreamWriter(Dlg.FileName)
-
-                sw2.Write(sb.ToString())
-                sw2.Close()
+                Using sw2 As New StreamWriter(Dlg.FileName)
+                    sw2.Write(sb.ToString())
+                    sw2.Close()
+                End Using
             Catch ex As Exception
-
+                WriteToErrorLog("SkinManager.MenuItem_Save_Click: " & ex.Message)
+                MessageBox.Show("Error: " & ex.Message)
             End Try
         Catch ex As Exception
             WriteToErrorLog("SkinManager.MenuItem_Save_Click: " & ex.Message)

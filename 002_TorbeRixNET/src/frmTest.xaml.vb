@@ -180,6 +180,11 @@ Class frmTest
             intOrdType = 2
         End If
 
+        If Not IsNumeric(Me.txtNewPrx.Text) Then
+            MsgBox("Enter a valid price.")
+            Exit Sub
+        End If
+
         strReqID = NET.GetReqID()
 
         ' If an order with this request key already exists, nothing is sent.
@@ -188,7 +193,7 @@ Class frmTest
             oL2NewOrd = New NET.clsL2NewOrd(strReqID, oInstr.strDispCode, lngLPID)
             ' The order is stored under its key before it is placed.
             NET.collNewL2Orders.Add(oL2NewOrd, "R" & strReqID)
-            oL2NewOrd.AddNewL2Order(oInstr.DispCode, intOrdSide, CLng(Me.txtL2OrdCount.Text), CDbl(Me.txtNewPrx.Text), 1, strReqID, lngLPID)
+            oL2NewOrd.AddNewL2Order(oInstr.DispCode, intOrdSide, CLng(Me.txtL2OrdCount.Text), CDbl(Me.txtNewPrx.Text), intOrdType, strReqID, lngLPID)
         Else
             strMess = "btnPlace_Stop_Click: The Request not sent! " &
                                 "Try again."

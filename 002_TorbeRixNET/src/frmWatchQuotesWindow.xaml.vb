@@ -81,13 +81,14 @@ Public Class frmWatchQuotesWindow
                              End Sub
 
         ' Compared by reference, so only this tile's own instrument object closes it.
-        AddHandler Globals.DeltaEvents.InstrumentRemoved, Sub(ByVal instr As clsInstr)
-                                                              If Instrument Is Nothing = False Then
-                                                                  If instr Is Instrument Then Me.Close()
-                                                              End If
-                                                          End Sub
+        AddHandler Globals.DeltaEvents.InstrumentRemoved, AddressOf InstrumentRemovedHandler
 
         AddHandler Globals.DeltaEvents.WatchWinBindedStateChanged, AddressOf WatchWinBindedStateChanged
+
+        AddHandler Me.Closed, Sub()
+                                  RemoveHandler Globals.DeltaEvents.InstrumentRemoved, AddressOf InstrumentRemovedHandler
+                                  RemoveHandler Globals.DeltaEvents.WatchWinBindedStateChanged, AddressOf WatchWinBindedStateChanged
+                              End Sub
         ' The tile closes when its instrument leaves every quotes tab and has no position.
         AddHandler Instrument.PropertyChanged, AddressOf InstrumentPropertyChanged_EventHandler
         AddHandler Me.Closed, Sub() RemoveHandler Instrument.PropertyChanged, AddressOf InstrumentPropertyChanged_EventHandler
@@ -174,6 +175,12 @@ Public Class frmWatchQuotesWindow
 
     End Sub
 
+    Private Sub InstrumentRemovedHandler(ByVal instr As clsInstr)
+        If Instrument Is Nothing = False Then
+            If instr Is Instrument Then Me.Close()
+        End If
+    End Sub
+
 
     Private Sub img_AddChart_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs)
         If Me.Instrument Is Nothing Then Exit Sub
@@ -243,13 +250,13 @@ Public Class frmWatchQuotesWindow
             End If
             rootGrid.Height = rootGrid.Width / Globals.UserSettings.widthHeighRatio
 
-            Globals.UserSettings.WatchWinWidth = newSize
+            Globals.UserSettings.WatchWinWidth = rootGrid.Width
         Else
             Globals.UserSettings.WatchWinWidth += e.HorizontalChange
         End If
     End Sub
 
-    Private Sub WatchWinBindedStateChanged()
+    Private Sub WatchWinBindedStateChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         If Globals.UserSettings.WatchWinBindedSize Then
             BindWindowSize()
         Else

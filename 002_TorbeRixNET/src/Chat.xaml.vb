@@ -384,10 +384,14 @@ Public Class Chat
                 End If
 
                 Dim separators As String() = New String(matches.Count - 1) {}
+                Dim texts As String() = New String(matches.Count) {}
+                Dim pos As Integer = 0
                 For i As Integer = 0 To matches.Count - 1 Step 1
                     separators(i) = matches(i).Value
+                    texts(i) = content.Substring(pos, matches(i).Index - pos)
+                    pos = matches(i).Index + matches(i).Length
                 Next
-                Dim texts As String() = content.Split(separators, StringSplitOptions.None)
+                texts(matches.Count) = content.Substring(pos)
 
                 For j As Integer = 0 To texts.Length - 1 Step 1
 

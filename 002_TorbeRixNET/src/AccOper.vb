@@ -170,10 +170,10 @@ Public Class clsAccOperData
             ' Code page 65001 is UTF-8, so names and notes keep their non-ASCII characters.
             Dim enc As Encoding = Encoding.GetEncoding(65001) ' take encoding style (e.g., unicode, utf-8, etc.)
 
-            objStrRead = New StreamReader(objResponse.GetResponseStream, enc)
-            strResponse = objStrRead.ReadToEnd
-            objResponse.Close()
-            objStrRead.Close()
+            Using objResponse
+                objStrRead = New StreamReader(objResponse.GetResponseStream, enc)
+                strResponse = objStrRead.ReadToEnd
+            End Using
 
             ' The list is emptied before parsing, so a bad or error reply leaves it empty instead
             ' of showing the previous load.

@@ -177,11 +177,10 @@ Public Class AdvertisePanel
                 Dim req = DirectCast(WebRequest.Create(Globals.Company.AdvertiseASP & "&local=" & currentLocal), HttpWebRequest)
                 ' The shared container sends the application's session cookies with the request.
                 req.CookieContainer = Globals.CookieContainer
-                Dim resp As HttpWebResponse = req.GetResponse()
-                Dim sr As New System.IO.StreamReader(resp.GetResponseStream())
-                Dim ts = sr.ReadToEnd()
-                resp.Close()
-                sr.Close()
+                Dim ts As String
+                Using resp As HttpWebResponse = req.GetResponse(), sr As New System.IO.StreamReader(resp.GetResponseStream())
+                    ts = sr.ReadToEnd()
+                End Using
                 e.Result = Parser(ts)
             End If
 

@@ -483,12 +483,9 @@ Partial Public Class ChartWindow
             ' flags.
             Dim request As System.Net.HttpWebRequest = System.Net.WebRequest.Create(TryCast(e.Argument, String))
             request.CookieContainer = Globals.CookieContainer
-            Dim response As System.Net.HttpWebResponse = request.GetResponse()
-            Dim rstream As IO.StreamReader = New IO.StreamReader(response.GetResponseStream)
-            Dim sql As String = rstream.ReadToEnd
-            response.Close()
-            rstream.Close()
-            e.Result = sql
+            Using response As System.Net.HttpWebResponse = request.GetResponse(), rstream As IO.StreamReader = New IO.StreamReader(response.GetResponseStream)
+                e.Result = rstream.ReadToEnd
+            End Using
         Catch ex As Exception
             Util1.WriteToErrorLog("AddInstrument, DoWork : " & ex.Message)
         End Try

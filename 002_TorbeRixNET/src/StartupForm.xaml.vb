@@ -119,15 +119,14 @@ Public Class StartupForm
             ' Get the response.
             Dim response As HttpWebResponse = request.GetResponse()
 
-            ' Get the stream containing content returned by the server.
-            Dim dataStream As Stream = response.GetResponseStream()
-            ' Open the stream using a StreamReader for easy access.
-            Dim reader As New StreamReader(dataStream)
+            Using response
+                ' Get the stream containing content returned by the server.
+                Dim dataStream As Stream = response.GetResponseStream()
+                ' Open the stream using a StreamReader for easy access.
+                Dim reader As New StreamReader(dataStream)
 
-            Response1 = reader.ReadToEnd()
-
-            response.Close()
-            reader.Close()
+                Response1 = reader.ReadToEnd()
+            End Using
 
         Catch ex As WebException
 

@@ -862,8 +862,10 @@ ParseError:
             httpRequest.CookieContainer = Globals.CookieContainer
 
             httpResponse = CType(httpRequest.GetResponse(), System.Net.HttpWebResponse)
-            stReader = New IO.StreamReader(httpResponse.GetResponseStream())
-            strResponse = stReader.ReadToEnd
+            Using httpResponse
+                stReader = New IO.StreamReader(httpResponse.GetResponseStream())
+                strResponse = stReader.ReadToEnd
+            End Using
             If strResponse IsNot Nothing Then
                 ' Action codes: -1 remove, 0 load tree, 1 save, 2 attach-to orders. The URL must
                 ' already be in _strURL before RunWorkerAsync.
@@ -879,9 +881,6 @@ ParseError:
                 End Select
 
             End If
-
-            httpResponse.Close()
-            stReader.Close()
         Catch ex As Exception
 
             Util1.WriteToErrorLog("*** workerCondOrdrs_DoWork: Unexpected error " + ex.Message + ".")

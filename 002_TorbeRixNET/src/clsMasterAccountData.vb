@@ -59,11 +59,10 @@ Public Class clsMasterAccountData
             objRequest.CookieContainer = Globals.CookieContainer
 
             objResponse = objRequest.GetResponse
-            objSR = New IO.StreamReader(objResponse.GetResponseStream)
-            strResponse = objSR.ReadToEnd()
-
-            objResponse.Close()
-            objSR.Close()
+            Using objResponse
+                objSR = New IO.StreamReader(objResponse.GetResponseStream)
+                strResponse = objSR.ReadToEnd()
+            End Using
 
             ' Parse runs on the worker thread and changes the shared collections there.
             e.Result = Parse(strResponse)

@@ -125,11 +125,47 @@ Public Class RuleTests
         Assert.False(IO.File.Exists(saved))
     End Sub
 
+    <Fact> Public Sub AReversingConditionalOrderCountsItsParentsPLOnce()
+        ' 10 bought at 100, 5 more at 106 (15 at 102, P/L 60), then 20 sold at 110: 15 x 8 = 120 in all.
+        Dim row = Function(id$, price$, bs$, parent$, count$) String.Join("#", {"x", id, price, "0", "1", "03.06.2024 10:00:00", "03.06.2024 10:00:00", "2", bs, parent, count, "1", "0", "55", "EUR/USD", "1"})
+        Srv.Replies("CondOrdrs") = "*LCOND(end)*!" & row("55", "100", "1", "0", "10") & "!" & row("60", "106", "1", "55", "5") & "!" & row("61", "110", "-1", "60", "20") & "*endp*"
+        Dim model As New clsConditionalOrdersModel
+        Dim loaded As Boolean
+        AddHandler model.OrdersLoaded, Sub() loaded = True
+        model.LoadFromBaseOrder(55)
+        Assert.True(Until(Function() loaded))
+        Assert.Equal(120, model.GetOrdItem(61).CondOrderProp.TotalPL)
+    End Sub
+
+    <Fact> Public Sub PeriodStatisticsRescaleTheOpenPriceOnlyByAWholeFactor()
+        ' Bought 1000 at 1.5003 on a day that opened at 1.4998 (bid): 0.5 gained.
+        Srv.Replies("PosStat") = "*POSTA(end)*1#EURUSD#EUR/USD#2#USD#0##1500.3#1.5003#0#1000#1.5003#0700!}}*endp*"
+        Srv.Replies("getOpenPrices") = "*OPENP(end)*1*EURUSD*1.4998*1.5*4!*endp*"
+        Dim stats As New clsPosStatData
+        Dim loaded As Boolean
+        AddHandler stats.DataLoaded, Sub() loaded = True
+        stats.LoadData(PositionStatisticPeriod.Day)
+        Assert.True(Until(Function() loaded))
+        Assert.Equal(0.5, Math.Round(stats.GetPosStatByFCode("EURUSD").Gain, 6))
+    End Sub
+
     <Fact> Public Sub AnEmptySchemesSectionRemovesTheLastScheme()
         Dim data As New clsMasterAccountData
         data.Parse("*MACLN(end)*0#3#Main#Y#split!*EMPTY*EMPTY*0*0*EMPTY*endp*")
         Assert.Single(data.Schemes)
         data.Parse("*MACLN(end)*EMPTY*EMPTY*EMPTY*0*0*EMPTY*endp*")
         Assert.Empty(data.Schemes)
+    End Sub
+
+    <Fact> Public Sub AValidIbanPassesWhateverItsLastRemainder()
+        Dim data As New Withdrawal.clsWithdrawalData
+        Assert.True(data.ValidIBAN("DE31084218594685850177"))
+        Assert.False(data.ValidIBAN("DE32084218594685850177"))
+    End Sub
+
+    <Fact> Public Sub ClientsWithoutAnExternalNumberAreFoundByName()
+        Dim client As New clsMAClientToAdd With {.Name = "Anna Berg", .ExtNumber = ""}
+        Assert.True(client.SearchedClientContains("berg"))
+        Assert.False(client.SearchedClientContains("7"))
     End Sub
 End Class

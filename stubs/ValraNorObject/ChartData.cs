@@ -6,7 +6,7 @@
 //     dd.MM.yyyy HH:mm:ss,open,high,low,close,volume
 // numbers with '.' as decimal separator, the date the candle's start; lines in any order, a line
 // that does not parse is skipped, a volume left out is 0. It is the form the client itself
-// builds for DataReady from its ticks (Chart.2.xaml.vb setLastNTicks). Prices are bid unless
+// builds for DataReady from its ticks (Chart.xaml.vb setLastNTicks). Prices are bid unless
 // the request carried BAdat=Ask. A candle whose date the chart holds already replaces it.
 namespace ValraNor.Finance.DataProvider
 {

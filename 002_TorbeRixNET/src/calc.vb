@@ -755,7 +755,8 @@ L0:
             Else
                 ' Otherwise the path goes through USD among instruments of kinds 2 and 4. Leg 1 is
                 ' curr1/USD (adds 0) or USD/curr1 (adds 1); leg 2 is curr2/USD (adds 2) or
-                ' USD/curr2 (adds 4). EUR to GBP via EUR/USD and GBP/USD gives 0 + 2 = 2.
+                ' USD/curr2 (adds 4). Callers pass oFM with intMultiply -2, so EUR to GBP via
+                ' EUR/USD and GBP/USD gives -2 + 0 + 2 = 0.
                 For Each oInstr In oInstData.Collection
                     If oInstr.intKind = "2" Or oInstr.intKind = "4" Then
                         ' Left and Right take three letters each, so display codes are read as
@@ -767,8 +768,8 @@ L0:
                         If i >= 2 Then Exit For
                         If strCurr1Loc = strCurr1 And strCurr2Loc = "USD" Then
                             oFM.oMrkt1 = oInstr.oMrkt
-                            ' intMultiply is added to and never reset here, so the sum is right
-                            ' only when oFM arrives with intMultiply 0.
+                            ' intMultiply is added to and never reset here: the sum starts from
+                            ' the -2 that oFM arrives with.
                             oFM.intMultiply = oFM.intMultiply + 0
                             i = i + 1
                         ElseIf strCurr1Loc = "USD" And strCurr2Loc = strCurr1 Then

@@ -99,8 +99,6 @@ Public Class frmAddInstruments
                 Using reader As New IO.StreamReader(response.GetResponseStream)
 
                     Dim result As String = reader.ReadToEnd
-                    response.Close()
-                    reader.Close()
                     e.Result = result
                 End Using
             End Using

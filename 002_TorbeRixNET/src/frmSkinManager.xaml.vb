@@ -189,7 +189,6 @@ Public Class frmSkinManager
             Dim newSkin As ResourceDictionary
             Using skinFile As XmlReader = XmlReader.Create(dlg.FileName)
                 newSkin = XamlReader.Load(skinFile)
-                skinFile.Close()
             End Using
 
             ApplySkin(newSkin)
@@ -222,7 +221,6 @@ Public Class frmSkinManager
             Try
                 Using sw2 As New StreamWriter(Dlg.FileName)
                     sw2.Write(sb.ToString())
-                    sw2.Close()
                 End Using
             Catch ex As Exception
                 WriteToErrorLog("SkinManager.MenuItem_Save_Click: " & ex.Message)

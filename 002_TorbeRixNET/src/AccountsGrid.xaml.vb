@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Windows.Controls
 
-Partial Public Class m
+Partial Public Class AccountsGrid
     Implements INotifyPropertyChanged
     Public Event PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
     ''' <summary>

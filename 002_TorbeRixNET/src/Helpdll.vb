@@ -4,6 +4,6 @@ Namespace Global.Helpdll
     ''' the general page, 10, as in the Help enum's GetStarted.
     ''' </summary>
     Public Enum Help
-        UnknownPage = 10
+        UnknownPage = Global.TorbeRix.NET.Help.GetStarted
     End Enum
 End Namespace

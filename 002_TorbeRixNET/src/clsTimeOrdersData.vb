@@ -56,9 +56,9 @@ Public Class clsTimeOrdersData
     ''' last "PAGES" element is skipped). Note types 2 and 3 remove an order.
     ''' </summary>
     Private Function ParseOrders(ByVal strResponse As String) As Integer
-        If Left(strResponse, 12) <> "*ORDRS(end)*" OrElse Right(strResponse, 6) <> "*endp*" OrElse strResponse = "*ORDRS(end)**ERR:L**endp*" Then Return -28
+        If Left(strResponse, 12) <> "*ORDRS(end)*" OrElse Right(strResponse, 6) <> "*endp*" OrElse strResponse = "*ORDRS(end)**ERR:L**endp*" Then Return DTError.SessionInterrupted
         strResponse = Mid(strResponse, 13, strResponse.Length - 18)
-        If Left(strResponse, 7) = "*ERROR*" Then Return -30
+        If Left(strResponse, 7) = "*ERROR*" Then Return DTError.SystemError
 
         Try
             For Each record As String In strResponse.Split("!"c)

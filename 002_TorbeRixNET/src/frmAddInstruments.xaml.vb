@@ -97,9 +97,7 @@ Public Class frmAddInstruments
             request.CookieContainer = Globals.CookieContainer
             Using response As HttpWebResponse = request.GetResponse
                 Using reader As New IO.StreamReader(response.GetResponseStream)
-
-                    Dim result As String = reader.ReadToEnd
-                    e.Result = result
+                    e.Result = reader.ReadToEnd
                 End Using
             End Using
         Catch ex As System.Exception

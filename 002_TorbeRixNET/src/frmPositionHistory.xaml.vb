@@ -75,7 +75,7 @@ Public Class frmPositionHistory
             ' Cleared before the request, so a failed reply does not repeat it; a busy load keeps
             ' the flag for the next tick.
             _posHistory.flgNewPosHistLoaded = 0
-            If _posHistory.GetNextPosHistChunk() = -13 Then _posHistory.flgNewPosHistLoaded = 2
+            If _posHistory.GetNextPosHistChunk() = DTError.BackgroundWorkerBusy Then _posHistory.flgNewPosHistLoaded = 2
         ElseIf _posHistory.flgNewPosHistLoaded = 1 Then
             _posHistory.flgNewPosHistLoaded = 0
         End If

@@ -109,10 +109,10 @@ Public Class RuleTests
         AddHandler Globals.oSignalsData.SignalsLoaded, Sub(m) message = m
         Srv.Replies("Signals") = "*SIGNL(end)**ERRORVA**endp*"
         Globals.oSignalsData.UpdateSignals("", False)
-        Assert.True(Until(Function() message = Globals.GetErrorDescr(-50)))
+        Assert.True(Until(Function() message = Globals.GetErrorDescr(DTError.ViewAccountPermissions)))
         Srv.Replies("Signals") = "*SIGNL(end)**ERROR*x*endp*"
         Globals.oSignalsData.UpdateSignals("", False)
-        Assert.True(Until(Function() message = Globals.GetErrorDescr(-27)))
+        Assert.True(Until(Function() message = Globals.GetErrorDescr(DTError.UnexpectedError)))
     End Sub
 
     <Fact> Public Sub LayoutsOpenedFromAFileAreNotSavedAtLogout()

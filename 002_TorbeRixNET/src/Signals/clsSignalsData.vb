@@ -54,13 +54,11 @@ Namespace Signals
             Try
                 Dim objRequest As HttpWebRequest = CType(WebRequest.Create(Globals.strURLServer & Globals.URL_Signals & command), HttpWebRequest)
                 objRequest.CookieContainer = Globals.CookieContainer
-                Dim strResponse As String
                 Using objResponse As HttpWebResponse = CType(objRequest.GetResponse(), HttpWebResponse)
                     Using objReader As New StreamReader(objResponse.GetResponseStream())
-                        strResponse = objReader.ReadToEnd()
+                        e.Result = objReader.ReadToEnd()
                     End Using
                 End Using
-                e.Result = strResponse
             Catch ex As Exception
                 Util1.WriteToErrorLog("*** clsSignalsData_worker_DoWork: Unexpected error " & ex.Message & ".")
                 e.Result = Nothing
@@ -90,7 +88,7 @@ Namespace Signals
                 If strResponse Is Nothing Then Return My.Resources.UnexpectedError
                 If Left(strResponse, 12) <> "*SIGNL(end)*" Or Right(strResponse, 6) <> "*endp*" Or strResponse = "*SIGNL(end)**ERR:L**endp*" Then Return My.Resources.UnexpectedError
                 strResponse = Mid(strResponse, 13, strResponse.Length - 18)
-                If Left(strResponse, 9) = "*ERRORVA*" Then Return GetErrorDescr(-50)
+                If Left(strResponse, 9) = "*ERRORVA*" Then Return GetErrorDescr(DTError.ViewAccountPermissions)
                 If Left(strResponse, 7) = "*ERROR*" Then Return My.Resources.UnexpectedError
 
                 Dim ids As New List(Of Long)

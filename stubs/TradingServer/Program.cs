@@ -6,7 +6,7 @@
 // Start: dotnet run --project stubs/TradingServer -- <port>   (binds http://127.0.0.1:<port>/)
 // Any path prefix before the page name is accepted; page names are the client's app.config URL_* values
 // (the key without "URL_", plus ".asp"). Login request/reply: as the top of the client's clsLoginData.vb says.
-// Formats that no first-commit client code defines, answered in the plainest form the client's new classes read:
+// Formats that only these client classes read, answered in the plainest form they accept:
 //   - Signals.asp (clsSignalsData): ?flg=A&sID=..&T&C&M&V&IC&N&S adds (sID=0) or edits, ?flg=R&sID= removes,
 //     no flg lists; every reply is "*SIGNL(end)*" + "id#dispCode#T#price#C#M#note#S!"... + "*endp*" (the client looks the
 //     instrument up by display code first).
@@ -73,7 +73,7 @@ class Session
 
 static class Program
 {
-    static readonly object G = new();
+    static readonly object StateLock = new();
     static readonly CultureInfo IC = CultureInfo.InvariantCulture;
     static readonly List<Instr> Instrs = new();
     static readonly List<User> Users = new();
@@ -132,7 +132,7 @@ static class Program
         http.Prefixes.Add($"http://127.0.0.1:{port}/");
         http.Start();
         Console.WriteLine($"TradingServer stand-in on http://127.0.0.1:{port}/ ({Users.Count} users, {Instrs.Count} instruments)");
-        new Timer(_ => { lock (G) Tick(); }, null, 500, 500);
+        new Timer(_ => { lock (StateLock) Tick(); }, null, 500, 500);
         while (true)
         {
             var ctx = http.GetContext();
@@ -200,7 +200,7 @@ static class Program
                 int e = kv.IndexOf('=');
                 q[e < 0 ? kv : kv[..e]] = e < 0 ? "" : Uri.UnescapeDataString(kv[(e + 1)..]);
             }
-            lock (G) reply = Handle(ctx, page, q);
+            lock (StateLock) reply = Handle(ctx, page, q);
             Console.WriteLine($"{page}?{query} -> {(reply.Length > 160 ? reply[..160] + "..." : reply)}");
         }
         catch (Exception ex) { reply = "*ERROR*" + ex.Message; Console.WriteLine(ex); }

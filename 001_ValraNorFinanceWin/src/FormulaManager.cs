@@ -434,10 +434,10 @@ namespace ValraNor.Finance.Win
         {
             // Suppresses the selection-change handler while the item is removed, so the removal
             // does not refill the parameter boxes.
-            this.DisableChangeEvent = true;
             int selectedIndex = this.lbFormulaList.SelectedIndex;
             if (selectedIndex >= 0)
             {
+                this.DisableChangeEvent = true;
                 try
                 {
                     this.lbFormulaList.Items.RemoveAt(selectedIndex);

@@ -190,16 +190,16 @@ Public Class AdvertisePanel
     End Sub
 
     ''' <summary>
-    ''' Strips text around the JSON array. It keeps from one character before the first "[" and
-    ''' drops the final character. Text without "[" is left unchanged.
+    ''' Strips text around the JSON array. It keeps from the first "[" to the last "]". Text
+    ''' without "[" is left unchanged.
     ''' </summary>
     Private Function Parser(webResult As String) As IO.Stream
         Try
             ' php return a string with errors, so the begin is not a first char..
             For i As Integer = 0 To webResult.Length - 1
                 If webResult(i) = "[" Then
-                    webResult = webResult.Substring(i - 1)
-                    webResult = webResult.Substring(0, webResult.Length - 1)
+                    webResult = webResult.Substring(i)
+                    webResult = webResult.Substring(0, webResult.LastIndexOf("]"c) + 1)
                     Exit For
                 End If
             Next

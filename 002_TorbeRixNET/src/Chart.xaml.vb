@@ -716,7 +716,7 @@ Partial Public Class ChartWindow
                 ' and ChangeInterval read it. ChangeInterval then starts the data load.
                 Me.LoadChartMenuItemsState()
 
-                Me.MenuItemsState.CorectGridX(Globals.UserSettings.ChartSkin.AxisX.MinorTick.Visible)
+                If Not Globals.UserSettings.ChartSkin Is Nothing Then Me.MenuItemsState.CorectGridX(Globals.UserSettings.ChartSkin.AxisX.MinorTick.Visible)
                 Me.MenuItemsState.CorectGridY(Me.odf.GridYVisible)
                 Me.MenuItemsState.CorectScaleYLeft(Me.odf.ScaleYLeft)
                 Me.ChangeInterval(Me.Interval, "")

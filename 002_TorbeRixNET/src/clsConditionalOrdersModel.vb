@@ -28,6 +28,7 @@ Public Class clsConditionalOrdersModel
     Private _isSavingOrders As Boolean
     Private _copyModeActive As Boolean
     Private workerCondOrdrs As New BackgroundWorker
+    Private positionsChangedHandler As EventHandler
     ''' <summary>
     ''' collCondOrders is the flat list used for ID lookups and request building.
     ''' ConditionalOrdersCollection holds only the root of the tree.
@@ -60,10 +61,11 @@ Public Class clsConditionalOrdersModel
 
         ' Position changes only affect the position and profit display, so only those two
         ' properties are raised.
-        AddHandler Globals.DeltaEvents.PositionsChanged, Sub()
-                                                             OnPropertyChanged("CurrentPosition")
-                                                             OnPropertyChanged("BestExecProfit")
-                                                         End Sub
+        positionsChangedHandler = Sub()
+                                      OnPropertyChanged("CurrentPosition")
+                                      OnPropertyChanged("BestExecProfit")
+                                  End Sub
+        AddHandler Globals.DeltaEvents.PositionsChanged, positionsChangedHandler
     End Sub
 
     ''' <summary>
@@ -873,7 +875,7 @@ ParseError:
                     Case -1
                         ParsRemoveCondOrders(strResponse)
                     Case 0
-                        ParsGetCondOrders(strResponse)
+                        If ParsGetCondOrders(strResponse) <> 0 Then Return
                     Case 1
                         ParsAddCondOrders(strResponse)
                     Case 2
@@ -881,24 +883,23 @@ ParseError:
                 End Select
 
             End If
+            ' Result is the action code only when the request and its parsing went through. After
+            ' an exception it is the message, and the Returns above leave it unset.
+            e.Result = intActionType
         Catch ex As Exception
 
             Util1.WriteToErrorLog("*** workerCondOrdrs_DoWork: Unexpected error " + ex.Message + ".")
             e.Result = ex.Message
 
         End Try
-
-        ' This runs even after an exception, so Result is always the action code and the message
-        ' set in the Catch is replaced. Exit Sub above leaves Result unset.
-        e.Result = intActionType
     End Sub
 
 
     Private Sub workerCondOrdrs_AsyncCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
         IsSavingOrders = False
-        ' Only a tree load (action 0) rebuilds the tree and raises OrdersLoaded. Every action
-        ' clears the saving flag and refreshes the bound properties.
-        If e.Result = 0 Then
+        ' Only a tree load (action 0) that went through rebuilds the tree and raises OrdersLoaded.
+        ' Every action clears the saving flag and refreshes the bound properties.
+        If Equals(e.Result, 0) Then
             ConvertCollectionToThree()
             If (collCondOrders.Count > 0) Then
                 collCondOrders.Item(0).Calc()
@@ -1392,6 +1393,8 @@ ParseError:
 #Region "Destroy Model"
 
     Public Sub Destroy()
+        RemoveHandler Globals.oNewOrdsData.OrderStatusUpdated, AddressOf newOrdsData_OrderStatusUpdatedEvent
+        RemoveHandler Globals.DeltaEvents.PositionsChanged, positionsChangedHandler
         Me.Finalize()
     End Sub
 

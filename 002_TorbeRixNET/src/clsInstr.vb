@@ -675,19 +675,18 @@ Public Class clsInstr
 
         Dim result As String = ""
         Try
-            ' This sets the shared Globals.Company.TimeShift to 120 minutes for the whole program.
-            ' That also changes the shift used by GetMarketTradingHoursDigScheme.
-            Globals.Company.TimeShift = 120
+            ' A shift of 120 minutes of its own; the company's TimeShift stays as it is.
+            Dim timeShift As Integer = 120
             Dim sDate As DateTime
 
             If result <> "" Then
 
                 sDate = calc.Srv2LocDT("09.04.2013 " & strOpenMarket)
-                sDate = DateAdd(DateInterval.Minute, Globals.Company.TimeShift * -1, sDate)
+                sDate = DateAdd(DateInterval.Minute, timeShift * -1, sDate)
                 result += Me.GetDayOfWeek(sDate, My.Resources.Open)
 
                 sDate = calc.Srv2LocDT("09.04.2013 " & strCloseMarket)
-                sDate = DateAdd(DateInterval.Minute, Globals.Company.TimeShift * -1, sDate)
+                sDate = DateAdd(DateInterval.Minute, timeShift * -1, sDate)
                 result += Me.GetDayOfWeek(sDate, My.Resources.Close)
 
             Else
@@ -696,11 +695,11 @@ Public Class clsInstr
                 ' back, GetDayOfWeek prints the weekday the time lands on, so a shift across
                 ' midnight shows the day before.
                 sDate = calc.Srv2LocDT("08.04.2013 " & strOpenMarket)
-                sDate = DateAdd(DateInterval.Minute, Globals.Company.TimeShift * -1, sDate)
+                sDate = DateAdd(DateInterval.Minute, timeShift * -1, sDate)
                 result = Me.GetDayOfWeek(sDate, My.Resources.Open)
 
                 sDate = calc.Srv2LocDT("08.04.2013 " & strCloseMarket)
-                sDate = DateAdd(DateInterval.Minute, Globals.Company.TimeShift * -1, sDate)
+                sDate = DateAdd(DateInterval.Minute, timeShift * -1, sDate)
                 result += Me.GetDayOfWeek(sDate, My.Resources.Close)
 
             End If
@@ -708,7 +707,7 @@ Public Class clsInstr
             result += "..." + vbCrLf
 
             sDate = calc.Srv2LocDT("12.04.2013 " & strCloseMarket)
-            sDate = DateAdd(DateInterval.Minute, Globals.Company.TimeShift * -1, sDate)
+            sDate = DateAdd(DateInterval.Minute, timeShift * -1, sDate)
             result += Me.GetDayOfWeek(sDate, My.Resources.Close)
 
 

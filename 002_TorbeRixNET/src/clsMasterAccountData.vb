@@ -461,11 +461,11 @@ L0:
         Dim Units As Double = 0.0
 
         If Not objScheme Is Nothing Then
-            ' Units is the smallest positive balance among active members. With no such
-            ' member, Min throws and the exception reaches the caller.
+            ' Units is the smallest positive balance among active members, or 0 when there is
+            ' no such member.
             Units = (From itemRow In objScheme.ClientAccounts
                             Where itemRow.Saldo > 0 And itemRow.isActive = True
-                            Select itemRow.Saldo).Min
+                            Select itemRow.Saldo).DefaultIfEmpty().Min
 
             Dim colClnSchm As List(Of clsMASchemeClient) = objScheme.ClientAccounts.ToList
 
@@ -594,6 +594,11 @@ L0:
         ' Перевод количества лотов в число единиц акций
         orderCount = orderCount * MaxUnitsQty
 
+        ' Every member starts from nothing, so one that gets no share shows none.
+        For Each objScClnAcc In objScheme.ClientAccountsSortedByPriority_Collection
+            objScClnAcc.OrderQtyToDistrib = 0
+        Next
+
         If QtyPerUnit = 0 Then Return RetCode
         If objScheme.AccountsCount <= 0 Then Return 4
 
@@ -620,8 +625,7 @@ L0:
                 End If
             End If
 
-            ' Members that get nothing, or that the loop never reaches, keep the
-            ' OrderQtyToDistrib they had before.
+            ' Members that get nothing, or that the loop never reaches, keep the 0 set above.
             If OrderQty > 0 Then
                 OrderQty = OrderQty * MaxUnitsQty
 
@@ -712,10 +716,10 @@ L0:
                 strDescription = obj.Description
             End If
 
-            ' Only "!" is removed, since it separates records on the wire. An empty
-            ' description is sent as "EMPTY", the same marker the server uses for an empty
-            ' section.
-            strParam = "WTD=6&SID=" & obj.SchemeID & "&N=" & Replace(obj.Name, "!", "") & "&IA=" & strIsActive & "&D=" & Replace(strDescription, "!", "")
+            ' Name and description go URL-encoded, less any "!", since it separates records on
+            ' the wire. An empty description is sent as "EMPTY", the same marker the server uses
+            ' for an empty section.
+            strParam = "WTD=6&SID=" & obj.SchemeID & "&N=" & Uri.EscapeDataString(Replace(obj.Name, "!", "")) & "&IA=" & strIsActive & "&D=" & Uri.EscapeDataString(Replace(strDescription, "!", ""))
 
             worker.RunWorkerAsync(strParam)
             Return True

@@ -245,7 +245,7 @@ static class Program
         if (page == "Startup.asp") return Lng(Q(q, "V")) < Lng(Set["minVersion"]) ? "0*This version is no longer supported.*" : "1**";
         if (page == "Redirect.asp") return "Page " + Q(q, "ID") + " of the trading-server stand-in.";
         if (page == "ForgotPsw.asp") return ForgotPsw(ctx);
-        // The advertising panel's ads; AdvertisePanel keeps one character before the JSON array and drops the last one.
+        // The advertising panel's ads; AdvertisePanel reads the JSON array from its first "[" to its last "]", whatever surrounds it.
         if (page == "Advertise.asp")
             return "\n" + System.Text.Json.JsonSerializer.Serialize(Ads.Select(a => new { title = a[1], tagtitle = a[2], descr = a[3], cls = a[4], urlnet = a[5], addtype = a[6] })) + "\n";
         if (page is "MA_SlaveClnPos.asp" or "MA_SlaveClnAccounts.asp") return SlavePage(page, q);

@@ -137,6 +137,31 @@ Public Class RuleTests
         Assert.Equal(120, model.GetOrdItem(61).CondOrderProp.TotalPL)
     End Sub
 
+    <Fact> Public Sub ATreeReloadThatFailsLeavesTheTreeAsItWas()
+        Srv.Replies("CondOrdrs") = "*LCOND(end)*!x#55#1.1#0#1#03.06.2024 10:00:00#03.06.2024 10:00:00#2#1#0#10#1#0#55#EUR/USD#1!x#60#1.2#0#1#03.06.2024 10:00:00#03.06.2024 10:00:00#2#-1#55#10#1#0#55#EUR/USD#1*endp*"
+        Dim model As New clsConditionalOrdersModel
+        Dim loads As Integer, completed As Boolean
+        AddHandler model.OrdersLoaded, Sub() loads += 1
+        AddHandler model.PropertyChanged, Sub(s, e) completed = completed Or e.PropertyName = "IsAllSaved"
+        model.LoadFromBaseOrder(55)
+        Assert.True(Until(Function() loads = 1))
+        Srv.Replies("CondOrdrs") = "*LCOND(end)*ERR:L*endp*"
+        completed = False
+        model.LoadFromBaseOrder(55)
+        Assert.True(Until(Function() completed))
+        Assert.Equal(1, loads)
+        Assert.Single(model.GetOrdItem(55).SubOrders)
+    End Sub
+
+    <Fact> Public Sub AClosedConditionalOrdersWindowNoLongerFollowsThePositions()
+        Dim model As New clsConditionalOrdersModel
+        Dim changes As Integer
+        AddHandler model.PropertyChanged, Sub(s, e) changes += 1
+        model.Destroy()
+        Globals.DeltaEvents.RaisePositionsChanged()
+        Assert.Equal(0, changes)
+    End Sub
+
     <Fact> Public Sub PeriodStatisticsRescaleTheOpenPriceOnlyByAWholeFactor()
         ' Bought 1000 at 1.5003 on a day that opened at 1.4998 (bid): 0.5 gained.
         Srv.Replies("PosStat") = "*POSTA(end)*1#EURUSD#EUR/USD#2#USD#0##1500.3#1.5003#0#1000#1.5003#0700!}}*endp*"
@@ -155,6 +180,48 @@ Public Class RuleTests
         Assert.Single(data.Schemes)
         data.Parse("*MACLN(end)*EMPTY*EMPTY*EMPTY*0*0*EMPTY*endp*")
         Assert.Empty(data.Schemes)
+    End Sub
+
+    <Fact> Public Sub SchemeNamesReachTheServerAsTyped()
+        Call New clsMasterAccountData().NewEditScheme(New clsMAScheme With {.SchemeID = 3, .Name = "R&D 2", .Description = "50% = half"})
+        Assert.True(Until(Function() Srv.Asked.Any(Function(q) q.Contains("?WTD=6&SID=3&N=R%26D%202&IA=N&D=50%25%20%3D%20half&"))))
+    End Sub
+
+    <Fact> Public Sub UnitsByBalanceNeedAMemberWithABalance()
+        Dim data As New clsMasterAccountData
+        data.Parse("*MACLN(end)*0#3#Main#Y#!*EMPTY*x#3#11#21#E1#Anna#1#1#1#USD#Y!*0*0*EMPTY*endp*")
+        Assert.False(data.CalcUnitsByDefault(data.Schemes.Single()))
+    End Sub
+
+    <Fact> Public Sub ASplitOrderShowsEachMembersShareOfThisOrderOnly()
+        Dim members = Function(annasUnits$) "*EMPTY*x#3#11#21#E1#Anna#" & annasUnits & "#1#1#USD#Y!x#3#12#22#E2#Bo#1#2#1#USD#Y!*0*0*EMPTY*endp*"
+        Globals.oMasterAccount = New clsMasterAccountData
+        Globals.oMasterAccount.Parse("*MACLN(end)*0#3#Main#Y#!" & members("1"))
+        Dim scheme = Globals.oMasterAccount.Schemes.Single()
+        scheme.AccountsCount = 2 ' as the master account's view counts and sums them
+        scheme.TotalUnits = 2
+        Dim eurusd = Globals.oInstData.GetInstrByFCode("EURUSD")
+        Globals.oMasterAccount.CalcSlavesOrderQty(2, eurusd)
+        ' Anna's units go up to 2 before the view sums them again: her 2 units take the whole order.
+        Globals.oMasterAccount.Parse("*MACLN(end)*0#3#Main#Y#!" & members("2"))
+        Globals.oMasterAccount.CalcSlavesOrderQty(2, eurusd)
+        Assert.Equal({2000.0, 0.0}, scheme.ClientAccountsSortedByPriority_Collection.Select(Function(c) c.OrderQtyToDistrib))
+    End Sub
+
+    <Fact> Public Sub AdsLoadFromAPlainJsonArray()
+        Srv.Replies("Advertise") = "[{""title"":""Gold"",""tagtitle"":""New"",""descr"":""d"",""cls"":""c"",""urlnet"":""u"",""addtype"":""1""}]"
+        Globals.Company.AdvertiseASP = Srv.Url & "Advertise.asp?c=1"
+        Try
+            Dim panel = Open(Of AdvertisePanel)()
+            Assert.True(Until(Function() panel.AdvertiseCollection.Count = 1))
+        Finally
+            Globals.Company.AdvertiseASP = ""
+        End Try
+    End Sub
+
+    <Fact> Public Sub MarketHoursWithTheirWeekdaysLeaveTheCompanysTimeShift()
+        Globals.oInstData.GetInstrByFCode("EURUSD").GetMarketOpenCloseExt()
+        Assert.Equal(0, Globals.Company.TimeShift)
     End Sub
 
     <Fact> Public Sub AValidIbanPassesWhateverItsLastRemainder()

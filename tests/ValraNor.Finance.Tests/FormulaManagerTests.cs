@@ -89,6 +89,21 @@ public class FormulaManagerTests
     }
 
     [Fact]
+    public void DeleteWithNothingSelected_LeavesTheBoxesFollowingTheSelection()
+    {
+        this.Show(new[] { "MA(12)", "Native.EMA(26)" }, () =>
+        {
+            for (int click = 0; click < 3; click++)
+            {
+                this.Get<Button>("btnDelete").PerformClick();
+            }
+            this.Get<ComboBox>("ddlFavoriteFormula").SelectedIndex = 2;
+        });
+        Assert.Equal("NATIVE.EMA", this.manager.CurrentFormulas);
+        Assert.Equal("12", this.Get<TextBox>("tbP1").Text);
+    }
+
+    [Fact]
     public void ChoosingAFavourite_AddsIt()
     {
         this.manager.CurrentFormulas = "HL(5)";

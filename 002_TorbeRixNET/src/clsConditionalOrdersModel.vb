@@ -884,7 +884,7 @@ ParseError:
 
             End If
             ' Result is the action code only when the request and its parsing went through. After
-            ' an exception it is the message, and the Returns above leave it unset.
+            ' an exception it is the message, and Exit Sub and the Return above leave it unset.
             e.Result = intActionType
         Catch ex As Exception
 
